@@ -77,7 +77,7 @@ Partial Module GenerujDokumenty
 
                     ' If the payment type does not exist, Rows(0) throws here, before anything is
                     ' inserted.
-                    Dim tbTWP As DataTable = Tabela_Select_Local(" TWP_Nazwa", "CDN.TypWyplata", "TWP_TwpId=" & _DOH_TwpId)
+                    Dim tbTWP As DataTable = Tabela_Select_Local(" TWP_Nazwa", "CDN.TypWyplata", "TWP_TwpId=" & _DOH_TwpId, "", False)
                     Dim Wartosci = _
                         _DOD_PraId & ",'" & _
                         tbTWP.Rows(0).Item("TWP_Nazwa") & "',NULL," & _
@@ -85,7 +85,7 @@ Partial Module GenerujDokumenty
                     ' The CDN.Dodatki row goes first because its id becomes DOH_DodId of the
                     ' history row. The two inserts are separate statements, so if the second one
                     ' fails, this row stays.
-                    Dim _Id_Dod As Integer = Tabela_Insert_Local("CDN.Dodatki", KolumnyINSERT, Wartosci, "DOD_DodId", "DOD_DodId")
+                    Dim _Id_Dod As Integer = Tabela_Insert_Local("CDN.Dodatki", KolumnyINSERT, Wartosci, "DOD_DodId", "DOD_DodId", False)
 
                     If _Id_Dod <> 0 Then
 
@@ -108,7 +108,7 @@ Partial Module GenerujDokumenty
                             Format(Now, "yyyy-MM-dd HH:mm:ss") & "',1,1,'" & _
                             Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
 
-                        Dim _Id_DodH As Integer = Tabela_Insert_Local("CDN.DodatkiHist", KolumnyINSERTHist, WartosciHist, " DOH_DohId", " DOH_DohId")
+                        Dim _Id_DodH As Integer = Tabela_Insert_Local("CDN.DodatkiHist", KolumnyINSERTHist, WartosciHist, " DOH_DohId", " DOH_DohId", False)
 
                         ' Success is judged by _Last_Error, not by the returned history id.
                         If _Last_Error = _Odp_OK Then
@@ -196,16 +196,16 @@ Partial Module GenerujDokumenty
                         "DOH_WaznyDo = '" & Format(_DOH_WaznyDo, "yyyy-MM-dd") & " 00:00:00'," & _
                         "DOH_Wartosc1 = " & Dodatki_Literal_Liczba(_DOH_Wartosc1)
 
-                    Tabela_WykonajPolecenie_Local("update CDN.DodatkiHist set " & _Wynik & " where DOH_DohId = " & _DOH_DohId)
+                    Tabela_WykonajPolecenie_Local("update CDN.DodatkiHist set " & _Wynik & " where DOH_DohId = " & _DOH_DohId, False)
 
-                    Dim tbCo_Edyt = Tabela_Select_Local("top(1) DOH_DodId", "cdn.DodatkiHist", "DOH_DohId = " & _DOH_DohId)
+                    Dim tbCo_Edyt = Tabela_Select_Local("top(1) DOH_DodId", "cdn.DodatkiHist", "DOH_DohId = " & _DOH_DohId, "", False)
 
                     ' If the history row does not exist, the CDN.Dodatki update is skipped.
                     If tbCo_Edyt.Rows.Count > 0 Then
 
                         ' Nieaktywny is stored on the parent allowance, so it applies to all of
                         ' that allowance's history rows.
-                        Tabela_WykonajPolecenie_Local("update CDN.Dodatki set DOD_Nieaktywny = " & _DOD_Nieaktywny & " where DOD_DodId = " & tbCo_Edyt.Rows(0).Item(0))
+                        Tabela_WykonajPolecenie_Local("update CDN.Dodatki set DOD_Nieaktywny = " & _DOD_Nieaktywny & " where DOD_DodId = " & tbCo_Edyt.Rows(0).Item(0), False)
 
                     End If
 
@@ -256,7 +256,7 @@ Partial Module GenerujDokumenty
                 Try
 
                     ' Only the history row is deleted; the CDN.Dodatki row is left in place.
-                    Tabela_WykonajPolecenie_Local("delete from CDN.DodatkiHist where DOH_DohId = " & _DOH_DohId)
+                    Tabela_WykonajPolecenie_Local("delete from CDN.DodatkiHist where DOH_DohId = " & _DOH_DohId, False)
 
                     Wylogowanie_Z_Optimy(_form)
 

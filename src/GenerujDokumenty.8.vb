@@ -85,7 +85,7 @@ Partial Module GenerujDokumenty
                                 ' aborts the whole call through the outer Catch. The same applies
                                 ' to UMW_TyuId and UMW_ListaPlacSymbol. The lookup objects are
                                 ' created from Sesja, the same session as the contract.
-                                Umowa.Skladnik.TypSkladnika = Sesja.CreateObject("CDNPlCfg.TypySkladnikow").item("TWP_TwpId = " & Integer.Parse(eactument(2).ToString.Trim, Globalization.CultureInfo.InvariantCulture))
+                                Umowa.Skladnik.TypSkladnika = Sesja.CreateObject("CDNPlCfg.TypySkladnikow").item("TWP_TwpId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
 
                             End If
 
@@ -96,7 +96,7 @@ Partial Module GenerujDokumenty
                                 ' saved.
                                 Try
                                     Dim TytulUmowy As CDNSlow.TytUmowyColl = Sesja.CreateObject("CDN.TytUmowyColl")
-                                    Dim TT As Object = TytulUmowy.Item("TUM_TumId = " & Integer.Parse(eactument(2).ToString.Trim, Globalization.CultureInfo.InvariantCulture))
+                                    Dim TT As Object = TytulUmowy.Item("TUM_TumId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                                     Umowa.TumId = TT
                                 Catch ex As Exception
                                     Dim blad As Object = ""
@@ -106,14 +106,14 @@ Partial Module GenerujDokumenty
 
                         ElseIf column_name = "UMW_TyuId".Trim.ToUpper Then
                             If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.TyUb4 = Sesja.CreateObject("CDN.TyUb4Coll").Item("TYU_TyuId = " & Integer.Parse(eactument(2).ToString.Trim, Globalization.CultureInfo.InvariantCulture))
+                                Umowa.Ubezp.TyUb4 = Sesja.CreateObject("CDN.TyUb4Coll").Item("TYU_TyuId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                             End If
 
                         ElseIf column_name = "UMW_ListaPlacSymbol".Trim.ToUpper Then
                             If eactument(2).ToString.Trim <> "" Then
                                 ' The value is a DDf_DDfID number, not a symbol. The property
                                 ' receives the document definition object found by that id.
-                                Umowa.ListaPlacSymbol = Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_DDfID = " & Integer.Parse(eactument(2).ToString.Trim, Globalization.CultureInfo.InvariantCulture))
+                                Umowa.ListaPlacSymbol = Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_DDfID = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                             End If
 
                         ElseIf column_name = "UMW_DataOd".Trim.ToUpper Then

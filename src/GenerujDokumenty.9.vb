@@ -41,7 +41,7 @@ Partial Module GenerujDokumenty
         If Czy_Sessja_Aktywna(_KEY) = True Then
             Dim odp_log As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If odp_log = JK_API_Optima.Module1._Odp_OK Then
+            If odp_log = Global.JK_API_Optima.Module1._Odp_OK Then
 
                 Try
 
@@ -59,7 +59,7 @@ Partial Module GenerujDokumenty
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
 
-                    odp = JK_API_Optima.Module1.Return_OK
+                    odp = Global.JK_API_Optima.Module1.Return_OK
 
                 Catch ex As Exception
                     ' Logs out on failure too, so the login is not left open; Save is skipped

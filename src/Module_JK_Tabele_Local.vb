@@ -304,6 +304,17 @@ Public Module Module_JK_Tabele_Local
                     CreateTabela += ")WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]" & vbCrLf
                     CreateTabela += ") ON [PRIMARY]" & vbCrLf
                     CreateTabela += "end" & vbCrLf
+                    CreateTabela += "IF not EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[JK_Cron]')  )" & vbCrLf
+                    CreateTabela += "CREATE TABLE [dbo].[JK_Cron](" & vbCrLf
+                    CreateTabela += "[JK_Cron_ID] [int] IDENTITY(1,1) NOT NULL PRIMARY KEY," & vbCrLf
+                    CreateTabela += "[JK_Cron_SessionID] [int] NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Dzialanie] [nvarchar](50) NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Start] [nvarchar](50) NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Koniec] [nvarchar](50) NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Rezultat] [nvarchar](max) NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Zakonczony] [bit] NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_Poprawnie] [bit] NOT NULL," & vbCrLf
+                    CreateTabela += "[JK_Cron_JSON] [nvarchar](max) NOT NULL)" & vbCrLf
                     Tabela_WykonajPolecenie_Konfiguracja_Command.CommandText = CreateTabela
                     Tabela_WykonajPolecenie_Konfiguracja_Command.ExecuteNonQuery()
                     Czy_Jest_JK_Session = True
