@@ -39,6 +39,7 @@ Partial Module GenerujDokumenty
                     Return Return_Blad(ex.Message)
                 End Try
             Else
+                Wylogowanie_Z_Optimy(_form)
                 Return _odp_Logowanie
             End If
         Else
@@ -73,6 +74,7 @@ Partial Module GenerujDokumenty
                     Return Return_Blad(ex.Message)
                 End Try
             Else
+                Wylogowanie_Z_Optimy(_form)
                 Return _odp_Logowanie
             End If
         Else
@@ -146,6 +148,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
+                Wylogowanie_Z_Optimy(_form)
                 tresc = wynik_logowania
             End If
 
@@ -185,6 +188,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
+                Wylogowanie_Z_Optimy(_form)
                 Return _odp_loguj
             End If
         Else

@@ -50,11 +50,11 @@ Partial Public Class [Operator]
     <Kol("Ope_ModulPKXL")> Public Property ModulPKXL As Object
     <Kol("Ope_ModulSRW")> Public Property ModulSRW As Object
     <Kol("Ope_ModulST")> Public Property ModulST As Object
-    <Kol("Ope_Nazwa")> Public Property Nazwa1 As Object
+    <Kol("Ope_Nazwisko")> Public Property Nazwa1 As Object
     <Kol("Ope_Nieaktywny")> Public Property Nieaktywny As Object
     <Kol("Ope_Opis")> Public Property Opis As Object
     <Kol("Ope_PelneMenu")> Public Property PelneMenu As Object
-    <Kol("Ope_Startowa")> Public Property Startowa As Object
+    <Kol("Ope_BazStartowaID")> Public Property Startowa As Object
     <Kol("Ope_TylkoStartowa")> Public Property TylkoStartowa As Object
 End Class
 
@@ -321,7 +321,7 @@ End Class
 Partial Public Class EwidencjeDodatkowe
     Inherits ErpStandIn.Kolekcja
     Public Sub New()
-        MyBase.New(GetType(EwidencjaDodatkowa), "CDN.EwidencjeDodatkowe", "EDN_EDNID")
+        MyBase.New(GetType(EwidencjaDodatkowa), "CDN.EwidDodNag", "EDN_EDNID")
     End Sub
 End Class
 

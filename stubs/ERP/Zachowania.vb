@@ -21,3 +21,17 @@ Namespace CDNKH
     End Class
 
 End Namespace
+
+Namespace OP_KASBOLib
+
+    Partial Public Class ZdarzenieKB
+        ' A document's payment event carries the document's subject.
+        Protected Overrides Sub PrzedZapisem(d As Dictionary(Of String, Object))
+            If TypeOf Rodzic Is CDNRVAT.VAT Then
+                d("BZd_PodmiotTyp") = Rodzic.Fields("VaN_PodmiotTyp").Value
+                d("BZd_PodmiotID") = Rodzic.Fields("VaN_PodID").Value
+            End If
+        End Sub
+    End Class
+
+End Namespace

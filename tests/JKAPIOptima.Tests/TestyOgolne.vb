@@ -19,9 +19,9 @@ Public Class TestyOgolne
 
     <Fact>
     Public Sub J04_licencja_bez_serwera_licencji_zostaje_DEMO()
-        Dim odp = U.Wywolaj("JK_Licencja")
-        Assert.True(odp("success"))
-        Assert.Equal("DEMO", odp("results")("Licencja w wersji: "))
-        Assert.Equal("DEMO", odp("results")("Licencja do dnia: "))
+        Dim odp As String = U.Tekst("JK_Licencja")
+        Assert.StartsWith("{""success"":true", odp)
+        Assert.Contains("""Licencja w wersji: "":""DEMO""", odp)
+        Assert.Contains("""Licencja do dnia: "":""DEMO""", odp)
     End Sub
 End Class

@@ -13,12 +13,9 @@ Public Class Usluga
     Public Const PortSQL As Integer = 24330
     Public Shared ReadOnly Dom As String = IO.Path.Combine(IO.Path.GetTempPath(), "jk_api_optima_testy")
     Private Shared ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromMinutes(3)}
-    Public ReadOnly Property Klucz As String
-
     Public Sub New()
         If IO.Directory.Exists(Dom) Then Start("stop") : IO.Directory.Delete(Dom, True)
         Start("")
-        Klucz = Zaloguj("Firma_Demo", "ADMIN", "admin")("results")("key")
     End Sub
 
     Private Shared Sub Start(argument As String)
@@ -34,6 +31,11 @@ Public Class Usluga
         info.EnvironmentVariables("JK_NO_BUILD") = "1"
         Process.Start(info).WaitForExit()
     End Sub
+
+    ' A new key of the seeded operator (a login archives that operator's earlier keys).
+    Public Function Klucz() As String
+        Return Zaloguj("Firma_Demo", "ADMIN", "admin")("results")("key")
+    End Function
 
     Public Function Zaloguj(baza As String, user As String, pass As String) As Object
         Return Wywolaj("JK_Login", "_Baza", baza, "_User", user, "_Pass", pass)

@@ -1,4 +1,0 @@
-Module M
-Sub Main()
-End Sub
-End Module
