@@ -4,14 +4,15 @@ Imports System.Web.Script.Serialization
 Imports System.Xml.Linq
 Imports Xunit
 
-' Starts the service with the README's start command on ports and a home folder of the tests' own, and calls its web
-' methods as a client does: POST /JK_API_Optima.asmx/<method> with form fields, answer <string>{json}</string>.
+' Starts the service with the README's start command on ports and a home folder of the tests' own (JK_TEST_PORT, default
+' 18080, and the two ports after it), and calls its web methods as a client does: POST /JK_API_Optima.asmx/<method>
+' with form fields, answer <string>{json}</string>.
 Public Class Usluga
     Implements IDisposable
 
-    Public Const Port As Integer = 18080
-    Public Const PortSQL As Integer = 24330
-    Public Shared ReadOnly Dom As String = IO.Path.Combine(IO.Path.GetTempPath(), "jk_api_optima_testy")
+    Public Shared ReadOnly Port As Integer = CInt(If(Environment.GetEnvironmentVariable("JK_TEST_PORT"), "18080"))
+    Public Shared ReadOnly PortSQL As Integer = Port + 2
+    Public Shared ReadOnly Dom As String = IO.Path.Combine(IO.Path.GetTempPath(), "jk_api_optima_testy_" & Port)
     Private Shared ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromMinutes(3)}
     Public Sub New()
         If IO.Directory.Exists(Dom) Then Start("stop") : IO.Directory.Delete(Dom, True)
