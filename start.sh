@@ -17,8 +17,8 @@ if [ "$1" = "stop" ]; then stop; exit 0; fi
 stop
 
 if [ "$JK_NO_BUILD" != "1" ]; then
-    dotnet build "$ROOT/src/JKAPIOptima.vbproj" -v q -nologo >/dev/null
-    dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -v q -nologo >/dev/null
+    flock /tmp/jk_build.lock dotnet build "$ROOT/src/JKAPIOptima.vbproj" -v q -nologo >/dev/null
+    flock /tmp/jk_build.lock dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -v q -nologo >/dev/null
 fi
 
 mkdir -p "$H/Bazy" "$H/Kopie" "$H/Wzory" "$H/Logi" "$H/site" "$H/work" "$H/nginx_tmp"

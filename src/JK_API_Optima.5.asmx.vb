@@ -187,7 +187,7 @@ Partial Public Class JK_API_Optima
 
             DtSes = Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
             If DtSes.Rows.Count > 0 Then
-                Wartosci = DtSes.Rows(0)("JK_Session_ID") & ",'Dodanie_Firmy','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & Replace(_NazaBazy, "'", "''") & "#" & Replace(_NazaBazyWzoru, "'", "''") & "#" & "JK_wykonaj_kopie_firmy" & "#" & Replace(_KEY, "'", "''") & "'"
+                Wartosci = DtSes.Rows(0)("JK_Session_ID") & ",'Dodanie_Firmy','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & Replace(_NazaBazy, "'", "''") & "#" & Replace(_NazaBazyWzoru, "'", "''") & "#" & "Dodanie_Firmy" & "#" & Replace(_KEY, "'", "''") & "'"
 
                 ret = Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", Wartosci, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
             Else
