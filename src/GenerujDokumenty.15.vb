@@ -136,7 +136,7 @@ Partial Module GenerujDokumenty
                     Next
 
                     Sesja.Save()
-
+                    Wylogowanie_Z_Optimy(_form)
                     Return Return_OK_Tekst("{""PLN_PlnId"":" & _oOPTIMAPracLimityElem.ID & "}")
                 Catch ex As Exception
                     Wylogowanie_Z_Optimy(_form)

@@ -126,7 +126,7 @@ Partial Module GenerujDokumenty
                     Sesja.Save()
 
                     Call Wylogowanie_Z_Optimy(_form)
-                    ret = Return_OK_Tekst("{""Ope_Kod"":" & op.Kod & "}")
+                    ret = Return_OK_Tekst("{""Ope_Kod"":""" & op.Kod & """}")
                 Catch ex As Exception
                     Call Wylogowanie_Z_Optimy(_form)
                     ret = Return_Blad(ex.Message)

@@ -124,7 +124,7 @@ Partial Module GenerujDokumenty
                 Dim _formaPlatnosci As OP_KASBOLib.FormaPlatnosci
                 ' The existing record is loaded by the given ID. If no record matches, the
                 ' exception from that lookup becomes an error reply.
-                _formaPlatnosci = fp.Item("BRa_BRaID=" & _BRa_BRaID)
+                _formaPlatnosci = fp.Item("FPl_FPlId=" & _BRa_BRaID)
 
                 For Each element As Object In dane
                     Select Case element(1).ToString.Trim.ToUpper
@@ -172,7 +172,7 @@ Partial Module GenerujDokumenty
                 Dim fp As OP_KASBOLib.FormyPlatnosci = Sesja.CreateObject("CDN.FormyPlatnosci")
                 ' The delete is filtered by the passed ID. The change only takes effect after the
                 ' Save that follows.
-                fp.Delete("BRa_BRaID=" & _BRa_BRaID)
+                fp.Delete("FPl_FPlId=" & _BRa_BRaID)
                 Sesja.Save()
                 Wylogowanie_Z_Optimy(_form)
                 wynikXML = Return_OK()

@@ -121,7 +121,7 @@ Partial Module GenerujDokumenty
                                 Case "BZp_DataDok".Trim.ToUpper
                                     ZapisKB.DataDok = CDate(Pole(2).ToString.Trim)
                                 Case "BZp_KwotaSys".Trim.ToUpper
-                                    ZapisKB.KwotaSys = CDec(Pole(2).ToString.Trim)
+                                    ZapisKB.KwotaSys = CDec(Pole(2).ToString.Trim.Replace(".", ","))
                                 Case "BZp_Kwota".Trim.ToUpper
                                     ' A dot is turned into a comma before CDec, e.g. "12.50"
                                     ' becomes "12,50". This assumes a culture whose decimal

@@ -31,6 +31,16 @@ Partial Module GenerujDokumenty
         If Czy_Sessja_Aktywna(_KEY) Then
             Dim Wynik_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
             If Wynik_Logowania = _Odp_OK Then
+                Try
+                    Dim Zestawienia As Object = Sesja.CreateObject("CDN.ZestawieniaKH")
+                    Zestawienia.Item("ZKN_ZKNId=" & CStr(_ZKN_ZKNId)).Przelicz()
+                    Sesja.Save()
+                    Wylogowanie_Z_Optimy(_form)
+                    przelicz_Zestawienie_KH = Return_OK()
+                Catch ex As Exception
+                    Wylogowanie_Z_Optimy(_form)
+                    przelicz_Zestawienie_KH = Return_Blad(ex.Message)
+                End Try
             Else
                 przelicz_Zestawienie_KH = Wynik_Logowania
             End If

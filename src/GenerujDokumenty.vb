@@ -323,7 +323,7 @@ Partial Module GenerujDokumenty
 
                             End If
                         Catch ex As Exception
-
+                            Wylogowanie_Z_Optimy(_form)
                             If Not IsNothing(ex.InnerException) Then
                                 Return Return_Blad("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message)
                             Else

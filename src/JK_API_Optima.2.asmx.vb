@@ -107,13 +107,13 @@ End If
 End Function
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
-Public Function JK_JSON_pobierz_liste_rejestr_VAT_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String) As String
+Public Sub JK_JSON_pobierz_liste_rejestr_VAT_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String)
 If IsNumeric(_Od) And IsNumeric(_Ile) Then
 Context.Response.Write(Pobierz_Liste("JK_pobierz_liste_rejestr_VAT_pagination", _KEY, Me, "Dokumenty_VAT", "Dokument_VAT", False, "cdn.VatNag", _Kolumny.Trim(), _Warunek.Trim(), _Sortowanie.Trim(), CInt(_Od), CInt(_Ile)))
 Else
 Context.Response.Write(Return_Blad("IsNumeric(_Od:=" & _Od & ")=false or IsNumeric(_Ile:=" & _Ile & ")=false"))
 End If
-End Function
+End Sub
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
 Public Function JK_pobierz_liste_rejestr_VAT(_Kolumny As String, _Warunek As String, _Sortowanie As String, _KEY As String) As String
@@ -121,9 +121,9 @@ Return Pobierz_Liste("JK_pobierz_liste_rejestr_VAT", _KEY, Me, "Dokumenty_VAT", 
 End Function
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
-Public Function JK_JSON_pobierz_liste_rejestr_VAT(_Kolumny As String, _Warunek As String, _Sortowanie As String, _KEY As String) As String
+Public Sub JK_JSON_pobierz_liste_rejestr_VAT(_Kolumny As String, _Warunek As String, _Sortowanie As String, _KEY As String)
 Context.Response.Write(Pobierz_Liste("JK_pobierz_liste_rejestr_VAT", _KEY, Me, "Dokumenty_VAT", "Dokument_VAT", False, "cdn.VatNag", _Kolumny.Trim(), _Warunek.Trim(), _Sortowanie.Trim()))
-End Function
+End Sub
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _VaT_VaNID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
 Public Function JK_pobierz_elementy_dokumentu_rejestr_VAT(_Kolumny As String, _VaT_VaNID As String, _KEY As String) As String
@@ -136,7 +136,7 @@ End If
 End Function
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _VaT_VaNID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
-Public Function JK_JSON_pobierz_elementy_dokumentu_rejestr_VAT(_Kolumny As String, _VaT_VaNID As String, _KEY As String) As String
+Public Sub JK_JSON_pobierz_elementy_dokumentu_rejestr_VAT(_Kolumny As String, _VaT_VaNID As String, _KEY As String)
 _Last_Error = _Czy_Integer("JK_pobierz_elementy_dokumentu", _VaT_VaNID, Me)
 If _Last_Error = _Odp_OK Then
 Dim _Response As String = Pobierz_Pozycje("JK_pobierz_elementy_dokumentu_rejestr_VAT", _KEY, Me, "Pozycje_Dokumentu_VAT", False, "cdn.VatTab", _Kolumny, "VaT_VaNID=" & _VaT_VaNID)
@@ -144,7 +144,7 @@ Context.Response.Write(Pobierz_Pozycje("JK_pobierz_elementy_dokumentu_rejestr_VA
 Else
 Context.Response.Write(_Last_Error)
 End If
-End Function
+End Sub
 
 <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Va7_VaNID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
 Public Function JK_pobierz_elementy_dokumentu_rejestr_VAT_metoda_kasowa(_Kolumny As String, _Va7_VaNID As String, _KEY As String) As String

@@ -54,9 +54,9 @@ Partial Class JK_API_Optima
         Return GenerujDokumenty.dodaj_zapis_VAT(_JSON_Nag, _JSON_Elem, _JSON_KwotyDod, _JSON_Platnosci, "JK_dodaj_zapis_VAT", Me, _KEY)
     End Function
     <WebMethod(Description:="Parametry: _JSON_Nag As String (par.wymagany), _JSON_Elem As String (par.wymagany),  _JSON_KwotyDod As String (par.opcjonalny),_JSON_Platnosci  As String (par.opcjonalny),_KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
-    Public Function JK_JSON_dodaj_zapis_VAT(ByVal _JSON_Nag As String, ByVal _JSON_Elem As String, ByVal _JSON_KwotyDod As String, ByVal _JSON_Platnosci As String, ByVal _KEY As String) As String
+    Public Sub JK_JSON_dodaj_zapis_VAT(ByVal _JSON_Nag As String, ByVal _JSON_Elem As String, ByVal _JSON_KwotyDod As String, ByVal _JSON_Platnosci As String, ByVal _KEY As String)
         Context.Response.Write(GenerujDokumenty.dodaj_zapis_VAT(_JSON_Nag, _JSON_Elem, _JSON_KwotyDod, _JSON_Platnosci, "JK_dodaj_zapis_VAT", Me, _KEY))
-    End Function
+    End Sub
 
     <WebMethod(Description:="Parametry: _VaN_VaNID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_usun_zapis_VAT(ByVal _VaN_VaNID As String, ByVal _KEY As String) As String

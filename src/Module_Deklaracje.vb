@@ -14,6 +14,7 @@ Module Module_Deklaracje
                     ' or a minus sign can appear in it. _Zablokuj is stored unchecked, so any
                     ' integer, not just 0 or 1, lands in DkN_Zablokowana.
                     Tabela_WykonajPolecenie_Local("update cdn.deklnag set DkN_Zablokowana = " & _Zablokuj & " where DkN_DkNID = " & _DkN_DkNID, False)
+                    GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
                     Return Return_OK_Tekst(_Last_Error)
                 Catch ex As Exception
                     GenerujDokumenty.Wylogowanie_Z_Optimy(_form)

@@ -168,7 +168,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _BZp_BZpID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
     Public Function JK_usun_zapis_KB(ByVal _BZp_BZpID As String, ByVal _KEY As String) As String
         _Last_Error = _Czy_Integer("JK_usun_zapis_KB", _BZp_BZpID, Me)
-        If _Last_Error = _Odp_OK Then _Last_Error = usun_raport_KB(CInt(_BZp_BZpID), "JK_usun_zapis_KB", Me, _KEY)
+        If _Last_Error = _Odp_OK Then _Last_Error = usun_zapis_KB(CInt(_BZp_BZpID), "JK_usun_zapis_KB", Me, _KEY)
         Return _Last_Error
     End Function
 #End Region

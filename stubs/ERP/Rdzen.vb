@@ -111,6 +111,10 @@ Namespace ErpStandIn
         Protected Overridable Sub PrzedZapisem(d As Dictionary(Of String, Object))
         End Sub
 
+        ' Per-type rules after writing (e.g. rows of other tables that belong to the record).
+        Protected Overridable Sub PoZapisie()
+        End Sub
+
         ' The record's text key: its *_Symbol, *_Numer or *_Kod column, else its ID.
         Friend Function Klucz() As Object
             If Wiersz IsNot Nothing Then
@@ -184,6 +188,7 @@ Namespace ErpStandIn
                 End If
             End Using
             Wiersz = Sql.Wiersz(cs, Tabela, IdKol & " = " & _ID)
+            PoZapisie()
         End Sub
     End Class
 
@@ -235,6 +240,7 @@ Namespace ErpStandIn
             {"CDN.DEKRETY", Function() New CDNKH.Dekrety},
             {"CDN.Konta", Function() New CDNKH.Konta},
             {"CDN.Okresy", Function() New Kolekcja(GetType(Wpis), "CDN.OkresyObrach", "OOb_OObID")},
+            {"CDN.ZestawieniaKH", Function() New Kolekcja(GetType(ZestawienieKH), "CDN.ZestKsiegNag", "ZKN_ZKNId")},
             {"CDNDeklaracje.Deklaracje", Function() New CDNDeklaracje.Deklaracje},
             {"CDN.FormyPlatnosci", Function() New OP_KASBOLib.FormyPlatnosci},
             {"CDN.Rachunki", Function() New OP_KASBOLib.Rachunki},

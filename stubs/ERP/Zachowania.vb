@@ -35,3 +35,66 @@ Namespace OP_KASBOLib
     End Class
 
 End Namespace
+
+Namespace CDNPrac
+
+    Partial Public Class Pracownik
+        ' An employee's data also sit in its employment record (CDN.PracEtaty), which the lists read.
+        Protected Overrides Sub PoZapisie()
+            Using cn As New SqlClient.SqlConnection(Sesja.Firma), cmd = cn.CreateCommand()
+                cmd.CommandText = "UPDATE CDN.PracEtaty SET PRE_Kod = @k, PRE_Nazwisko = @n, PRE_Imie1 = @i WHERE PRE_PraId = @id"
+                cmd.Parameters.AddWithValue("@id", ID)
+                cmd.Parameters.AddWithValue("@k", Wiersz("PRI_Kod"))
+                cmd.Parameters.AddWithValue("@n", Wiersz("PRI_Nazwisko"))
+                cmd.Parameters.AddWithValue("@i", Wiersz("PRI_Imie1"))
+                cn.Open()
+                If cmd.ExecuteNonQuery() > 0 Then Return
+                cmd.CommandText = "INSERT INTO CDN.PracEtaty (PRE_PraId, PRE_Kod, PRE_Nazwisko, PRE_Imie1) VALUES (@id, @k, @n, @i)"
+                cmd.ExecuteNonQuery()
+            End Using
+        End Sub
+    End Class
+
+    Partial Public Class Pracownicy
+        ' Deleting an employee deletes its employment records too.
+        Public Shadows Sub Delete(filtr As Object)
+            MyBase.Delete(filtr)
+            If TypeOf filtr Is String Then
+                Dim f = "DELETE FROM CDN.PracEtaty WHERE " & Text.RegularExpressions.Regex.Replace(CStr(filtr), "\bPR[AI]_PraId\b", "PRE_PraId", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                Dim cs = Sesja.Firma
+                Sesja.Zmiany.Add(New Action(Sub() Sql.Wykonaj(cs, f)))
+            End If
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace ErpStandIn
+
+    ' A general-ledger statement (CDN.ZestawieniaKH): Przelicz recalculates it, which here only
+    ' stamps the time of the recalculation; written at Save.
+    Public Class ZestawienieKH
+        Inherits Rekord
+        <Kol("ZKN_DataPrzeliczenia")> Public Property DataPrzeliczenia As Object
+        Public Sub Przelicz()
+            DataPrzeliczenia = Now
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace CDNHlmn
+
+    Partial Public Class DokumentyHaMag
+        ' Deleting a trade document deletes its items (CDN.TraElem) too.
+        Public Shadows Sub Delete(filtr As Object)
+            If TypeOf filtr Is String Then
+                Dim f = "DELETE FROM CDN.TraElem WHERE TrE_TrNID IN (SELECT TrN_TrNID FROM CDN.TraNag WHERE " & CStr(filtr) & ")"
+                Dim cs = Sesja.Firma
+                Sesja.Zmiany.Add(New Action(Sub() Sql.Wykonaj(cs, f)))
+            End If
+            MyBase.Delete(filtr)
+        End Sub
+    End Class
+
+End Namespace
