@@ -145,13 +145,11 @@ Partial Public Class JK_API_Optima
     End Function
 
     <WebMethod(Description:="Parametry: _KntID As String (par.wymagany),_Fpl_Nazwa As String (par.wymagany),_BNa_Numer As String (par.wymagany),_Opis As String (par.wymagany),_RachunekNr As String (par.wymagany), _KEY As String (par.wymagany). ")> _
-    Public Function JK_JSON_dodaj_rachunek_KNT(ByVal _KntID As String, ByVal _Fpl_Nazwa As String, ByVal _BNa_Numer As String, ByVal _Opis As String,
-                                            ByVal _RachunekNr As String, ByVal _KEY As String) As String
-        ' The reply text is written straight into the HTTP response. The method itself returns
-        ' Nothing, so callers must read the raw body rather than the method's result.
+    Public Sub JK_JSON_dodaj_rachunek_KNT(ByVal _KntID As String, ByVal _Fpl_Nazwa As String, ByVal _BNa_Numer As String, ByVal _Opis As String,
+                                            ByVal _RachunekNr As String, ByVal _KEY As String)
+        ' The reply text is written straight into the HTTP response, so callers read the raw body.
         Context.Response.Write(dodaj_rachunek_KNT(CInt(_KntID), _Fpl_Nazwa, _BNa_Numer, _Opis, _RachunekNr, "JK_dodaj_rachunek_KNT", Me, _KEY))
-        Return Nothing
-    End Function
+    End Sub
 
     <WebMethod(Description:="Parametry: _JSON As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
     Public Function JK_dodaj_zapis_KB(ByVal _JSON As String, ByVal _KEY As String) As String

@@ -99,7 +99,8 @@ Public Class TestyKsiegowosc
         Dim zle = U.Tekst("JK_dodaj_zapis_VAT", "_JSON_Nag", "{""VaN_Dokument"":""fv/zle""}", "_JSON_Elem", "{""VaT_KatID"":""" & kat & """,""VaT_Netto"":""dużo""}",
                             "_JSON_KwotyDod", "", "_JSON_Platnosci", "", "_KEY", klucz)
         Assert.StartsWith(Blad, zle)
-        Assert.Equal(0, Lista("JK_pobierz_liste_rejestr_VAT_pagination", klucz, "", "VaN_Dokument = 'FV/ZLE'")("totalcount"))
+        Assert.Contains("Brak rekordów", U.Tekst("JK_pobierz_liste_rejestr_VAT_pagination", "_Kolumny", "", "_Warunek", "VaN_Dokument = 'FV/ZLE'",
+                                                 "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", klucz))
     End Sub
 
     <Fact>
