@@ -251,6 +251,14 @@ Namespace ErpStandIn
             {"KartyKredytowe", Function() New Kolekcja(GetType(Wpis), "CDN.KartyKredytowe", "KKr_KKrID")}
         }
 
+        ' The tables of a record's lines and their column that holds the record's ID.
+        Private Shared ReadOnly czesci As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase) From {
+            {"CDN.VatNag", {"CDN.VatTab WHERE VaT_VaNID", "CDN.KwotyDodatkowe WHERE Kdd_VaNID"}},
+            {"CDN.EwidDodNag", {"CDN.KwotyDodatkowe WHERE Kdd_EDNID"}},
+            {"CDN.DekretyNag", {"CDN.DekretyElem WHERE DeE_DeNId"}},
+            {"CDN.DeklNag", {"CDN.DeklElem WHERE DkE_DkNID", "CDN.DeklWydr WHERE DkW_DkNID"}}
+        }
+
         Friend Shared Function Utworz(progId As String, sesja As CDNBase.AdoSession) As Kolekcja
             Dim f As Func(Of Kolekcja) = Nothing
             If Not klasy.TryGetValue(If(progId, "").Trim(), f) Then Throw New Exception("Nieznany obiekt: " & progId)
@@ -298,6 +306,13 @@ Namespace ErpStandIn
             If TypeOf filtr Is String Then
                 Dim cs = If(Konfig, Sesja.Konfiguracja, Sesja.Firma)
                 Dim sqlText = "DELETE FROM " & Tabela & " WHERE " & Me.Filtr(CStr(filtr))
+                ' A record's lines go with it.
+                Dim linie As String() = Nothing
+                If czesci.TryGetValue(Tabela, linie) Then
+                    For Each l In linie
+                        sqlText = "DELETE FROM " & l & " IN (SELECT " & IdKol & " FROM " & Tabela & " WHERE " & Me.Filtr(CStr(filtr)) & "); " & sqlText
+                    Next
+                End If
                 Sesja.Zmiany.Add(New Action(Sub() Sql.Wykonaj(cs, sqlText)))
             ElseIf CInt(filtr) >= 0 AndAlso CInt(filtr) < nowe.Count Then
                 Sesja.Zmiany.Remove(nowe(CInt(filtr)))

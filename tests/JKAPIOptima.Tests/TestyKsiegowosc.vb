@@ -109,6 +109,7 @@ Public Class TestyKsiegowosc
         Dim id = DodajVAT(klucz, "R38", "FV/38", "5")
         Assert.True(U.Wywolaj("JK_usun_zapis_VAT", "_VaN_VaNID", CStr(id), "_KEY", klucz)("success"))
         Assert.Equal(0, Lista("JK_pobierz_liste_rejestr_VAT_pagination", klucz, "", "VaN_VaNID = " & id)("totalcount"))
+        Assert.Equal(0, U.SQL(Baza, "SELECT * FROM CDN.VatTab WHERE VaT_VaNID = " & id).Rows.Count)
         Assert.False(U.Wywolaj("JK_usun_zapis_VAT", "_VaN_VaNID", "jeden", "_KEY", klucz)("success"))
     End Sub
 
@@ -127,6 +128,7 @@ Public Class TestyKsiegowosc
         Assert.Equal("201", kwota("Kdd_KontoMa"))
         Assert.True(U.Wywolaj("JK_usun_zapis_ED", "_EdN_EdNID", CStr(id), "_KEY", klucz)("success"))
         Assert.Equal(0, U.SQL(Baza, "SELECT * FROM CDN.EwidDodNag WHERE EDN_EDNID = " & id).Rows.Count)
+        Assert.Equal(0, U.SQL(Baza, "SELECT * FROM CDN.KwotyDodatkowe WHERE Kdd_EDNID = " & id).Rows.Count)
         Assert.False(U.Wywolaj("JK_usun_zapis_ED", "_EdN_EdNID", "", "_KEY", klucz)("success"))
     End Sub
 
@@ -237,6 +239,7 @@ Public Class TestyKsiegowosc
         Assert.StartsWith(Blad, zle)
         Assert.True(U.Wywolaj("JK_usun_dekret_KH", "_DeN_DeNId", CStr(den), "_KEY", klucz)("success"))
         Assert.Equal(0, Lista("JK_pobierz_liste_zapisow_kh_pagination", klucz, "", "DeN_DeNId = " & den)("totalcount"))
+        Assert.Equal(0, Lista("JK_pobierz_liste_pozycji_zapisow_kh_pagination", klucz, "", "DeE_DeNId = " & den)("totalcount"))
         Assert.False(U.Wywolaj("JK_usun_dekret_KH", "_DeN_DeNId", "x", "_KEY", klucz)("success"))
     End Sub
 
@@ -309,6 +312,7 @@ Public Class TestyKsiegowosc
         Dim inna = Deklaracja(6, 205102)
         Assert.True(U.Wywolaj("JK_usun_deklaracje", "_DkN_DkNID", CStr(jedna), "_KEY", klucz)("success"))
         Assert.Equal(0, Lista("JK_pobierz_liste_deklaracji_pagination", klucz, "", "DkN_DkNID = " & jedna)("totalcount"))
+        Assert.Equal(0, Lista("JK_pobierz_elementy_deklaracji_pagination", klucz, "", "DkE_DkNID = " & jedna)("totalcount"))
         Assert.True(U.Wywolaj("JK_usun_deklaracje_rokmiesiac", "_DkN_RokMiesiac", "205102", "_DkN_TypDeklar", "3", "_KEY", klucz)("success"))
         Dim reszta = Lista("JK_pobierz_liste_deklaracji_pagination", klucz, "DkN_DkNID", "DkN_RokMiesiac / 100 = 2051")
         Assert.Equal(1, reszta("totalcount"))
