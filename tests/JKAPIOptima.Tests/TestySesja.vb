@@ -32,6 +32,18 @@ Public Class TestySesja
     End Sub
 
     <Fact>
+    Public Sub Klucz_wygasa_po_czasie_a_uzycie_przedluza_go()
+        Dim klucz = U.Klucz()
+        Dim zaChwile As String = Format(Now.AddMinutes(1), "yyyy-MM-dd HH:mm:ss")
+        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & zaChwile & "' WHERE JK_Session_KEY = '" & klucz & "'")
+        Assert.True(U.Wywolaj("JK_pobierz_pieczatke_firmy", "_KEY", klucz)("success"))
+        Dim czas As String = U.SQL("KNF_Konfiguracja", "SELECT JK_Session_Time FROM JK_Session WHERE JK_Session_KEY = '" & klucz & "'").Rows(0)(0)
+        Assert.True(czas > Format(Now.AddMinutes(29), "yyyy-MM-dd HH:mm:ss"))
+        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & Format(Now.AddMinutes(-1), "yyyy-MM-dd HH:mm:ss") & "' WHERE JK_Session_KEY = '" & klucz & "'")
+        Assert.Equal("Sesja wygasła.", U.Wywolaj("JK_pobierz_pieczatke_firmy", "_KEY", klucz)("results")("error"))
+    End Sub
+
+    <Fact>
     Public Sub J05_lista_baz_kopii_i_wzorow()
         Dim klucz = U.Klucz()
         Dim bazy = U.Wywolaj("JK_pobierz_liste_baz", "_Co_Oddac", "BazyDanych", "_KEY", klucz)
