@@ -33,13 +33,14 @@ Public Class TestySesja
 
     <Fact>
     Public Sub Klucz_wygasa_po_czasie_a_uzycie_przedluza_go()
+        ' Two logins in one second give the same key; only the live (not archived) row counts.
         Dim klucz = U.Klucz()
         Dim zaChwile As String = Format(Now.AddMinutes(1), "yyyy-MM-dd HH:mm:ss")
-        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & zaChwile & "' WHERE JK_Session_KEY = '" & klucz & "'")
+        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & zaChwile & "' WHERE JK_Session_Arch = 0 AND JK_Session_KEY = '" & klucz & "'")
         Assert.True(U.Wywolaj("JK_pobierz_pieczatke_firmy", "_KEY", klucz)("success"))
-        Dim czas As String = U.SQL("KNF_Konfiguracja", "SELECT JK_Session_Time FROM JK_Session WHERE JK_Session_KEY = '" & klucz & "'").Rows(0)(0)
+        Dim czas As String = U.SQL("KNF_Konfiguracja", "SELECT JK_Session_Time FROM JK_Session WHERE JK_Session_Arch = 0 AND JK_Session_KEY = '" & klucz & "'").Rows(0)(0)
         Assert.True(czas > Format(Now.AddMinutes(29), "yyyy-MM-dd HH:mm:ss"))
-        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & Format(Now.AddMinutes(-1), "yyyy-MM-dd HH:mm:ss") & "' WHERE JK_Session_KEY = '" & klucz & "'")
+        U.SQL("KNF_Konfiguracja", "UPDATE JK_Session SET JK_Session_Time = '" & Format(Now.AddMinutes(-1), "yyyy-MM-dd HH:mm:ss") & "' WHERE JK_Session_Arch = 0 AND JK_Session_KEY = '" & klucz & "'")
         Assert.Equal("Sesja wygasła.", U.Wywolaj("JK_pobierz_pieczatke_firmy", "_KEY", klucz)("results")("error"))
     End Sub
 
