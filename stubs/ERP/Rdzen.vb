@@ -256,7 +256,9 @@ Namespace ErpStandIn
             {"CDN.VatNag", {"CDN.VatTab WHERE VaT_VaNID", "CDN.KwotyDodatkowe WHERE Kdd_VaNID"}},
             {"CDN.EwidDodNag", {"CDN.KwotyDodatkowe WHERE Kdd_EDNID"}},
             {"CDN.DekretyNag", {"CDN.DekretyElem WHERE DeE_DeNId"}},
-            {"CDN.DeklNag", {"CDN.DeklElem WHERE DkE_DkNID", "CDN.DeklWydr WHERE DkW_DkNID"}}
+            {"CDN.DeklNag", {"CDN.DeklElem WHERE DkE_DkNID", "CDN.DeklWydr WHERE DkW_DkNID"}},
+            {"CDN.TraNag", {"CDN.TraElem WHERE TrE_TrNID"}},
+            {"CDN.Pracidx", {"CDN.PracEtaty WHERE PRE_PraId"}}
         }
 
         Friend Shared Function Utworz(progId As String, sesja As CDNBase.AdoSession) As Kolekcja

@@ -55,18 +55,6 @@ Namespace CDNPrac
         End Sub
     End Class
 
-    Partial Public Class Pracownicy
-        ' Deleting an employee deletes its employment records too.
-        Public Shadows Sub Delete(filtr As Object)
-            MyBase.Delete(filtr)
-            If TypeOf filtr Is String Then
-                Dim f = "DELETE FROM CDN.PracEtaty WHERE " & Text.RegularExpressions.Regex.Replace(CStr(filtr), "\bPR[AI]_PraId\b", "PRE_PraId", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                Dim cs = Sesja.Firma
-                Sesja.Zmiany.Add(New Action(Sub() Sql.Wykonaj(cs, f)))
-            End If
-        End Sub
-    End Class
-
 End Namespace
 
 Namespace ErpStandIn
@@ -78,22 +66,6 @@ Namespace ErpStandIn
         <Kol("ZKN_DataPrzeliczenia")> Public Property DataPrzeliczenia As Object
         Public Sub Przelicz()
             DataPrzeliczenia = Now
-        End Sub
-    End Class
-
-End Namespace
-
-Namespace CDNHlmn
-
-    Partial Public Class DokumentyHaMag
-        ' Deleting a trade document deletes its items (CDN.TraElem) too.
-        Public Shadows Sub Delete(filtr As Object)
-            If TypeOf filtr Is String Then
-                Dim f = "DELETE FROM CDN.TraElem WHERE TrE_TrNID IN (SELECT TrN_TrNID FROM CDN.TraNag WHERE " & CStr(filtr) & ")"
-                Dim cs = Sesja.Firma
-                Sesja.Zmiany.Add(New Action(Sub() Sql.Wykonaj(cs, f)))
-            End If
-            MyBase.Delete(filtr)
         End Sub
     End Class
 
