@@ -39,7 +39,6 @@ Partial Module GenerujDokumenty
                     Return Return_Blad(ex.Message)
                 End Try
             Else
-                Wylogowanie_Z_Optimy(_form)
                 Return _odp_Logowanie
             End If
         Else
@@ -74,7 +73,6 @@ Partial Module GenerujDokumenty
                     Return Return_Blad(ex.Message)
                 End Try
             Else
-                Wylogowanie_Z_Optimy(_form)
                 Return _odp_Logowanie
             End If
         Else
@@ -148,7 +146,6 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                Wylogowanie_Z_Optimy(_form)
                 tresc = wynik_logowania
             End If
 
@@ -188,7 +185,6 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                Wylogowanie_Z_Optimy(_form)
                 Return _odp_loguj
             End If
         Else

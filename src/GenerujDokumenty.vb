@@ -333,6 +333,7 @@ Partial Module GenerujDokumenty
                         End Try
 
                         If (OPTApplication.HASPErrorDesc.Trim <> "") Then
+                            Wylogowanie_Z_Optimy(_form)
                             Return Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & OPTApplication.HASPErrorDesc.Trim)
                         End If
 
@@ -341,6 +342,7 @@ Partial Module GenerujDokumenty
                         Return Return_OK()
 
                     Catch ex As Exception
+                        Wylogowanie_Z_Optimy(_form)
                         Return Return_Blad("#CBłąd logowania do Optimy! " & vbNewLine & ex.Message)
                     End Try
 
