@@ -27,7 +27,7 @@ Partial Module GenerujDokumenty
                         ' names match case-insensitively after trimming, and unknown names are
                         ' ignored.
                         Select Case el_pola(1).ToString.Trim.ToUpper
-                            Case "BRp_DDfID".Trim.ToUpper
+                            Case "BRp_BRaID".Trim.ToUpper
                                 ' Blank or whitespace values are skipped, so a field sent empty
                                 ' keeps its stored value and cannot be cleared this way.
                                 If el_pola(2).ToString.Trim <> "" Then

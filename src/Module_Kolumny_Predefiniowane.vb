@@ -71,7 +71,7 @@ Module Module_Kolumny_Predefiniowane
     Private P_TYT_UBEZP_UMW_PraId As String = "(format(UMW_TyuId,'0000') + (SELECT TOP (1) CAST(nijkjkjk.PRE_PrawoER AS varchar(1)) + CAST(nijkjkjk.PRE_StNiepelnosp AS varchar(1)) FROM  CDN.PracEtaty as nijkjkjk WHERE (nijkjkjk .PRE_PraId = UMW_PraId) ORDER BY nijkjkjk.PRE_PreId DESC))"
 
 
-    Private P_TYU_TyUb4 As String = "(SELECT     TOP (1) format(tbl_P_TYU_TyUb4.TYU_TyUb4,'0000')   FROM   CDN.TytUbezp as tbl_P_TYU_TyUb4 WHERE (tbl_P_TYU_TyUb4.TYU_TyuId = TYU_TyuId ))"
+    Private P_TYU_TyUb4 As String = "(SELECT     TOP (1) format(tbl_P_TYU_TyUb4.TYU_TyUb4,'0000')   FROM   CDN.TytUbezp as tbl_P_TYU_TyUb4 WHERE (tbl_P_TYU_TyUb4.TYU_TyuId = TytUbezp.TYU_TyuId ))"
     ''' <summary>
     ''' The first two characters of TYU_Opis are dropped and the padded code takes their place. Code
     ''' 110 with a description of two characters plus 'abc' gives '0110abc'.

@@ -36,10 +36,10 @@ Partial Public Class JK_API_Optima
     ''' </summary>
     <WebMethod(Description:="Parametry: _SrH_SrHID As String, _KEY As String (wszystkie par.wymagane). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
     Public Function JK_Ksieguj_AM_srodek_trwaly_do_KPiR(ByVal _SrH_SrHID As String, ByVal _KEY As String) As String
-        _Last_Error = _Czy_Integer("JK_Ksieguj_AM_srodek_trwaly_do_KPiR", _SrH_SrHID, Me)
-        ' The session is checked after the ID check but wins over it. With an expired key the
-        ' reply is always "Sesja wygasła.", even when the ID is not an integer.
+        ' The session is checked before the ID. With an expired key the reply is always
+        ' "Sesja wygasła.", even when the ID is not an integer.
         If Czy_Sessja_Aktywna(_KEY) Then
+            _Last_Error = _Czy_Integer("JK_Ksieguj_AM_srodek_trwaly_do_KPiR", _SrH_SrHID, Me)
             If _Last_Error = _Odp_OK Then _Last_Error = Dodaj_Do_Cron(_SrH_SrHID, "Ksieguj_AM_srodek_trwaly_do_KPiR", _KEY)
             Return _Last_Error
         Else

@@ -269,9 +269,11 @@ Namespace ErpStandIn
             Return k
         End Function
 
-        ' The filter text as the table's WHERE clause (a collection may translate column names).
+        ' The filter text as the table's WHERE clause, within its owner's rows for a record's own collection (a
+        ' collection may translate column names).
         Protected Overridable Function Filtr(f As String) As String
-            Return f
+            If Rodzic Is Nothing Then Return f
+            Return "(" & f & ") AND " & RodzicKol & " = " & Rodzic.ID
         End Function
 
         Private Function Nowy() As Rekord

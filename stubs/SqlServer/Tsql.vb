@@ -1066,7 +1066,7 @@ Public Class Tsql
         ' The ERP's function, emulated from the declaration's own e-declaration columns.
         Return New X("(SELECT CASE WHEN DkN_EDekl_Status IS NULL OR DkN_EDekl_Status = 0 THEN CASE WHEN DkN_EDekl_DataWyslania IS NULL THEN 'niewysłana' ELSE 'wysłana' END " &
               "WHEN DkN_EDekl_Status = 1 THEN 'wysłana' WHEN DkN_EDekl_Status = 2 THEN 'wysłana, odebrano UPO' WHEN DkN_EDekl_Status = 3 THEN 'odrzucona' ELSE 'w trakcie wysyłania' END " &
-              "FROM [DeklNag] WHERE [DkN_DkNID] = " & s0 & ")", "NVARCHAR")
+              "FROM (SELECT " & s0 & " AS [k]) AS [tsql_arg] JOIN [DeklNag] ON [DeklNag].[DkN_DkNID] = [tsql_arg].[k])", "NVARCHAR")
     End Select
     Throw New SqlErr("'" & l.Last & "' is not a recognized built-in function name.", 195)
   End Function

@@ -248,6 +248,11 @@ Public Class TestyKadry
         Assert.Equal("2", zmieniony("results")(0)("PLN_NaZadanie"))
         Assert.Equal("1,5", zmieniony("results")(0)("PLN_EkwiwalentF"))
         Assert.Contains("PRA_PraId=999999", U.Wywolaj("JK_usun_limit_pracownika", "_PLN_PlnId", id, "_PLN_PraId", "999999", "_KEY", klucz)("results")("error"))
+        ' Under another employee the limit is not found, and not deleted.
+        Dim inny = Pracownik(klucz, "L65B", "Inny")
+        Assert.StartsWith("Nie znaleziono obiektu", U.Wywolaj("JK_edytuj_limit_pracownika", "_PLN_PlnId", id, "_PLN_PraId", inny, "_JSON", "{""PLN_NaZadanie"":""3""}", "_KEY", klucz)("results")("error"))
+        Assert.True(U.Wywolaj("JK_usun_limit_pracownika", "_PLN_PlnId", id, "_PLN_PraId", inny, "_KEY", klucz)("success"))
+        Assert.Equal(CStr(pra), Lista("JK_pobierz_liste_limitow_pracownika_pagination", "PLN_PraId", "PLN_PlnId = " & id, "", "0", "0", klucz)("results")(0)("PLN_PraId"))
         Assert.True(U.Wywolaj("JK_usun_limit_pracownika", "_PLN_PlnId", id, "_PLN_PraId", pra, "_KEY", klucz)("success"))
         Brak(Lista("JK_pobierz_liste_limitow_pracownika_pagination", "", "PLN_PraId = " & pra, "", "0", "0", klucz))
     End Sub
@@ -290,6 +295,9 @@ Public Class TestyKadry
         Assert.Equal("31.05.2026 00:00:00", zmieniona("results")(0)("UMW_DataDo"))
         Assert.Equal("2000,00", zmieniona("results")(0)("UMW_Wartosc"))
         Assert.Equal("JK_usun_umowe_C_P - Liczba: x nie jest typu Integer", U.Wywolaj("JK_usun_umowe_C_P", "_PRA_PraId", pra, "_UMW_UmwId", "x", "_KEY", klucz)("results")("error"))
+        Dim inny = Pracownik(klucz, "U67B", "Inny")
+        Assert.True(U.Wywolaj("JK_usun_umowe_C_P", "_PRA_PraId", inny, "_UMW_UmwId", nowa, "_KEY", klucz)("success"))
+        Assert.Equal("Umowa A2", Bez("JK_pobierz_liste_umow_pracownikow", "UMW_Tytul", "UMW_UmwId = " & nowa, klucz)("results")(0)("UMW_Tytul"))
         Assert.True(U.Wywolaj("JK_usun_umowe_C_P", "_PRA_PraId", pra, "_UMW_UmwId", nowa, "_KEY", klucz)("success"))
         Brak(Bez("JK_pobierz_liste_umow_pracownikow", "", "UMW_PraId = " & pra, klucz))
     End Sub
@@ -342,7 +350,7 @@ Public Class TestyKadry
         Dim klucz = U.Klucz()
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.TypWyplata (TWP_Akronim, TWP_Nazwa) VALUES ('S70A', 'Premia'), ('S70B', 'Nagroda')")
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.TypNieobec (TNB_Akronim, TNB_Nazwa) VALUES ('S70', 'Urlop 70')")
-        U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.TytUbezp (TYU_TyUb4, TYU_Opis) VALUES (170, 'Tytuł 70')")
+        U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.TytUbezp (TYU_TyUb4, TYU_Opis) VALUES (170, 'Tytuł 70'), (71, 'Tytuł 71')")
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.PrzWyrej (PWR_Kod, PWR_Opis) VALUES ('S70', 'Wyrejestrowanie 70')")
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.TytUmowy (TUM_Symbol, TUM_Nazwa) VALUES ('S70', 'Umowa 70')")
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.DokDefinicje (DDf_Klasa, DDf_Symbol, DDf_Nazwa) VALUES (600, 'S70L', 'Lista 70'), (302, 'S70F', 'Faktura 70')")
@@ -362,6 +370,8 @@ Public Class TestyKadry
             Assert.Equal(1, odp("totalcount"))
             Assert.Equal(s(3), odp("results")(0)(s(2)))
         Next
+        ' The predefined code column is the row's own code, in four digits.
+        Assert.Equal("0071", Lista("JK_pobierz_liste_tytulow_ubezpieczenia_pagination", "P_TYU_TyUb4", "TYU_TyUb4 = 71", "", "0", "0", klucz)("results")(0)("P_TYU_TyUb4"))
         Assert.Equal("IsNumeric(_Od:=x)=false or IsNumeric(_Ile:=10)=false",
                      Lista("JK_pobierz_liste_tytulow_umow_pagination", "", "", "", "x", "10", klucz)("results")("error"))
     End Sub

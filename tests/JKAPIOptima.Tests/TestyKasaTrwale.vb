@@ -99,8 +99,7 @@ Public Class TestyKasaTrwale
         Assert.Equal({CStr(r1), "RKB/1", "01.03.2026 00:00:00"}, {w("BRp_BRaID"), w("BRp_NumerObcy"), w("BRp_DataDok")})
         Assert.False(U.Wywolaj("JK_dodaj_raport_KB", "_JSON", "{""BRp_BRaID"":""x""}", "_KEY", klucz)("success"))
 
-        ' The edit takes the register under BRp_DDfID.
-        Assert.True(U.Wywolaj("JK_edytuj_raport_KB", "_JSON", "{""BRp_DDfID"":""" & r2 & """,""BRp_NumerObcy"":""RKB/1a""}", "_BRp_BRpID", id, "_KEY", klucz)("success"))
+        Assert.True(U.Wywolaj("JK_edytuj_raport_KB", "_JSON", "{""BRp_BRaID"":""" & r2 & """,""BRp_NumerObcy"":""RKB/1a""}", "_BRp_BRpID", id, "_KEY", klucz)("success"))
         w = Wiersze("JK_pobierz_liste_raportow_KB_pagination", "BRp_BRpID = " & id, klucz)(0)
         Assert.Equal({CStr(r2), "RKB/1a"}, {w("BRp_BRaID"), w("BRp_NumerObcy")})
         Assert.StartsWith("Nie znaleziono", U.Wywolaj("JK_edytuj_raport_KB", "_JSON", "{}", "_BRp_BRpID", "999999", "_KEY", klucz)("results")("error"))

@@ -268,7 +268,7 @@ Public Class TestyKsiegowosc
     Public Sub J48_listy_deklaracji()
         Dim klucz = U.Klucz()
         Dim vat7 = Deklaracja(1, 204801)
-        Deklaracja(1, 204802)
+        U.SQL(Baza, "UPDATE CDN.DeklNag SET DkN_EDekl_Status = 2 WHERE DkN_DkNID = " & Deklaracja(1, 204802))
         Dim ue = Deklaracja(11, 204801)
         Dim pit4 = Deklaracja(3, 204801)
         Dim pit8 = Deklaracja(6, 204801)
@@ -283,6 +283,8 @@ Public Class TestyKsiegowosc
         Assert.Equal(2, v7("totalcount"))
         Assert.Equal("obliczona", v7("results")(0)("Status"))
         Assert.Equal("1", v7("results")(0)("MiesiacFlt"))
+        ' Each declaration shows its own e-declaration status.
+        Assert.Equal({"niewysłana", "wysłana, odebrano UPO"}, {v7("results")(0)("StatusEDeklaracji"), v7("results")(1)("StatusEDeklaracji")})
         Assert.Equal(CStr(ue), Lista("JK_pobierz_liste_deklaracji_VAT_UE_pagination", klucz, "", "DkN_RokMiesiac / 100 = 2048")("results")(0)("DkN_DkNId"))
         Assert.Equal(3, Lista("JK_pobierz_liste_deklaracji_VAT_7_UE_pagination", klucz, "", "DkN_RokMiesiac / 100 = 2048")("totalcount"))
         Assert.Equal(1, Lista("JK_pobierz_liste_deklaracji_PIT4_pagination", klucz, "", "DkN_RokMiesiac / 100 = 2048")("totalcount"))

@@ -128,6 +128,7 @@ Public Class TestyListy
     Public Sub J75_ksiegowanie_amortyzacji_w_kolejce()
         Dim klucz = U.Klucz()
         WKolejce(klucz, U.Wywolaj("JK_Ksieguj_AM_srodek_trwaly_do_KPiR", "_SrH_SrHID", "31", "_KEY", klucz), "Ksieguj_AM_srodek_trwaly_do_KPiR", "31#Ksieguj_AM_srodek_trwaly_do_KPiR")
+        Assert.Equal("JK_Ksieguj_AM_srodek_trwaly_do_KPiR - Liczba: x nie jest typu Integer", Blad(U.Wywolaj("JK_Ksieguj_AM_srodek_trwaly_do_KPiR", "_SrH_SrHID", "x", "_KEY", klucz)))
         ' An expired key wins over the ID check.
         Assert.Equal("Sesja wygasła.", Blad(U.Wywolaj("JK_Ksieguj_AM_srodek_trwaly_do_KPiR", "_SrH_SrHID", "x", "_KEY", "zly")))
     End Sub
