@@ -40,9 +40,6 @@ Namespace CDNBase
 
         Public Sub UnlockApp()
         End Sub
-
-        Public Sub LockApp()
-        End Sub
     End Class
 
     Partial Public Class ApplicationClass

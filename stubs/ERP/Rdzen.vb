@@ -332,9 +332,8 @@ Namespace ErpStandIn
         ' Connection string for a catalog; Nothing = the configuration catalog.
         Friend Shared Function Polaczenie(katalog As String) As String
             Dim a = ConfigurationManager.AppSettings
-            Return "Data Source=" & If(a("ERP.Serwer"), "127.0.0.1,14330") &
-                ";Initial Catalog=" & If(katalog, If(a("ERP.Konfiguracja"), "KNF_Konfiguracja")) &
-                ";User ID=" & If(a("ERP.Uzytkownik"), "sa") & ";Password=" & If(a("ERP.Haslo"), "JkApi.2026") &
+            Return "Data Source=" & a("ERP.Serwer") & ";Initial Catalog=" & If(katalog, a("ERP.Konfiguracja")) &
+                ";User ID=" & a("ERP.Uzytkownik") & ";Password=" & a("ERP.Haslo") &
                 ";Integrated Security=False"
         End Function
 
@@ -488,18 +487,6 @@ Namespace ErpStandIn
             Me.idKol = idKol
             Me.adresPrefiks = adresPrefiks
         End Sub
-
-        Public ReadOnly Property Nazwa1 As Object
-            Get
-                Return If(rekord Is Nothing, Nothing, rekord.Nazwa1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Akronim As Object
-            Get
-                Return If(rekord Is Nothing, Nothing, rekord.Akronim)
-            End Get
-        End Property
 
         ' Setting a contractor copies its address into the document.
         Friend Sub Ustaw(v As Object)

@@ -29,7 +29,7 @@ Namespace System.Net.Json
 
     Public MustInherit Class JsonCollection
         Inherits JsonObject
-        Implements IEnumerable(Of JsonObject)
+        Implements IEnumerable
         Private ReadOnly items As New List(Of JsonObject)
 
         Public Sub Add(item As JsonObject)
@@ -48,11 +48,7 @@ Namespace System.Net.Json
             End Get
         End Property
 
-        Public Function GetEnumerator() As IEnumerator(Of JsonObject) Implements IEnumerable(Of JsonObject).GetEnumerator
-            Return items.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return items.GetEnumerator()
         End Function
     End Class

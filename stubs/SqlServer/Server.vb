@@ -262,7 +262,7 @@ Module Program
           "IF NOT EXISTS (SELECT * FROM CDN.Bazy WHERE Baz_Nazwa = @firma) INSERT INTO CDN.Bazy (Baz_Nazwa, Baz_NazwaBazy, Baz_Nieaktywna) VALUES (@firma, 'CDN_' + @firma, 0);" & vat, v)
     End Using
     Using s As New Session(Catalog.Get("CDN_" & company))
-      Dim sb As New StringBuilder(vat)
+      Dim sb As New StringBuilder
       Dim vals As New Dictionary(Of Integer, String) From {{1101, "123-456-32-18"}, {1156, company.Replace("_", " ")}, {1157, "Sp. z o.o."}, {2222, "0"}}
       For Each n In {2221, 1166, 1165, 1174, 1173, 1172, 1171, 1156, 1157, 2166, 1158, 1148, 1168, 1169, 1153, 1145, 1152, 1150, 1151, 1154, 1147, 1155, 1149, 1146, 1101, 2222}
         sb.Append("IF NOT EXISTS (SELECT * FROM CDN.Firma WHERE Fir_Numer = " & n & ") INSERT INTO CDN.Firma (Fir_Numer, Fir_Wartosc) VALUES (" & n & ", " & Tsql.Lit(If(vals.ContainsKey(n), vals(n), "")) & ");")

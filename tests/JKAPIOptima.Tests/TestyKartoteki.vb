@@ -146,7 +146,7 @@ Public Class TestyKartoteki
         Dim knt As Integer = U.Wywolaj("JK_dodaj_kontrahenta", "_JSON", "{""Knt_Kod"":""K23"",""Knt_Nazwa1"":""Firma 23""}", "_KEY", klucz)("results")("KnT_KnTID")
         Assert.True(U.Wywolaj("JK_dodaj_rachunek_KNT", "_KntID", CStr(knt), "_Fpl_Nazwa", "przelew", "_BNa_Numer", "10201026", "_Opis", "Główny",
                               "_RachunekNr", "11 1020 1026 0000 1102 0000 0001", "_KEY", klucz)("success"))
-        ' The JSON variant writes its JSON and then answers the function's empty value.
+        ' The JSON variant writes its JSON alone.
         Assert.StartsWith("{""success"":true", U.Tekst("JK_JSON_dodaj_rachunek_KNT", "_KntID", CStr(knt), "_Fpl_Nazwa", "przelew", "_BNa_Numer", "10201026", "_Opis", "Drugi",
                                                       "_RachunekNr", "22 1020 1026 0000 1102 0000 0002", "_KEY", klucz))
         Dim sch = U.SQL("CDN_Firma_Demo", "SELECT Spl_LiczbaPorz, Spl_Opis, Spl_BNaNumer, Spl_RachunekNr FROM CDN.SchematPlatnosci WHERE Spl_PodmiotTyp = 1 AND Spl_PodmiotId = " & knt & " ORDER BY Spl_LiczbaPorz")
