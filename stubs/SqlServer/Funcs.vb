@@ -94,57 +94,27 @@ Public Module Funcs
     Return CStr(o)
   End Function
 
-  Private Function CastV(x As Object, h As String, len As Long, style As Object, src As String, tryit As Long) As Object
+  Private Function CastV(x As Object, h As String, len As Long, src As String) As Object
     If IsNul(x) Then Return Nothing
-    Try
-      Select Case h
-        Case "INT", "BIGINT"
-          Dim v = Num(x, If(h = "INT", "int", "bigint"))
-          If TypeOf v Is Double Then Return CLng(Math.Truncate(CDbl(v)))
-          Return v
-        Case "BIT" : Return If(TypeOf x Is String AndAlso CStr(x).Trim.ToLowerInvariant = "true", 1L, If(TypeOf x Is String AndAlso CStr(x).Trim.ToLowerInvariant = "false", 0L, If(CDbl(Num(x, "bit")) <> 0, 1L, 0L)))
-        Case "FLOAT" : Return CDbl(Num(x, "float"))
-        Case "DATETIME" : Return DateText(ToDate(x))
-        Case "NVARCHAR"
-          Dim s = ToText(x, src), d As DateTime
-          If src = "DATETIME" AndAlso TryDate(x, d) Then s = DateStyle(d, If(IsNul(style), 0, CInt(Num(style))))
-          If len > 0 AndAlso s.Length > len Then
-            If TypeOf x Is Long Then Return "*"
-            If TypeOf x Is Double Then Throw New SqlErr("Arithmetic overflow error converting numeric to data type varchar.", 8115)
-            s = s.Substring(0, CInt(len))
-          End If
-          Return s
-      End Select
-      If h.StartsWith("DEC:") Then Return Math.Round(CDbl(Num(x, "numeric")), CInt(h.Split(":"c)(2)), MidpointRounding.AwayFromZero)
-      Return x
-    Catch ex As SqlErr When tryit <> 0
-      Return Nothing
-    End Try
-  End Function
-
-  ' CONVERT(varchar, datetime, style) for the common styles; style 0 is T-SQL's default text.
-  Private Function DateStyle(d As DateTime, st As Integer) As String
-    Dim f As String
-    Select Case st Mod 100
-      Case 1 : f = "MM/dd/yy"
-      Case 2 : f = "yy.MM.dd"
-      Case 3 : f = "dd/MM/yy"
-      Case 4 : f = "dd.MM.yy"
-      Case 5 : f = "dd-MM-yy"
-      Case 8, 24 : f = "HH:mm:ss"
-      Case 10 : f = "MM-dd-yy"
-      Case 11 : f = "yy/MM/dd"
-      Case 12 : f = "yyMMdd"
-      Case 20 : f = "yyyy-MM-dd HH:mm:ss"
-      Case 21, 25 : f = "yyyy-MM-dd HH:mm:ss.fff"
-      Case 23 : f = "yyyy-MM-dd"
-      Case 26 : f = "yyyy-MM-ddTHH:mm:ss.fff"
-      Case Else
-        Dim h = d.Hour Mod 12
-        Return d.ToString("MMM", Inv) & " " & d.Day.ToString.PadLeft(2) & " " & d.Year & " " & If(h = 0, 12, h).ToString.PadLeft(2) & ":" & d.ToString("mmtt", Inv)
+    Select Case h
+      Case "INT", "BIGINT"
+        Dim v = Num(x, If(h = "INT", "int", "bigint"))
+        If TypeOf v Is Double Then Return CLng(Math.Truncate(CDbl(v)))
+        Return v
+      Case "BIT" : Return If(TypeOf x Is String AndAlso CStr(x).Trim.ToLowerInvariant = "true", 1L, If(TypeOf x Is String AndAlso CStr(x).Trim.ToLowerInvariant = "false", 0L, If(CDbl(Num(x, "bit")) <> 0, 1L, 0L)))
+      Case "FLOAT" : Return CDbl(Num(x, "float"))
+      Case "DATETIME" : Return DateText(ToDate(x))
+      Case "NVARCHAR"
+        Dim s = ToText(x, src)
+        If len > 0 AndAlso s.Length > len Then
+          If TypeOf x Is Long Then Return "*"
+          If TypeOf x Is Double Then Throw New SqlErr("Arithmetic overflow error converting numeric to data type varchar.", 8115)
+          s = s.Substring(0, CInt(len))
+        End If
+        Return s
     End Select
-    If st >= 100 AndAlso st < 120 Then f = f.Replace("yy", "yyyy")
-    Return d.ToString(f, Inv)
+    If h.StartsWith("DEC:") Then Return Math.Round(CDbl(Num(x, "numeric")), CInt(h.Split(":"c)(2)), MidpointRounding.AwayFromZero)
+    Return x
   End Function
 
   ' T-SQL LIKE pattern (%, _, [set], [^set], ESCAPE) as a case-insensitive regular expression.
@@ -213,41 +183,6 @@ Public Module Funcs
     End Select
   End Function
 
-  Private Function DateAddV(p As Object, n As Object, d As Object) As Object
-    If IsNul(n) OrElse IsNul(d) Then Return Nothing
-    Dim x = ToDate(d), k = CDbl(Num(n, "int")), i = CInt(Math.Truncate(k))
-    Select Case Part(p)
-      Case "y" : x = x.AddYears(i)
-      Case "q" : x = x.AddMonths(3 * i)
-      Case "m" : x = x.AddMonths(i)
-      Case "d", "dy", "dw" : x = x.AddDays(i)
-      Case "w" : x = x.AddDays(7 * i)
-      Case "h" : x = x.AddHours(i)
-      Case "n" : x = x.AddMinutes(i)
-      Case "s" : x = x.AddSeconds(i)
-      Case Else : x = x.AddMilliseconds(i)
-    End Select
-    Return DateText(x)
-  End Function
-
-  Private Function DatePartV(p As Object, d As Object) As Object
-    If IsNul(d) Then Return Nothing
-    Dim x = ToDate(d)
-    Select Case Part(p)
-      Case "y" : Return CLng(x.Year)
-      Case "q" : Return CLng((x.Month - 1) \ 3 + 1)
-      Case "m" : Return CLng(x.Month)
-      Case "dy" : Return CLng(x.DayOfYear)
-      Case "d" : Return CLng(x.Day)
-      Case "w" : Return CLng(Inv.Calendar.GetWeekOfYear(x, CalendarWeekRule.FirstDay, DayOfWeek.Sunday))
-      Case "dw" : Return CLng(x.DayOfWeek) + 1
-      Case "h" : Return CLng(x.Hour)
-      Case "n" : Return CLng(x.Minute)
-      Case "s" : Return CLng(x.Second)
-      Case Else : Return CLng(x.Millisecond)
-    End Select
-  End Function
-
   Private Function FormatV(x As Object, f As Object) As Object
     If IsNul(x) OrElse IsNul(f) Then Return Nothing
     Try
@@ -259,56 +194,20 @@ Public Module Funcs
     End Try
   End Function
 
-  Private Function MathV(n As Object, a As Object, b As Object) As Object
-    If IsNul(a) Then Return Nothing
-    Dim v = Num(a, "float")
-    Select Case CStr(n)
-      Case "FLOOR" : Return If(TypeOf v Is Long, v, Math.Floor(CDbl(v)))
-      Case "CEILING" : Return If(TypeOf v Is Long, v, Math.Ceiling(CDbl(v)))
-      Case "POWER" : Return Math.Pow(CDbl(v), CDbl(Num(b, "float")))
-      Case "SQRT" : Return Math.Sqrt(CDbl(v))
-      Case "EXP" : Return Math.Exp(CDbl(v))
-      Case "LOG10" : Return Math.Log10(CDbl(v))
-      Case Else : Return Math.Log(CDbl(v))
-    End Select
-  End Function
-
   Public Sub Register(cn As SqliteConnection)
     cn.CreateCollation("NOCASE", Function(a As String, b As String) String.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), StringComparison.OrdinalIgnoreCase))
     cn.CreateFunction(Of Object, Object, Object)("tsql_add", AddressOf AddV, True)
     cn.CreateFunction(Of Object, Object, Object)("tsql_sub", Function(a, b) Arith(a, b, "-"c), True)
     cn.CreateFunction(Of Object, Object, Object)("tsql_div", Function(a, b) Arith(a, b, "/"c), True)
     cn.CreateFunction(Of Object, Object, Object, Object)("tsql_like", AddressOf LikeV, True)
-    cn.CreateFunction(Of Object, String, Long, Object, String, Long, Object)("tsql_cast", AddressOf CastV, True)
+    cn.CreateFunction(Of Object, String, Long, String, Object)("tsql_cast", AddressOf CastV, True)
     cn.CreateFunction(Of Object, Object, Object, Object)("tsql_datediff", AddressOf DateDiffV, True)
-    cn.CreateFunction(Of Object, Object, Object, Object)("tsql_dateadd", AddressOf DateAddV, True)
-    cn.CreateFunction(Of Object, Object, Object)("tsql_datepart", AddressOf DatePartV, True)
-    cn.CreateFunction(Of Long, Object)("tsql_getdate", Function(u) DateText(If(u <> 0, DateTime.UtcNow, DateTime.Now)), False)
     cn.CreateFunction(Of Object, Object, Object)("tsql_format", AddressOf FormatV, True)
-    cn.CreateFunction(Of Object, Object)("tsql_upper", Function(a) If(IsNul(a), Nothing, ToText(a, Nothing).ToUpperInvariant), True)
     cn.CreateFunction(Of Object, Object)("tsql_lower", Function(a) If(IsNul(a), Nothing, ToText(a, Nothing).ToLowerInvariant), True)
-    cn.CreateFunction(Of Object, Object, Object)("tsql_right", Function(a, n)
-      If IsNul(a) OrElse IsNul(n) Then Return Nothing
-      Dim s = ToText(a, Nothing), k = CInt(Num(n))
-      Return If(k >= s.Length, s, s.Substring(s.Length - Math.Max(k, 0)))
-      End Function, True)
-    cn.CreateFunction(Of Object, Object, Object, Object)("tsql_charindex", Function(a, b, st)
-      If IsNul(a) OrElse IsNul(b) Then Return Nothing
-      Dim s = ToText(b, Nothing), k = Math.Max(CInt(Num(st)) - 1, 0)
-      If k > s.Length Then Return 0L
-      Return CLng(s.IndexOf(ToText(a, Nothing), k, StringComparison.OrdinalIgnoreCase) + 1)
-      End Function, True)
-    cn.CreateFunction(Of Object, Object, Object)("tsql_replicate", Function(a, n) If(IsNul(a) OrElse IsNul(n), Nothing, String.Concat(Enumerable.Repeat(ToText(a, Nothing), Math.Max(CInt(Num(n)), 0)))), True)
-    cn.CreateFunction(Of Object, Object, Object, Object)("tsql_math", AddressOf MathV, True)
     cn.CreateFunction(Of Long, Object, Object)("tsql_one", Function(n, v)
       If n > 1 Then Throw New SqlErr("Subquery returned more than 1 value. This is not permitted when the subquery follows =, !=, <, <= , >, >= or when the subquery is used as an expression.", 512)
       Return v
     End Function, True)
-    cn.CreateFunction(Of Object)("tsql_newid", Function() Guid.NewGuid.ToString.ToUpperInvariant, False)
-    cn.CreateFunction(Of Object, Object)("tsql_isnumeric", Function(a)
-      Dim d As Double
-      Return If(Not IsNul(a) AndAlso (TypeOf a IsNot String OrElse Double.TryParse(CStr(a), NumberStyles.Float, Inv, d)), 1L, 0L)
-      End Function, True)
     ' The ERP's CDN.MiesiacSlownie: the Polish name of month 1..12.
     cn.CreateFunction(Of Object, Object)("tsql_miesiac", Function(m)
       If IsNul(m) Then Return Nothing

@@ -62,16 +62,9 @@ End Class
 ' One SQLite connection on a catalog, running T-SQL batches; results go to a Tds writer when there is one.
 Public Class Session
   Implements IDisposable
-  Public Cat As Catalog, Cn As SqliteConnection, Out As Tds, NoCount As Boolean
-  Private Class ReturnEx
-    Inherits Exception
-  End Class
+  Public Cat As Catalog, Cn As SqliteConnection, Out As Tds
 
   Public Sub New(c As Catalog)
-    Open(c)
-  End Sub
-  Public Sub Open(c As Catalog)
-    If Cn IsNot Nothing Then Cn.Dispose()
     Cat = c
     Cn = New SqliteConnection("Data Source=" & c.Path & ";Pooling=False;Default Timeout=30")
     Cn.Open()
@@ -90,11 +83,7 @@ Public Class Session
 
   Public Sub Batch(text As String, vars As Dictionary(Of String, VarV))
     If vars Is Nothing Then vars = New Dictionary(Of String, VarV)
-    Dim st = New Tsql(Cat.Cols).Parse(text)
-    Try
-      Run(st, vars)
-    Catch ex As ReturnEx
-    End Try
+    Run(New Tsql(Cat.Cols).Parse(text), vars)
   End Sub
 
   Private Sub Run(l As List(Of Stmt), vars As Dictionary(Of String, VarV))
@@ -150,26 +139,16 @@ Public Class Session
     Select Case s.Kind
       Case "query"
         Dim rs = Query(s.Sql, s.Used, vars)
-        If Out IsNot Nothing Then Out.Result(rs, s.Hints, vars) : Out.Done(If(NoCount, 0, &H10), 193, rs.Rows.Count)
-      Case "setvars"
-        Dim rs = Query(s.Sql, s.Used, vars)
-        If rs.Rows.Count > 0 Then
-          Dim last = rs.Rows.Last
-          For i = 0 To s.Vars.Count - 1
-            If Not vars.ContainsKey(s.Vars(i)) Then Throw New SqlErr("Must declare the scalar variable """ & s.Vars(i) & """.", 137)
-            vars(s.Vars(i)).Value = last(i)
-          Next
-        End If
+        If Out IsNot Nothing Then Out.Result(rs, s.Hints, vars) : Out.Done(&H10, 193, rs.Rows.Count)
       Case "dml"
         Dim rs = Query(s.Sql, s.Used, vars)
-        If Out IsNot Nothing Then Out.Done(If(NoCount, 0, &H10), s.Cmd, rs.Affected)
+        If Out IsNot Nothing Then Out.Done(&H10, s.Cmd, rs.Affected)
       Case "ddl"
         Query(s.Sql, s.Used, vars)
         Cat.LoadCols(Cn)
       Case "declare"
         For i = 0 To s.Vars.Count - 1
           vars(s.Vars(i)) = New VarV With {.Hint = s.Types(i), .Value = DBNull.Value}
-          If s.Args(i) IsNot Nothing Then vars(s.Vars(i)).Value = Eval(s.Args(i), s.Used, vars)
         Next
       Case "if"
         If CLng(Eval(New X(s.Sql.Substring(7)), s.Used, vars)) = 1 Then
@@ -179,34 +158,16 @@ Public Class Session
         End If
       Case "block" : Run(s.Body, vars)
       Case "exec" : Proc(s, vars)
-      Case "nocount" : NoCount = s.Name = "1"
-      Case "tran"
-        Try
-          Exec(If(s.Sql = "BEGIN", "BEGIN IMMEDIATE", s.Sql))
-        Catch ex As SqliteException
-          Throw New SqlErr("The " & s.Sql & " TRANSACTION request has no corresponding BEGIN TRANSACTION.", 3902)
-        End Try
-      Case "return" : Throw New ReturnEx
-      Case "use"
-        Open(Catalog.Get(s.Name))
-        If Out IsNot Nothing Then Out.EnvDb(Cat.Name)
     End Select
   End Sub
 
-  ' Procedures: sp_executesql, and the ERP's CDN.ImportKntRach (a plain emulation).
+  ' Procedures: the ERP's CDN.ImportKntRach (a plain emulation).
   Private Sub Proc(s As Stmt, vars As Dictionary(Of String, VarV))
     Dim vals As New List(Of Object)
     For Each a In s.Args
       vals.Add(Eval(a, s.Used, vars))
     Next
     Select Case s.Name.ToLowerInvariant
-      Case "sp_executesql"
-        Dim inner As New Dictionary(Of String, VarV)
-        For i = 2 To vals.Count - 1
-          If s.Vars(i) IsNot Nothing Then inner(s.Vars(i)) = New VarV With {.Value = vals(i)}
-        Next
-        Dim st = New Tsql(Cat.Cols).Parse(CStr(vals(0)))
-        Run(st, inner)
       Case "importkntrach"
         ' Adds the contractor's bank account as its next payment-schedule entry and returns its id
         ' in the 16th argument's variable.
@@ -373,8 +334,6 @@ Public Class Tds
         Select Case typ
           Case 1 : SqlBatch(m)
           Case 3 : Rpc(m)
-          Case 14 : Tm(m)
-          Case 6 : pend = {&H20, 0, 0} : Send(4)
           Case Else : ErrTok(4002, 16, "The incoming tabular data stream (TDS) protocol stream is incorrect.") : Done(2, 0, 0) : Send(4)
         End Select
       Loop
@@ -469,17 +428,12 @@ Public Class Tds
     Return m
   End Function
 
-  ' ---- RPC: sp_executesql (ProcID 10) with typed parameters, or a procedure by name ----
+  ' ---- RPC: sp_executesql (ProcID 10 or by name) with typed parameters, the only RPC SqlClient sends here ----
   Private Sub Rpc(d As Byte())
     Dim r As New BinaryReader(New MemoryStream(d))
     r.BaseStream.Position = SkipHeaders(d)
-    Dim nl = r.ReadUInt16(), pname As String
-    If nl = &HFFFF Then
-      Dim id = r.ReadUInt16() : pname = If(id = 10, "sp_executesql", "#" & id)
-    Else
-      pname = Encoding.Unicode.GetString(r.ReadBytes(nl * 2))
-    End If
-    r.ReadUInt16()
+    Dim nl = r.ReadUInt16()
+    r.ReadBytes(If(nl = &HFFFF, 2, nl * 2) + 2)
     Dim names As New List(Of String), vals As New List(Of VarV)
     While r.BaseStream.Position < d.Length
       Dim b = r.ReadByte()
@@ -489,21 +443,11 @@ Public Class Tds
       names.Add(n) : vals.Add(ReadValue(r))
     End While
     inProc = True
-    If pname.ToLowerInvariant.EndsWith("sp_executesql") Then
-      Dim vars As New Dictionary(Of String, VarV)
-      For i = 2 To names.Count - 1
-        vars(names(i)) = vals(i)
-      Next
-      Execute(If(vals.Count > 0, CStr(vals(0).Value), ""), vars)
-    Else
-      Dim sb As New StringBuilder("EXEC " & pname.Replace("[", "").Replace("]", ""))
-      Dim vars As New Dictionary(Of String, VarV)
-      For i = 0 To names.Count - 1
-        vars("@rpc" & i) = vals(i)
-        sb.Append(If(i = 0, " ", ", ") & If(names(i) <> "", names(i) & " = ", "") & "@rpc" & i)
-      Next
-      Execute(sb.ToString, vars)
-    End If
+    Dim vars As New Dictionary(Of String, VarV)
+    For i = 2 To names.Count - 1
+      vars(names(i)) = vals(i)
+    Next
+    Execute(If(vals.Count > 0, CStr(vals(0).Value), ""), vars)
     Dim failed = pend IsNot Nothing AndAlso (pend(0) And 2) <> 0
     Token(&H79) : w.Write(0)
     inProc = False
@@ -514,53 +458,28 @@ Public Class Tds
   Private Shared Function ReadValue(r As BinaryReader) As VarV
     Dim t = r.ReadByte(), v As New VarV
     Select Case t
-      Case &H26, &H68, &H6D, &H6E, &H6F
+      Case &H26, &H6D, &H6F
         r.ReadByte()
         Dim n = r.ReadByte()
-        v.Hint = If(t = &H26, If(n = 8, "BIGINT", "INT"), If(t = &H68, "BIT", If(t = &H6D, "FLOAT", If(t = &H6E, "DEC:19:4", "DATETIME"))))
+        v.Hint = If(t = &H26, If(n = 8, "BIGINT", "INT"), If(t = &H6D, "FLOAT", "DATETIME"))
         If n = 0 Then v.Value = DBNull.Value : Return v
         Select Case t
           Case &H26 : v.Value = If(n = 1, CLng(r.ReadByte()), If(n = 2, CLng(r.ReadInt16()), If(n = 4, CLng(r.ReadInt32()), r.ReadInt64())))
-          Case &H68 : v.Value = CLng(If(r.ReadByte() <> 0, 1, 0))
-          Case &H6D : v.Value = If(n = 4, CDbl(r.ReadSingle()), r.ReadDouble())
-          Case &H6E : v.Value = If(n = 4, r.ReadInt32() / 10000.0, ((CLng(r.ReadInt32()) << 32) Or r.ReadUInt32()) / 10000.0)
+          Case &H6D : v.Value = r.ReadDouble()
           Case Else
-            If n = 4 Then
-              Dim dd = r.ReadUInt16(), mm = r.ReadUInt16()
-              v.Value = Funcs.DateText(New DateTime(1900, 1, 1).AddDays(dd).AddMinutes(mm))
-            Else
-              Dim dd = r.ReadInt32(), tt = r.ReadUInt32()
-              v.Value = Funcs.DateText(New DateTime(1900, 1, 1).AddDays(dd).AddMilliseconds(Math.Round(tt / 0.3)))
-            End If
+            Dim dd = r.ReadInt32(), tt = r.ReadUInt32()
+            v.Value = Funcs.DateText(New DateTime(1900, 1, 1).AddDays(dd).AddMilliseconds(Math.Round(tt / 0.3)))
         End Select
-      Case &H38 : v.Value = CLng(r.ReadInt32()) : v.Hint = "INT"
-      Case &H7F : v.Value = r.ReadInt64() : v.Hint = "BIGINT"
-      Case &H6A, &H6C
+      Case &H6C
         r.ReadByte() : Dim pr = r.ReadByte(), sc = r.ReadByte(), n = r.ReadByte()
         v.Hint = "DEC:" & pr & ":" & sc
         If n = 0 Then v.Value = DBNull.Value : Return v
         Dim sign = r.ReadByte(), mag = r.ReadBytes(n - 1)
         Dim bi = New BigInteger(mag.Concat({CByte(0)}).ToArray)
         v.Value = CDbl(bi) / Math.Pow(10, sc) * If(sign = 1, 1, -1)
-      Case &H28, &H2A, &H29, &H2B
-        Dim sc = If(t = &H28, 0, CInt(r.ReadByte())), n = r.ReadByte()
-        v.Hint = "DATETIME"
-        If n = 0 Then v.Value = DBNull.Value : Return v
-        Dim tl = If(t = &H28, 0, If(sc <= 2, 3, If(sc <= 4, 4, 5)))
-        Dim tb = r.ReadBytes(tl).Concat(New Byte(7) {}).Take(8).ToArray
-        Dim ticks = BitConverter.ToInt64(tb, 0) * CLng(Math.Pow(10, 7 - sc))
-        Dim days = 0
-        If t <> &H29 Then Dim db = r.ReadBytes(3) : days = db(0) Or (CInt(db(1)) << 8) Or (CInt(db(2)) << 16)
-        If t = &H2B Then r.ReadInt16()
-        v.Value = Funcs.DateText(New DateTime(1, 1, 1).AddDays(days).AddTicks(ticks))
-      Case &H24
-        r.ReadByte() : Dim n = r.ReadByte()
-        v.Hint = "NVARCHAR"
-        v.Value = If(n = 0, DBNull.Value, CObj(New Guid(r.ReadBytes(16)).ToString.ToUpperInvariant))
-      Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
+      Case &HE7
         Dim max = r.ReadUInt16()
-        Dim txt = t <> &HA5 AndAlso t <> &HAD
-        If txt Then r.ReadBytes(5)
+        r.ReadBytes(5)
         Dim bytes As Byte()
         If max = &HFFFF Then
           bytes = Plp(r)
@@ -569,13 +488,7 @@ Public Class Tds
           bytes = If(n = &HFFFF, Nothing, r.ReadBytes(n))
         End If
         v.Hint = "NVARCHAR"
-        v.Value = If(bytes Is Nothing, DBNull.Value, If(Not txt, CObj(bytes), If(t = &HE7 OrElse t = &HEF, Encoding.Unicode.GetString(bytes), Encoding.Latin1.GetString(bytes))))
-      Case &H63, &H23, &H22
-        r.ReadInt32()
-        If t <> &H22 Then r.ReadBytes(5)
-        Dim n = r.ReadInt32()
-        v.Hint = "NVARCHAR"
-        v.Value = If(n = -1, DBNull.Value, If(t = &H63, CObj(Encoding.Unicode.GetString(r.ReadBytes(n))), If(t = &H23, Encoding.Latin1.GetString(r.ReadBytes(n)), CObj(r.ReadBytes(n)))))
+        v.Value = If(bytes Is Nothing, DBNull.Value, CObj(Encoding.Unicode.GetString(bytes)))
       Case Else
         Throw New SqlErr("The parameter type 0x" & t.ToString("X2") & " is not supported by this server.", 8016)
     End Select
@@ -592,26 +505,6 @@ Public Class Tds
     Loop
     Return ms.ToArray
   End Function
-
-  ' ---- transaction manager requests (SqlConnection.BeginTransaction) ----
-  Private Sub Tm(d As Byte())
-    Dim k = SkipHeaders(d)
-    Dim req = BitConverter.ToUInt16(d, k)
-    Dim desc = BitConverter.GetBytes(1L)
-    Try
-      Select Case req
-        Case 5 : ses.Exec("BEGIN IMMEDIATE") : Env(8, desc, {})
-        Case 7 : ses.Exec("COMMIT") : Env(9, {}, desc)
-        Case 8 : ses.Exec("ROLLBACK") : Env(10, {}, desc)
-        Case 9
-        Case Else : Throw New SqlErr("This transaction request is not supported by this server.")
-      End Select
-      Done(0, 0, 0)
-    Catch ex As Exception
-      ErrTok(3902, 16, ex.Message) : Done(2, 0, 0)
-    End Try
-    Send(4)
-  End Sub
 
   ' ---- result sets ----
   Private Shared Function Fits(h As String, vals As List(Of Object)) As Boolean

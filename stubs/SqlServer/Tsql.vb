@@ -28,7 +28,7 @@ Public Class X
 End Class
 
 Public Class Stmt
-  Public Kind As String      ' query, dml, ddl, declare, set, if, block, exec, nop, nocount, tran, setvars
+  Public Kind As String      ' query, dml, ddl, declare, if, block, exec, nop
   Public Sql As String, Cmd As Integer, Name As String
   Public Hints As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
   Public Vars As New List(Of String), Types As New List(Of String), Args As New List(Of X)
@@ -42,12 +42,11 @@ Public Class Tsql
   Private Shared ReadOnly Reserved As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
     "FROM", "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "EXCEPT", "INTERSECT", "JOIN", "INNER", "LEFT", "RIGHT", "FULL",
     "CROSS", "OUTER", "ON", "AND", "OR", "NOT", "AS", "SELECT", "INSERT", "UPDATE", "DELETE", "SET", "VALUES", "INTO", "IF",
-    "ELSE", "BEGIN", "END", "DECLARE", "EXEC", "EXECUTE", "WHEN", "THEN", "CASE", "OFFSET", "FETCH", "WITH", "RETURN",
-    "PRINT", "CREATE", "DROP", "ALTER", "TRUNCATE", "USE", "COMMIT", "ROLLBACK", "WHILE", "OUTPUT", "OPTION", "FOR", "IS",
-    "IN", "LIKE", "BETWEEN", "NULL", "APPLY", "GO", "BY", "ASC", "DESC", "OVER", "ESCAPE", "DISTINCT", "TOP", "ALL"}
+    "ELSE", "BEGIN", "END", "DECLARE", "EXEC", "EXECUTE", "WHEN", "THEN", "CASE", "OFFSET", "FETCH", "WITH", "CREATE",
+    "WHILE", "OUTPUT", "OPTION", "FOR", "IS", "IN", "LIKE", "BETWEEN", "NULL", "APPLY", "BY", "ASC", "DESC", "OVER", "ESCAPE",
+    "DISTINCT", "TOP", "ALL"}
   Private Shared ReadOnly StmtStart As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-    "SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "IF", "BEGIN", "EXEC", "EXECUTE", "CREATE", "DROP", "ALTER",
-    "TRUNCATE", "PRINT", "RETURN", "USE", "WITH", "COMMIT", "ROLLBACK", "GO", "END", "ELSE", "WHILE"}
+    "SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "IF", "BEGIN", "EXEC", "EXECUTE", "CREATE", "END", "ELSE", "WHILE"}
 
   Public Sub New(columns As Dictionary(Of String, String))
     cols = columns
@@ -193,8 +192,6 @@ Public Class Tsql
     Dim l As New List(Of Stmt)
     While Pk().K <> "e"c
       If AccOp(";") Then Continue While
-      used = New HashSet(Of String)
-      If l.Count = 0 AndAlso IsName() AndAlso Not StmtStart.Contains(Pk().T) Then l.Add(ExecStmt()) : Continue While
       l.Add(Statement())
     End While
     Return l
@@ -225,26 +222,11 @@ Public Class Tsql
     If t.K = "o"c AndAlso t.T = "(" Then Return Query()
     If t.K <> "i"c Then Throw Bad()
     Select Case t.T.ToUpperInvariant
-      Case "SELECT", "WITH" : Return Query()
+      Case "SELECT" : Return Query()
       Case "INSERT" : Return Insert()
       Case "UPDATE" : Return Update()
       Case "DELETE" : Return Delete()
       Case "CREATE" : Return Create()
-      Case "DROP"
-        p += 1 : Dim w = Name()
-        Dim ie = Acc("IF") AndAlso Acc("EXISTS")
-        Dim n = Parts()
-        Return Simple("ddl", "DROP " & w.ToUpperInvariant & If(ie, " IF EXISTS ", " ") & Q(n.Last))
-      Case "TRUNCATE"
-        p += 1 : Need("TABLE")
-        Return Simple("dml", "DELETE FROM " & Q(Parts().Last), 196)
-      Case "ALTER"
-        p += 1 : Need("TABLE") : Dim n = Q(Parts().Last) : Need("ADD")
-        Dim b As New Stmt With {.Kind = "block", .Body = New List(Of Stmt)}
-        Do
-          b.Body.Add(Simple("ddl", "ALTER TABLE " & n & " ADD COLUMN " & ColumnDef(Nothing)))
-        Loop While AccOp(",")
-        Return b
       Case "DECLARE"
         p += 1
         Dim s As New Stmt With {.Kind = "declare"}
@@ -253,31 +235,12 @@ Public Class Tsql
           s.Vars.Add(Pk().T.ToLowerInvariant) : p += 1
           Acc("AS")
           s.Types.Add(TypeHint(TypeName()))
-          If AccOp("=") Then s.Args.Add(Expr()) Else s.Args.Add(Nothing)
         Loop While AccOp(",")
-        s.Used = used
         Return s
       Case "SET"
-        p += 1
-        If Pk().K = "v"c Then
-          Dim v = Pk().T.ToLowerInvariant : p += 1
-          Dim op = ""
-          If Pk().K = "o"c AndAlso "+-*/".Contains(Pk().T) AndAlso IsOp("=", 1) Then op = Pk().T : p += 1
-          NeedOp("=")
-          Dim e = Expr()
-          If op = "+" Then e = New X("tsql_add(" & Var(v) & "," & e.S & ")") Else If op <> "" Then e = New X("(" & Var(v) & op & e.S & ")")
-          Dim s As New Stmt With {.Kind = "setvars", .Sql = "SELECT " & e.S, .Used = used}
-          s.Vars.Add(v) : Return s
-        End If
-        Dim o = Name().ToUpperInvariant
-        If o = "TRANSACTION" Then
-          While Pk().K = "i"c AndAlso Not StmtStart.Contains(Pk().T) : p += 1 : End While
-          Return Simple("nop", Nothing)
-        End If
-        While Pk().K = "i"c AndAlso Not StmtStart.Contains(Pk().T) AndAlso Not IsKw("ON") AndAlso Not IsKw("OFF") : p += 1 : End While
-        While AccOp(",") : Name() : End While
-        Dim onv = Acc("ON") : If Not onv Then If Not Acc("OFF") AndAlso Pk().K <> "e"c Then p += 1
-        Return If(o = "NOCOUNT", New Stmt With {.Kind = "nocount", .Name = If(onv, "1", "0")}, Simple("nop", Nothing))
+        p += 1 : Name()
+        If Not Acc("ON") Then Need("OFF")
+        Return Simple("nop", Nothing)
       Case "IF"
         p += 1
         Dim c = Expr()
@@ -287,34 +250,18 @@ Public Class Tsql
         If Acc("ELSE") Then s.Els = Block()
         Return s
       Case "BEGIN"
-        If IsKw("TRAN", 1) OrElse IsKw("TRANSACTION", 1) Then
-          p += 2 : If Pk().K = "i"c AndAlso Not StmtStart.Contains(Pk().T) Then p += 1
-          Return Simple("tran", "BEGIN")
-        End If
         If IsKw("TRY", 1) Then Throw New SqlErr("TRY/CATCH is not supported by this server.")
         Return New Stmt With {.Kind = "block", .Body = Block()}
-      Case "COMMIT", "ROLLBACK"
-        p += 1 : If Acc("TRAN") OrElse Acc("TRANSACTION") OrElse Acc("WORK") Then If Pk().K = "i"c AndAlso Not StmtStart.Contains(Pk().T) Then p += 1
-        Return Simple("tran", t.T.ToUpperInvariant)
       Case "EXEC", "EXECUTE" : p += 1 : Return ExecStmt()
-      Case "PRINT" : p += 1 : Expr() : Return Simple("nop", Nothing)
-      Case "RETURN" : p += 1 : Return Simple("return", Nothing)
-      Case "GO" : p += 1 : Return Simple("nop", Nothing)
-      Case "USE" : p += 1 : Return New Stmt With {.Kind = "use", .Name = Name()}
     End Select
     Throw Bad()
   End Function
 
   Private Function ExecStmt() As Stmt
     Dim s As New Stmt With {.Kind = "exec"}
-    If Pk().K = "v"c AndAlso IsOp("=", 1) Then p += 2
     s.Name = Parts().Last
     While Pk().K <> "e"c AndAlso Not IsOp(";") AndAlso Not (Pk().K = "i"c AndAlso StmtStart.Contains(Pk().T))
-      Dim pn As String = Nothing
-      If Pk().K = "v"c AndAlso IsOp("=", 1) Then pn = Pk().T.ToLowerInvariant : p += 2
-      Dim e = If(Acc("DEFAULT"), New X("NULL"), Expr())
-      If Acc("OUTPUT") OrElse Acc("OUT") Then e.C = If(e.C, "")
-      s.Vars.Add(pn) : s.Args.Add(e)
+      s.Args.Add(Expr())
       If Not AccOp(",") Then Exit While
     End While
     s.Used = used
@@ -363,47 +310,24 @@ Public Class Tsql
 
   ' ---------------- DDL ----------------
   Private Function Create() As Stmt
-    p += 1
-    Dim uq = Acc("UNIQUE")
-    Acc("CLUSTERED") : Acc("NONCLUSTERED")
-    If Acc("INDEX") Then
-      Dim n = Name() : Need("ON") : Dim t = Q(Parts().Last)
-      NeedOp("(")
-      Dim c As New List(Of String)
-      Do
-        Dim cn = Q(Name())
-        If Acc("DESC") Then cn &= " DESC" Else Acc("ASC")
-        c.Add(cn)
-      Loop While AccOp(",")
-      NeedOp(")")
-      SkipTail()
-      Return Simple("ddl", "CREATE " & If(uq, "UNIQUE ", "") & "INDEX IF NOT EXISTS " & Q(n) & " ON " & t & " (" & String.Join(",", c) & ")")
-    End If
-    Need("TABLE")
+    p += 1 : Need("TABLE")
     Dim tn = Parts().Last
     NeedOp("(")
-    Dim defs As New List(Of String), ident As String = Nothing, pk As List(Of String) = Nothing, extra As New List(Of String)
+    Dim defs As New List(Of String), ident As String = Nothing, pk As List(Of String) = Nothing
     Do
       If Acc("CONSTRAINT") Then Name()
       If Acc("PRIMARY") Then
         Need("KEY") : pk = KeyCols()
-      ElseIf Acc("UNIQUE") Then
-        extra.Add("UNIQUE (" & String.Join(",", KeyCols().ConvertAll(AddressOf Q)) & ")")
-      ElseIf Acc("FOREIGN") OrElse Acc("CHECK") Then
-        SkipParenList()
-        If Acc("REFERENCES") Then Parts() : SkipParenList()
-        While Acc("ON") : Name() : Name() : Acc("ACTION") : End While
       Else
-        defs.Add(ColumnDef(Sub(c) ident = c))
+        defs.Add(ColumnDef(ident))
       End If
     Loop While AccOp(",")
     NeedOp(")")
     SkipTail()
     If pk IsNot Nothing AndAlso Not (pk.Count = 1 AndAlso ident IsNot Nothing AndAlso pk(0).Equals(ident, StringComparison.OrdinalIgnoreCase)) Then
-      extra.Insert(0, "PRIMARY KEY (" & String.Join(",", pk.ConvertAll(AddressOf Q)) & ")")
+      defs.Add("PRIMARY KEY (" & String.Join(",", pk.ConvertAll(AddressOf Q)) & ")")
     End If
-    defs.AddRange(extra)
-    Return Simple("ddl", "CREATE " & If(tn.StartsWith("#"), "TEMP ", "") & "TABLE " & Q(tn) & " (" & String.Join(", ", defs) & ")")
+    Return Simple("ddl", "CREATE TABLE " & Q(tn) & " (" & String.Join(", ", defs) & ")")
   End Function
   Private Function KeyCols() As List(Of String)
     Acc("CLUSTERED") : Acc("NONCLUSTERED")
@@ -429,14 +353,14 @@ Public Class Tsql
     Do
       If Acc("WITH") Then
         SkipParenList()
-      ElseIf Acc("ON") OrElse Acc("TEXTIMAGE_ON") Then
+      ElseIf Acc("ON") Then
         Name() : SkipParenList()
       Else
         Exit Do
       End If
     Loop
   End Sub
-  Private Function ColumnDef(onIdent As Action(Of String)) As String
+  Private Function ColumnDef(ByRef ident As String) As String
     Dim cn = Name(), t = TypeName(), st = SqliteType(t)
     Dim sb As New StringBuilder(Q(cn) & " ")
     Dim isId = False, attrs As New StringBuilder
@@ -449,25 +373,14 @@ Public Class Tsql
       ElseIf Acc("PRIMARY") Then
         Need("KEY") : Acc("CLUSTERED") : Acc("NONCLUSTERED")
         If Not isId Then attrs.Append(" PRIMARY KEY")
-      ElseIf Acc("UNIQUE") Then
-        attrs.Append(" UNIQUE")
-      ElseIf Acc("CONSTRAINT") Then
-        Name()
       ElseIf Acc("DEFAULT") Then
         attrs.Append(" DEFAULT (" & Expr().S & ")")
-      ElseIf Acc("COLLATE") Then
-        Name()
-      ElseIf Acc("CHECK") Then
-        SkipParenList()
-      ElseIf Acc("REFERENCES") Then
-        Parts() : SkipParenList()
-      ElseIf Acc("ROWGUIDCOL") OrElse Acc("SPARSE") Then
       Else
         Exit Do
       End If
     Loop
     If isId Then
-      If onIdent IsNot Nothing Then onIdent(cn)
+      ident = cn
       Return sb.Append("INTEGER PRIMARY KEY AUTOINCREMENT").ToString
     End If
     Return sb.Append(st).Append(attrs).ToString
@@ -508,7 +421,7 @@ Public Class Tsql
   Private Function Assign(col As String, e As X) As String
     Dim h = If(col Is Nothing, Nothing, ColHint(col))
     If h Is Nothing OrElse h = "NVARCHAR" OrElse e.S = "NULL" OrElse e.H = h OrElse (e.H IsNot Nothing AndAlso e.H <> "NVARCHAR" AndAlso h <> "DATETIME") Then Return e.S
-    Return "tsql_cast(" & e.S & "," & Lit(h) & ",0,NULL,'',0)"
+    Return "tsql_cast(" & e.S & "," & Lit(h) & ",0,'')"
   End Function
   Private Function Update() As Stmt
     p += 1
@@ -545,28 +458,12 @@ Public Class Tsql
     curStmt = New Stmt With {.Kind = "query", .Cmd = 193}
     curStmt.Sql = QueryText(True)
     curStmt.Used = used
-    If curStmt.Vars.Count > 0 Then curStmt.Kind = "setvars"
     Return curStmt
   End Function
 
-  ' query expression: [WITH ...] core {UNION core} [ORDER BY] [OFFSET/FETCH]
+  ' query expression: core {UNION core} [ORDER BY] [OFFSET/FETCH]
   Private Function QueryText(top As Boolean) As String
     Dim sb As New StringBuilder
-    If Acc("WITH") Then
-      sb.Append("WITH ")
-      Do
-        sb.Append(Q(Name()))
-        If IsOp("(") Then
-          p += 1 : Dim l As New List(Of String)
-          Do : l.Add(Q(Name())) : Loop While AccOp(",")
-          NeedOp(")") : sb.Append("(" & String.Join(",", l) & ")")
-        End If
-        Need("AS") : NeedOp("(") : sb.Append(" AS (" & QueryText(False) & ")") : NeedOp(")")
-        If Not AccOp(",") Then Exit Do
-        sb.Append(", ")
-      Loop
-      sb.Append(" ")
-    End If
     Dim lim As String = Nothing, ncore = 0
     Do
       Dim l As String = Nothing
@@ -641,9 +538,6 @@ Public Class Tsql
         p += 1
         If l.Count >= 2 AndAlso (l(0).Equals("[cdn]", StringComparison.OrdinalIgnoreCase) OrElse l(0).Equals("[dbo]", StringComparison.OrdinalIgnoreCase)) Then l.RemoveAt(0)
         it = String.Join(".", l) & ".*"
-      ElseIf Pk().K = "v"c AndAlso IsOp("=", 1) Then
-        curStmt.Vars.Add(Pk().T.ToLowerInvariant) : p += 2
-        it = Expr().S
       Else
         Dim al As String = Nothing
         If (Pk().K = "i"c OrElse Pk().K = "q"c OrElse Pk().K = "s"c) AndAlso IsOp("=", 1) Then al = Pk().T : p += 2
@@ -721,7 +615,7 @@ Public Class Tsql
     Dim s As String
     If IsOp("(") Then
       p += 1
-      If IsKw("SELECT") OrElse IsKw("WITH") Then
+      If IsKw("SELECT") Then
         s = "(" & QueryText(False) & ")"
       Else
         s = "(" & FromList() & ")"
@@ -776,8 +670,8 @@ Public Class Tsql
       If op = "!=" Then op = "<>" Else If op = "!<" Then op = ">=" Else If op = "!>" Then op = "<="
       If IsKw("ALL") OrElse IsKw("ANY") OrElse IsKw("SOME") Then Throw New SqlErr("ALL/ANY/SOME are not supported by this server.")
       Dim b = Add()
-      If a.H = "DATETIME" AndAlso b.H = "NVARCHAR" Then b = CastX(b, New TypeSpec With {.N = "DATETIME"}, "NULL", False)
-      If b.H = "DATETIME" AndAlso a.H = "NVARCHAR" Then a = CastX(a, New TypeSpec With {.N = "DATETIME"}, "NULL", False)
+      If a.H = "DATETIME" AndAlso b.H = "NVARCHAR" Then b = CastX(b, New TypeSpec With {.N = "DATETIME"})
+      If b.H = "DATETIME" AndAlso a.H = "NVARCHAR" Then a = CastX(a, New TypeSpec With {.N = "DATETIME"})
       Return New X("(" & a.S & " " & op & " " & b.S & " COLLATE NOCASE)", "INT")
     End If
     Dim neg = Acc("NOT")
@@ -790,7 +684,7 @@ Public Class Tsql
     If Acc("IN") Then
       NeedOp("(")
       Dim s As String
-      If IsKw("SELECT") OrElse IsKw("WITH") Then
+      If IsKw("SELECT") Then
         s = QueryText(False)
       Else
         Dim l As New List(Of String)
@@ -802,7 +696,7 @@ Public Class Tsql
     End If
     If Acc("BETWEEN") Then
       Dim lo = Add() : Need("AND") : Dim hi = Add()
-      If a.H = "DATETIME" Then lo = CastX(lo, New TypeSpec With {.N = "DATETIME"}, "NULL", False) : hi = CastX(hi, New TypeSpec With {.N = "DATETIME"}, "NULL", False)
+      If a.H = "DATETIME" Then lo = CastX(lo, New TypeSpec With {.N = "DATETIME"}) : hi = CastX(hi, New TypeSpec With {.N = "DATETIME"})
       Return New X("(" & a.S & " " & n & "BETWEEN " & lo.S & " AND " & hi.S & ")", "INT")
     End If
     If neg Then Throw Bad()
@@ -889,19 +783,13 @@ Public Class Tsql
         p += 1 : Return New X(Lit(t.T), "NVARCHAR")
       Case "v"c
         p += 1
-        Select Case t.T.ToUpperInvariant
-          Case "@@IDENTITY" : Return New X("last_insert_rowid()", "INT")
-          Case "@@ROWCOUNT" : Return New X("changes()", "INT")
-          Case "@@VERSION" : Return New X("'Microsoft SQL Server stand-in (SQLite ' || sqlite_version() || ')'", "NVARCHAR")
-          Case "@@SPID" : Return New X("55", "INT")
-          Case "@@TRANCOUNT", "@@ERROR", "@@FETCH_STATUS" : Return New X("0", "INT")
-        End Select
+        If t.T.ToUpperInvariant = "@@IDENTITY" Then Return New X("last_insert_rowid()", "INT")
         Dim v = t.T.ToLowerInvariant
         Return New X(Var(v), "var:" & v)
       Case "o"c
         If t.T = "(" Then
           p += 1
-          If IsKw("SELECT") OrElse IsKw("WITH") Then
+          If IsKw("SELECT") Then
             Dim q = QueryText(False) : NeedOp(")")
             ' A scalar subquery must not return more than one row (error 512).
             If q.EndsWith(" LIMIT 1") Then Return New X("(" & q & ")", firstHint)
@@ -916,17 +804,16 @@ Public Class Tsql
           Select Case t.T.ToUpperInvariant
             Case "NULL" : p += 1 : Return New X("NULL")
             Case "CASE" : p += 1 : Return CaseX()
-            Case "CURRENT_TIMESTAMP" : p += 1 : Return New X("tsql_getdate(0)", "DATETIME")
-            Case "CAST", "TRY_CAST"
+            Case "CAST"
               p += 1 : NeedOp("(")
               Dim e = Expr() : Need("AS") : Dim ty = TypeName() : NeedOp(")")
-              Return CastX(e, ty, "NULL", t.T.Length > 4)
-            Case "CONVERT", "TRY_CONVERT"
+              Return CastX(e, ty)
+            Case "CONVERT"
               p += 1 : NeedOp("(")
               Dim ty = TypeName() : NeedOp(",") : Dim e = Expr()
-              Dim st = If(AccOp(","), Expr().S, "NULL")
+              If AccOp(",") Then Expr()
               NeedOp(")")
-              Return CastX(e, ty, st, t.T.Length > 7)
+              Return CastX(e, ty)
           End Select
           If Reserved.Contains(t.T) AndAlso Not IsOp("(", 1) Then Throw Bad()
         End If
@@ -955,34 +842,10 @@ Public Class Tsql
     Return New X("(" & sb.ToString & " END)", h)
   End Function
 
-  Private Function CastX(e As X, t As TypeSpec, style As String, tryit As Boolean) As X
+  Private Function CastX(e As X, t As TypeSpec) As X
     Dim h = TypeHint(t)
     Dim len = If(t.A < 0, If(h = "NVARCHAR", 30, 0), t.A)
-    Return New X("tsql_cast(" & e.S & "," & Lit(h) & "," & len & "," & style & "," & Lit(If(e.H, "")) & "," & If(tryit, 1, 0) & ")", h)
-  End Function
-
-  ' OVER ([PARTITION BY ...] [ORDER BY ...]) of a window function.
-  Private Function Over() As String
-    Need("OVER") : NeedOp("(")
-    Dim sb As New StringBuilder(" OVER (")
-    If Acc("PARTITION") Then
-      Need("BY")
-      Dim l As New List(Of String)
-      Do : l.Add(Expr().S) : Loop While AccOp(",")
-      sb.Append("PARTITION BY " & String.Join(", ", l) & " ")
-    End If
-    If Acc("ORDER") Then
-      Need("BY")
-      Dim l As New List(Of String)
-      Do
-        Dim e = Expr().S
-        If Acc("DESC") Then e &= " DESC" Else Acc("ASC")
-        l.Add(e)
-      Loop While AccOp(",")
-      sb.Append("ORDER BY " & String.Join(", ", l))
-    End If
-    NeedOp(")")
-    Return sb.Append(")").ToString
+    Return New X("tsql_cast(" & e.S & "," & Lit(h) & "," & len & "," & Lit(If(e.H, "")) & ")", h)
   End Function
 
   Private Function DatePart() As String
@@ -994,7 +857,7 @@ Public Class Tsql
   Private Function Func(l As List(Of String)) As X
     Dim n = l.Last.ToUpperInvariant
     Select Case n
-      Case "COUNT", "COUNT_BIG"
+      Case "COUNT"
         NeedOp("(")
         Dim s As String
         If AccOp("*") Then
@@ -1004,63 +867,35 @@ Public Class Tsql
           s = "count(" & If(d, "DISTINCT ", "") & Expr().S & ")"
         End If
         NeedOp(")")
-        If IsKw("OVER") Then s &= Over()
-        Return New X(s, If(n = "COUNT", "INT", "BIGINT"))
+        Return New X(s, "INT")
       Case "SUM", "AVG", "MIN", "MAX"
         NeedOp("(")
         Dim d = Acc("DISTINCT") : If Not d Then Acc("ALL")
         Dim e = Expr() : NeedOp(")")
         Dim s = n.ToLowerInvariant & "(" & If(d, "DISTINCT ", "") & e.S & ")"
-        If IsKw("OVER") Then Return New X(s & Over(), e.H)
         If n = "AVG" AndAlso (e.H = "INT" OrElse e.H = "BIGINT") Then s = "CAST(" & s & " AS INTEGER)"
         Return New X(s, e.H)
-      Case "DATEDIFF", "DATEADD", "DATEPART", "DATENAME"
+      Case "DATEDIFF"
         NeedOp("(")
         Dim part = DatePart() : NeedOp(",")
-        Dim a = Expr() : Dim b As String = Nothing
-        If n <> "DATEPART" AndAlso n <> "DATENAME" Then NeedOp(",") : b = Expr().S
+        Dim a = Expr() : NeedOp(",") : Dim b = Expr()
         NeedOp(")")
-        Select Case n
-          Case "DATEDIFF" : Return New X("tsql_datediff(" & part & "," & a.S & "," & b & ")", "INT")
-          Case "DATEADD" : Return New X("tsql_dateadd(" & part & "," & a.S & "," & b & ")", "DATETIME")
-          Case "DATEPART" : Return New X("tsql_datepart(" & part & "," & a.S & ")", "INT")
-          Case Else : Return New X("CAST(tsql_datepart(" & part & "," & a.S & ") AS TEXT)", "NVARCHAR")
-        End Select
+        Return New X("tsql_datediff(" & part & "," & a.S & "," & b.S & ")", "INT")
       Case "OBJECT_ID"
         Dim a = Args()
         Return New X("(SELECT lower(name) FROM sqlite_master WHERE type IN ('table','view') AND lower(name) = tsql_objname(" & a(0).S & "))", "NVARCHAR")
     End Select
     Dim ar = Args()
-    If IsKw("OVER") Then Return New X(n.ToLowerInvariant & "(" & String.Join(",", ar.ConvertAll(Function(a) a.S)) & ")" & Over(), If(n = "SUM" OrElse n = "MIN" OrElse n = "MAX", If(ar.Count > 0, ar(0).H, Nothing), "BIGINT"))
-    Dim s0 = If(ar.Count > 0, ar(0).S, "NULL"), h0 = If(ar.Count > 0, ar(0).H, Nothing)
+    Dim s0 = If(ar.Count > 0, ar(0).S, "NULL")
     Dim all = String.Join(",", ar.ConvertAll(Function(a) a.S))
     Select Case n
-      Case "ISNULL", "COALESCE", "NULLIF"
-        If n = "ISNULL" AndAlso ar.Count <> 2 Then Throw New SqlErr("The isnull function requires 2 argument(s).", 174)
-        Dim h = h0 : If h Is Nothing AndAlso ar.Count > 1 Then h = ar(1).H
-        Return New X(If(n = "NULLIF", "nullif", "coalesce") & "(" & all & ")", h)
-      Case "LEN" : Return New X("length(rtrim(" & s0 & "))", "INT")
-      Case "DATALENGTH" : Return New X("(length(CAST(" & s0 & " AS BLOB)))", "INT")
+      Case "ISNULL"
+        If ar.Count <> 2 Then Throw New SqlErr("The isnull function requires 2 argument(s).", 174)
+        Return New X("coalesce(" & all & ")", If(ar(0).H, ar(1).H))
       Case "SUBSTRING" : Return New X("substr(" & all & ")", "NVARCHAR")
-      Case "LEFT" : Return New X("substr(" & s0 & ",1," & ar(1).S & ")", "NVARCHAR")
-      Case "RIGHT" : Return New X("tsql_right(" & all & ")", "NVARCHAR")
-      Case "CHARINDEX" : Return New X("tsql_charindex(" & all & If(ar.Count = 2, ",1", "") & ")", "INT")
-      Case "UPPER", "LOWER" : Return New X("tsql_" & n.ToLowerInvariant & "(" & all & ")", "NVARCHAR")
-      Case "RTRIM", "LTRIM", "TRIM", "REPLACE" : Return New X(n.ToLowerInvariant & "(" & all & ")", "NVARCHAR")
-      Case "REPLICATE" : Return New X("tsql_replicate(" & all & ")", "NVARCHAR")
-      Case "SPACE" : Return New X("tsql_replicate(' '," & all & ")", "NVARCHAR")
-      Case "CONCAT" : Return New X("(" & String.Join(" || ", ar.ConvertAll(Function(a) "coalesce(tsql_cast(" & a.S & ",'NVARCHAR',0,NULL,'',0),'')")) & ")", "NVARCHAR")
-      Case "STR" : Return New X("tsql_cast(round(" & s0 & ",0),'NVARCHAR',10,NULL,'INT',0)", "NVARCHAR")
-      Case "ABS", "SIGN" : Return New X(n.ToLowerInvariant & "(" & all & ")", h0)
-      Case "ROUND" : Return New X("round(" & s0 & "," & If(ar.Count > 1, ar(1).S, "0") & ")", h0)
-      Case "FLOOR", "CEILING", "POWER", "SQRT", "EXP", "LOG", "LOG10" : Return New X("tsql_math(" & Lit(n) & "," & all & If(ar.Count = 1, ",NULL", "") & ")", If(n = "FLOOR" OrElse n = "CEILING", h0, "FLOAT"))
-      Case "GETDATE", "SYSDATETIME", "GETUTCDATE", "SYSUTCDATETIME" : Return New X("tsql_getdate(" & If(n.Contains("UTC"), "1", "0") & ")", "DATETIME")
-      Case "YEAR", "MONTH", "DAY" : Return New X("tsql_datepart(" & Lit(n.ToLowerInvariant) & "," & s0 & ")", "INT")
+      Case "LOWER" : Return New X("tsql_lower(" & all & ")", "NVARCHAR")
+      Case "RTRIM" : Return New X("rtrim(" & all & ")", "NVARCHAR")
       Case "FORMAT" : Return New X("tsql_format(" & ar(0).S & "," & ar(1).S & ")", "NVARCHAR")
-      Case "IIF" : Return New X("(CASE WHEN " & ar(0).S & " THEN " & ar(1).S & " ELSE " & ar(2).S & " END)", If(ar(1).H, ar(2).H))
-      Case "NEWID" : Return New X("tsql_newid()", "NVARCHAR")
-      Case "SCOPE_IDENTITY", "IDENT_CURRENT" : Return New X("last_insert_rowid()", "INT")
-      Case "ISNUMERIC" : Return New X("tsql_isnumeric(" & s0 & ")", "INT")
       Case "MIESIACSLOWNIE" : Return New X("tsql_miesiac(" & s0 & ")", "NVARCHAR")
       Case "STATUSEDEKLARACJI"
         ' The ERP's function, emulated from the declaration's own e-declaration columns.
