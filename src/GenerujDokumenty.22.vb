@@ -44,53 +44,7 @@ Partial Module GenerujDokumenty
                     Dim rachunki As OP_KASBOLib.Rachunki = Sesja.CreateObject("CDN.Rachunki")
                     Dim rachunek As OP_KASBOLib.Rachunek = rachunki("BRa_BRaID=" & _BRa_BRaID)
 
-                    ' pętla po wartościach z JSON
-                    For Each wartość In l
-
-                        ' Field names match after trimming and ignoring case; unknown names are
-                        ' silently skipped.
-                        Select Case wartość(1).ToString.Trim.ToUpper
-                            Case "BRa_Akronim".Trim.ToUpper
-                                ' A blank value leaves the field unchanged, so a field cannot be
-                                ' cleared through this call.
-                                If wartość(2).ToString.Trim <> "" Then
-                                    ' The acronym is always stored in upper case.
-                                    rachunek.Akronim = wartość(2).ToString.Trim.ToUpper
-                                End If
-
-                            Case "BRa_Nazwa".Trim.ToUpper
-                                If wartość(2).ToString.Trim <> "" Then
-                                    rachunek.Nazwa = wartość(2).ToString.Trim
-                                End If
-
-                            Case "BRa_RachunekNr".Trim.ToUpper
-                                If wartość(2).ToString.Trim <> "" Then
-                                    rachunek.RachunekNr = wartość(2).ToString.Trim
-                                End If
-
-                            Case "BRa_BNaID".Trim.ToUpper
-                                If wartość(2).ToString.Trim <> "" Then
-                                    ' CInt throws on non-numeric text; the catch turns that into
-                                    ' an error text and Save is not reached.
-                                    rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_BNaId=" & CInt(wartość(2).ToString.Trim))
-                                End If
-
-                            Case "BNa_Numer".Trim.ToUpper
-                                If wartość(2).ToString.Trim <> "" Then
-                                    ' The number is pasted into the filter text, so only digits
-                                    ' are let through.
-                                    If Not Regex.IsMatch(wartość(2).ToString.Trim, "^[0-9]+$") Then
-                                        Throw New ArgumentException("Nieprawidłowy numer banku.")
-                                    End If
-                                    ' If both BRa_BNaID and BNa_Numer are sent, whichever comes
-                                    ' later in the list decides the bank.
-                                    rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_Numer=" & wartość(2).ToString.Trim)
-                                End If
-
-                            Case Else
-
-                        End Select
-                    Next
+                    Rejestr_KB_Ustaw_Pola(rachunek, l)
 
                     ' Save must come before logging out; the error path logs out without calling
                     ' Save.
@@ -116,6 +70,57 @@ Partial Module GenerujDokumenty
 
         Return tresc
     End Function
+
+    ' The register's fields from the field/value pairs of _JSON, for edytuj_rejestr_KB and dodaj_rejestr_KB.
+    Private Sub Rejestr_KB_Ustaw_Pola(rachunek As OP_KASBOLib.Rachunek, l As ArrayList)
+        ' pętla po wartościach z JSON
+        For Each wartość In l
+
+            ' Field names match after trimming and ignoring case; unknown names are
+            ' silently skipped.
+            Select Case wartość(1).ToString.Trim.ToUpper
+                Case "BRa_Akronim".Trim.ToUpper
+                    ' A blank value leaves the field unchanged, so a field cannot be
+                    ' cleared through this call.
+                    If wartość(2).ToString.Trim <> "" Then
+                        ' The acronym is always stored in upper case.
+                        rachunek.Akronim = wartość(2).ToString.Trim.ToUpper
+                    End If
+
+                Case "BRa_Nazwa".Trim.ToUpper
+                    If wartość(2).ToString.Trim <> "" Then
+                        rachunek.Nazwa = wartość(2).ToString.Trim
+                    End If
+
+                Case "BRa_RachunekNr".Trim.ToUpper
+                    If wartość(2).ToString.Trim <> "" Then
+                        rachunek.RachunekNr = wartość(2).ToString.Trim
+                    End If
+
+                Case "BRa_BNaID".Trim.ToUpper
+                    If wartość(2).ToString.Trim <> "" Then
+                        ' CInt throws on non-numeric text; the catch turns that into
+                        ' an error text and Save is not reached.
+                        rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_BNaId=" & CInt(wartość(2).ToString.Trim))
+                    End If
+
+                Case "BNa_Numer".Trim.ToUpper
+                    If wartość(2).ToString.Trim <> "" Then
+                        ' The number is pasted into the filter text, so only digits
+                        ' are let through.
+                        If Not Regex.IsMatch(wartość(2).ToString.Trim, "^[0-9]+$") Then
+                            Throw New ArgumentException("Nieprawidłowy numer banku.")
+                        End If
+                        ' If both BRa_BNaID and BNa_Numer are sent, whichever comes
+                        ' later in the list decides the bank.
+                        rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_Numer=" & wartość(2).ToString.Trim)
+                    End If
+
+                Case Else
+
+            End Select
+        Next
+    End Sub
 
 
     Public Function usun_rejestr_KB(_BRa_BRaID As Integer, _Funkcja_Wolajaca As String, ByVal _form As Object, _KEY As String) As String

@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Partial Module GenerujDokumenty
 
     ''' <summary>
@@ -95,8 +93,8 @@ Partial Module GenerujDokumenty
     End Sub
 
     ''' <summary>
-    ''' Adds a bank register (account) from the field/value pairs in _JSON, with the same fields
-    ''' as edytuj_rejestr_KB, and returns {"BRa_BRaID":id}, or an error text.
+    ''' Adds a bank register (account) from the field/value pairs in _JSON, with the fields of
+    ''' Rejestr_KB_Ustaw_Pola, and returns {"BRa_BRaID":id}, or an error text.
     ''' </summary>
     Public Function dodaj_rejestr_KB(_JSON As String, _Funkcja_Wolajaca As String, ByVal _form As Object, _KEY As String) As String
         Module1._writeFileLOG(_Funkcja_Wolajaca & " (_JSON = " & _JSON & ")", _form)
@@ -114,26 +112,7 @@ Partial Module GenerujDokumenty
                     Dim rachunki As OP_KASBOLib.Rachunki = Sesja.CreateObject("CDN.Rachunki")
                     Dim rachunek As OP_KASBOLib.Rachunek = rachunki.AddNew()
 
-                    For Each wartość In l
-                        ' A blank value is skipped, as in edytuj_rejestr_KB.
-                        If wartość(2).ToString.Trim <> "" Then
-                            Select Case wartość(1).ToString.Trim.ToUpper
-                                Case "BRa_Akronim".ToUpper
-                                    rachunek.Akronim = wartość(2).ToString.Trim.ToUpper
-                                Case "BRa_Nazwa".ToUpper
-                                    rachunek.Nazwa = wartość(2).ToString.Trim
-                                Case "BRa_RachunekNr".ToUpper
-                                    rachunek.RachunekNr = wartość(2).ToString.Trim
-                                Case "BRa_BNaID".ToUpper
-                                    rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_BNaId=" & CInt(wartość(2).ToString.Trim))
-                                Case "BNa_Numer".ToUpper
-                                    If Not Regex.IsMatch(wartość(2).ToString.Trim, "^[0-9]+$") Then
-                                        Throw New ArgumentException("Nieprawidłowy numer banku.")
-                                    End If
-                                    rachunek.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_Numer=" & wartość(2).ToString.Trim)
-                            End Select
-                        End If
-                    Next
+                    Rejestr_KB_Ustaw_Pola(rachunek, l)
 
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
