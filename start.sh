@@ -9,8 +9,11 @@ H=${JK_HOME:-/var/lib/jk_api_optima}
 HTTP_PORT=${JK_HTTP_PORT:-8080}; FCGI_PORT=${JK_FCGI_PORT:-9000}; SQL_PORT=${JK_SQL_PORT:-14330}
 
 stop() {
-    [ -f "$H/nginx.pid" ] && kill "$(cat "$H/nginx.pid")" 2>/dev/null || true
-    for p in "$H"/*.pid; do [ -f "$p" ] && kill "$(cat "$p")" 2>/dev/null; rm -f "$p"; done
+    local pids=""
+    for p in "$H"/*.pid; do [ -f "$p" ] && pids="$pids $(cat "$p")"; rm -f "$p"; done
+    for pid in $pids; do kill "$pid" 2>/dev/null; done
+    # A restart waits (up to 5 s each) until the old processes have let go of their ports.
+    for pid in $pids; do for i in $(seq 1 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done; done
     return 0
 }
 if [ "$1" = "stop" ]; then stop; exit 0; fi

@@ -37,15 +37,14 @@ Partial Module GenerujDokumenty
                     For Each _parametr In _ListaParametrow
                         Select Case _parametr(1).ToString.Trim.ToUpper
                             Case "PLN_LnbId".Trim.ToUpper
-                                ' A bad limit-type id leaves TypLimitu unset and the loop carries
-                                ' on. A bad value for any other field throws to the outer Catch,
-                                ' so nothing is saved.
+                                ' A bad limit-type id, like a bad value for any other field, throws to
+                                ' the outer Catch, so nothing is saved.
                                 If _parametr(2).ToString.Trim <> "" Then
                                     Try
                                         Dim _LnbId As Integer = CType(_parametr(2).ToString.Trim, Integer)
                                         _oOPTIMAPracLimityElem.TypLimitu = CType(Sesja.CreateObject("CDNKalend.LimityNieobecnosci", "Lnb_LnbId = " & _LnbId), OP_KALBLib.LimitNieobecnosci)
                                     Catch ex As Exception
-                                        Dim _err As Object = ex
+                                        Throw
                                     End Try
                                 End If
                             ' Add and edit accept different names for the same field ("NaZadanie"

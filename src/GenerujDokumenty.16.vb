@@ -80,7 +80,7 @@ Partial Module GenerujDokumenty
                     Dim tbTWP As DataTable = Tabela_Select_Local(" TWP_Nazwa", "CDN.TypWyplata", "TWP_TwpId=" & _DOH_TwpId, "", False)
                     Dim Wartosci = _
                         _DOD_PraId & ",'" & _
-                        tbTWP.Rows(0).Item("TWP_Nazwa") & "',NULL," & _
+                        Replace(tbTWP.Rows(0).Item("TWP_Nazwa"), "'", "''") & "',NULL," & _
                         _DOD_Nieaktywny & ",0"
                     ' The CDN.Dodatki row goes first because its id becomes DOH_DodId of the
                     ' history row. The two inserts are separate statements, so if the second one
@@ -101,7 +101,7 @@ Partial Module GenerujDokumenty
                             _Id_Dod & "," & _
                             _DOH_TwpId & "," & _
                             Dodatki_Literal_Tekst(_DOH_ListaPlacSymbol) & ",'" & _
-                            tbTWP.Rows(0).Item("TWP_Nazwa") & "','1900-01-01 00:00:00','2999-12-31 00:00:00','" & _
+                            Replace(tbTWP.Rows(0).Item("TWP_Nazwa"), "'", "''") & "','1900-01-01 00:00:00','2999-12-31 00:00:00','" & _
                             Format(_DOH_WaznyOd, "yyyy-MM-dd") & " 00:00:00','" & _
                             Format(_DOH_WaznyDo, "yyyy-MM-dd") & " 00:00:00'," & _
                             Dodatki_Literal_Liczba(_DOH_Wartosc1) & ",0,'','',1,1,'" & _
@@ -260,7 +260,7 @@ Partial Module GenerujDokumenty
 
                     Wylogowanie_Z_Optimy(_form)
 
-                    usun_dodatek_per_pracownik = Return_OK()
+                    If _Last_Error = _Odp_OK Then usun_dodatek_per_pracownik = Return_OK() Else usun_dodatek_per_pracownik = _Last_Error
 
                 Catch ex As Exception
 

@@ -97,7 +97,7 @@ Partial Module GenerujDokumenty
                         op.Startowa = baz
                     Else
                         Call Wylogowanie_Z_Optimy(_form)
-                        ret = Return_Blad("Brak dostępnej bazy:" & tabSTEAM.Rows(0)("JK_Session_Baza"))
+                        ret = Return_Blad("Brak dostępnej bazy:" & Replace(_Serwer_Baza, "CDN_", ""))
                         Return ret
                     End If
                     op.TylkoStartowa = 1

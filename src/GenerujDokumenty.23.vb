@@ -93,7 +93,7 @@ Partial Module GenerujDokumenty
                                 zapis_rozrachunku_kb.Typ = pole(2).ToString.Trim
 
                             ElseIf NazwaPola = "BZp_KKrID".Trim.ToUpper Then
-                                zapis_rozrachunku_kb.KartaKr = Sesja.CreateObject("KartyKredytowe").item(Filtr_ID("KKr_KKrId", pole(2)))
+                                zapis_rozrachunku_kb.KartaKr = Sesja.CreateObject("CDN.KartyKredytowe").item(Filtr_ID("KKr_KKrId", pole(2)))
 
                             ElseIf NazwaPola = "BZp_KartaNr".Trim.ToUpper Then
                                 zapis_rozrachunku_kb.KartaKrNr = pole(2).ToString.Trim

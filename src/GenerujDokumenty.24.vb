@@ -63,7 +63,7 @@ Partial Module GenerujDokumenty
                                 Case "BZp_Typ".Trim.ToUpper
                                     ZapisKB.Typ = CInt(Pole(2).ToString.Trim)
                                 Case "BZp_KKrID".Trim.ToUpper
-                                    ZapisKB.KartaKr = Sesja.CreateObject("KartyKredytowe").item("KKr_KKrId=" & CInt(Pole(2).ToString.Trim))
+                                    ZapisKB.KartaKr = Sesja.CreateObject("CDN.KartyKredytowe").item("KKr_KKrId=" & CInt(Pole(2).ToString.Trim))
                                 Case "BZp_KartaNr".Trim.ToUpper
                                     ZapisKB.KartaKrNr = Pole(2).ToString.Trim
                                 Case "BZp_KartaDW".Trim.ToUpper

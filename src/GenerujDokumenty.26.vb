@@ -241,7 +241,7 @@ Partial Module GenerujDokumenty
                                     Case "Kdd_KontoWn".Trim.ToUpper
                                         kwota_dod.Segment1 = wartosc_kw
 
-                                    Case "EDE_KontoMa".Trim.ToUpper
+                                    Case "Kdd_KontoMa".Trim.ToUpper
                                         kwota_dod.Segment2 = wartosc_kw
 
                                     Case "Kdd_Kwota".Trim.ToUpper

@@ -150,7 +150,7 @@ Partial Module GenerujDokumenty
                                 End If
                             Case "KPR_KntAdres2".Trim.ToUpper
                                 If _Wiersz(2).ToString.Trim <> "" Then
-                                    ZapisKPR.Podmiot.Adres.Kraj = _Wiersz(2).ToString.Trim
+                                    ZapisKPR.Podmiot.Adres.Dodatkowe = _Wiersz(2).ToString.Trim
                                 End If
                             Case "KPR_KntNipE".Trim.ToUpper
                                 If _Wiersz(2).ToString.Trim <> "" Then

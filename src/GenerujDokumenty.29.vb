@@ -203,9 +203,13 @@ Partial Module GenerujDokumenty
                             ' created as a subject account. The flag is not reset between lines,
                             ' so it carries over until overwritten and must come before
                             ' DeE_KontoWn.
-                            Kto_WN = element(2).ToString.Trim
+                            If element(2).ToString.Trim <> "" Then
+                                Kto_WN = element(2).ToString.Trim
+                            End If
                         ElseIf _Nazwa_Pola = "KontoMA_Slownikowe".Trim.ToUpper Then
-                            Kto_MA = element(2).ToString.Trim
+                            If element(2).ToString.Trim <> "" Then
+                                Kto_MA = element(2).ToString.Trim
+                            End If
 
                         ElseIf _Nazwa_Pola = "DeE_DataWys".Trim.ToUpper Then
                             If element(2).ToString.Trim <> "" Then

@@ -306,7 +306,8 @@ Partial Module GenerujDokumenty
                                 Dim _ppp As String = ""
                         End Select
                     Next
-                    ' Saving happens once, after all fields are applied.
+                    ' Saving happens once, after all fields are applied, and only when UMW_PraId made a contract.
+                    If IsNothing(_Umowa) Then Throw New Exception("Brak wymaganego pola UMW_PraId.")
                     Sesja.Save()
                     'odloguj z Sesji
                     Wylogowanie_Z_Optimy(_form)

@@ -11,8 +11,9 @@ Partial Module GenerujDokumenty
 
     ''' <summary>
     ''' Replaces a civil-law contract rather than editing it in place. The old contract is deleted
-    ''' in its own session, then a new one is built in Sesja from the JSON fields. Returns the reply
-    ''' text: the new UMW_UmwId on success, otherwise an error.
+    ''' in its own session and a new one is built in Sesja from the JSON fields; both are saved once
+    ''' the new one is built. Returns the reply text: the new UMW_UmwId on success, otherwise an
+    ''' error.
     ''' </summary>
     Public Function edytuj_umowe_CP(ByVal _PRA_PraId As Integer, _UMW_UmwId As Integer, _JSON As String, ByVal _Funkcja_Wolajaca As String, ByVal _form As Object, ByVal _KEY As String) As String
         ' The raw JSON is written to the log with the caller's name before any check, so it is
@@ -32,12 +33,11 @@ Partial Module GenerujDokumenty
             If odp_logowania_optima = _Odp_OK Then
                 Try
                     Dim Pracownicy As CDNPrac.Pracownicy = Sesja.CreateObject("CDN.Pracownicy")
+                    ' The deletion runs in a separate session. Its Save comes after the new
+                    ' contract is built, so a failure before that keeps the old contract.
+                    Dim PracownikSesjaodkasuj As CDNBase.AdoSession = Login.CreateSession
 
                     Try
-                        ' The deletion runs in a separate session and its own Save commits it
-                        ' before the new contract is built. A failure after this point does not
-                        ' bring the old contract back.
-                        Dim PracownikSesjaodkasuj As CDNBase.AdoSession = Login.CreateSession
                         Dim Pracownicy22 As CDNPrac.Pracownicy = PracownikSesjaodkasuj.CreateObject("CDN.Pracownicy")
 
                         '------------------------------- USUWANIE UMOWY -------------------------------
@@ -48,10 +48,9 @@ Partial Module GenerujDokumenty
                         ' The contract is chosen by a filter string on UMW_UmwId within this
                         ' worker's contracts only.
                         listaUmow_WUsun.delete("UMW_UmwId = " & _UMW_UmwId)
-                        PracownikSesjaodkasuj.Save()
 
                     Catch ex As Exception
-                        Dim blad As Object = ""
+                        Throw
                     End Try
 
 
@@ -369,8 +368,8 @@ Partial Module GenerujDokumenty
                     Next eactument
 
 
-                    ' This Save commits only the new contract. The deletion was already saved in
-                    ' its own session.
+                    ' The deletion is saved first, then the new contract.
+                    PracownikSesjaodkasuj.Save()
                     Sesja.Save()
 
                     ' Logout happens before the reply is built, and again in the Catch. Every path
@@ -382,8 +381,7 @@ Partial Module GenerujDokumenty
                     json_odp = Return_OK_Tekst("{""UMW_UmwId"":" & Umowa.ID & "}")
                 Catch ex As Exception
                     Wylogowanie_Z_Optimy(_form)
-                    ' Only the exception message is returned. By this point the deletion may
-                    ' already be committed.
+                    ' Only the exception message is returned.
                     json_odp = Return_Blad(ex.Message)
                 End Try
             Else

@@ -19,6 +19,9 @@ Partial Module GenerujDokumenty
 
         Try
 
+            ' The ERP is taken like in Logowanie_Do_Optimy; every return below gives it back.
+            Zablokuj_LicencjeOPT(_form)
+
             OPTApplication = New CDNBase.ApplicationClass
 
             Environment.CurrentDirectory = "C:\Program Files (x86)\Comarch ERP Optima"
@@ -162,7 +165,7 @@ Partial Module GenerujDokumenty
 
             End If
 
-            Zwolnij_LicencjeOPT(_form)
+            Wylogowanie_Z_Optimy(_form)
 
             Return Return_OK()
 
@@ -367,6 +370,7 @@ Partial Module GenerujDokumenty
 
         Try
 
+            Sesja = Nothing
             Login = Nothing
             OPTApplication.UnlockApp()
             OPTApplication = Nothing

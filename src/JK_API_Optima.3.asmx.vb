@@ -80,7 +80,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_pobierz_liste_pracownikow(ByVal _Kolumny As String, _Warunek As String, _Sortowanie As String, ByVal _KEY As String) As String
 
-        Return Pobierz_Liste("JK_pobierz_liste_pracownikow", _KEY, Me, "Pracownicy", "Pracownik", False, "cdn.Pracidx", _Kolumny.Trim(), _Warunek.Trim(), _Sortowanie.Trim(), 0, 0)
+        Return Pobierz_Liste("JK_pobierz_liste_pracownikow", _KEY, Me, "Pracownicy", "Pracownik", False, "cdn.Pracidx", Trim(_Kolumny), Trim(_Warunek), Trim(_Sortowanie), 0, 0)
 
     End Function
 

@@ -78,6 +78,8 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Warunek2 As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_pobierz_liste_srodkow_trwalych_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String, _Warunek2 As String) As String
 
+        ' An optional parameter left out arrives as Nothing and counts as empty.
+        _Kolumny = Trim(_Kolumny) : _Warunek = Trim(_Warunek) : _Warunek2 = Trim(_Warunek2)
         _writeFileLOG("JK_pobierz_liste_srodkow_trwalych_pagination (_Kolumny = " & _Kolumny & " ;  _Warunek = " & _Warunek.Replace("\'", "'").Replace("\""", """") & "  ;  _Warunek2 = " & _Warunek2.Replace("\'", "'").Replace("\""", """") & " ; _Sortowanie = " & _Sortowanie.Replace("\'", "'").Replace("\""", """") & " ; _Od = " & _Od & " ; _Ile = " & _Ile & ")", Me)
         If IsNumeric(_Od) And IsNumeric(_Ile) Then
 

@@ -22,7 +22,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_pobierz_liste_shematow_pagination(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY As String) As String
         If IsNumeric(_Od) = True And IsNumeric(_Ile) = True Then
-            Return Pobierz_Liste("JK_pobierz_liste_shematow_pagination", _KEY, Me, "Schematy", "Schemat", False, "cdn.SchKsiNag", _Kolumny.Trim, _Warunek.Trim, _Sortowanie.Trim, CInt(_Od), CInt(_Ile))
+            Return Pobierz_Liste("JK_pobierz_liste_shematow_pagination", _KEY, Me, "Schematy", "Schemat", False, "cdn.SchKsiNag", Trim(_Kolumny), Trim(_Warunek), Trim(_Sortowanie), CInt(_Od), CInt(_Ile))
         Else
             If _Od.Trim = "" Then
                 _Od = "empty"
@@ -39,7 +39,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Acc_OObId As String (par.wymagany), _Kolumny As String (par.opcjonalny), _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_pobierz_liste_kont_kh_pagination(ByVal _Acc_OObId As String, ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY As String) As String
         If IsNumeric(_Od) = True And IsNumeric(_Ile) = True And IsNumeric(_Acc_OObId) = True Then
-            Return Pobierz_Liste("JK_pobierz_liste_kont_kh_pagination", _KEY, Me, "Konta", "Konto", False, "cdn.konta", _Kolumny.Trim, _Warunek.Trim, _Sortowanie.Trim, CInt(_Od), CInt(_Ile))
+            Return Pobierz_Liste("JK_pobierz_liste_kont_kh_pagination", _KEY, Me, "Konta", "Konto", False, "cdn.konta", _Kolumny.Trim, "Acc_OObId = " & CInt(_Acc_OObId) & IIf(_Warunek.Trim <> "", " and (" & _Warunek.Trim & ")", ""), _Sortowanie.Trim, CInt(_Od), CInt(_Ile))
         Else
             If _Od.Trim = "" Then
                 _Od = "empty"

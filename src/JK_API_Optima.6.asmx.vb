@@ -59,9 +59,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _JSON As String (par.wymagany), _KnT_KnTID As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: " +
         "wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_edytuj_kontrahenta(_JSON As String, _KnT_KnTID As String, _KEY As String) As String
-        ' The operation name passed to _Czy_Integer and the one passed to the helper are separate
-        ' arguments. Each is handed over as written.
-        _Last_Error = _Czy_Integer("JK_usun_kontrahenta", _KnT_KnTID, Me)
+        _Last_Error = _Czy_Integer("JK_edytuj_kontrahenta", _KnT_KnTID, Me)
         If _Last_Error = _Odp_OK Then
             _Last_Error = edytuj_kontrahenta(_KnT_KnTID, _JSON, "JK_edytuj_kontrahenta", Me, _KEY)
         End If
@@ -74,9 +72,7 @@ Partial Public Class JK_API_Optima
     Public Function JK_usun_pracownika(_PRA_PraId As String, _KEY As String) As String
         _Last_Error = _Czy_Integer("JK_usun_pracownika", _PRA_PraId, Me)
         If _Last_Error = _Odp_OK Then
-            ' The same operation-name rule applies: the string given to the helper is passed
-            ' unchanged.
-            _Last_Error = usun_pracownika(_PRA_PraId, "JK_usun_kontrahenta", Me, _KEY)
+            _Last_Error = usun_pracownika(_PRA_PraId, "JK_usun_pracownika", Me, _KEY)
         End If
         Return _Last_Error
     End Function
@@ -285,8 +281,8 @@ Partial Public Class JK_API_Optima
             ' visible. For example, a blank _PLN_PraId and a _PLN_PlnId of "x" give
             ' "IsNumeric(_PLN_PraId:=empty)=false or IsNumeric(_PLN_PlnId:=x)=false". The message
             ' names both IDs, whichever one failed.
-            If _PLN_PraId.Trim = "" Then _PLN_PraId = "empty"
-            If _PLN_PlnId.Trim = "" Then _PLN_PlnId = "empty"
+            If Trim(_PLN_PraId) = "" Then _PLN_PraId = "empty"
+            If Trim(_PLN_PlnId) = "" Then _PLN_PlnId = "empty"
             Return Return_Blad("IsNumeric(_PLN_PraId:=" + _PLN_PraId + ")=false or IsNumeric(_PLN_PlnId:=" + _PLN_PlnId + ")=false")
         End If
     End Function
@@ -298,7 +294,7 @@ Partial Public Class JK_API_Optima
             ' Only the employee ID is checked here. The limit itself comes entirely from _JSON.
             Return dodaj_limit_nieobecnosci_per_pracownik(_PLN_PraID, _JSON, "JK_dodaj_limit_pracownika", Me, _KEY)
         Else
-            If _PLN_PraID.Trim = "" Then _PLN_PraID = "empty"
+            If Trim(_PLN_PraID) = "" Then _PLN_PraID = "empty"
             Return Return_Blad("IsNumeric(_PLN_PraID:=" + _PLN_PraID + ")=false")
         End If
     End Function
@@ -326,8 +322,8 @@ Partial Public Class JK_API_Optima
             ' parameter order. Keep the two in step if either signature changes.
             Return edytuj_limit_nieobecnosci_per_pracownik(_PLN_PraId, _PLN_PlnId, _JSON, "JK_edytuj_limit_pracownika", Me, _KEY)
         Else
-            If _PLN_PraId.Trim = "" Then _PLN_PraId = "empty"
-            If _PLN_PlnId.Trim = "" Then _PLN_PlnId = "empty"
+            If Trim(_PLN_PraId) = "" Then _PLN_PraId = "empty"
+            If Trim(_PLN_PlnId) = "" Then _PLN_PlnId = "empty"
             Return Return_Blad("IsNumeric(_PLN_PraID:=" + _PLN_PraId + ")=false or IsNumeric(_PLN_PlnId:=" + _PLN_PlnId + ")=false")
         End If
 

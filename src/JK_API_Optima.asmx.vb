@@ -54,6 +54,7 @@ Partial Public Class JK_API_Optima
             Return _Return
         Catch ex As Exception
             _writeFileLOG("JK_Login(_Baza: " & _Baza & " , _User: " & _User & ")" & ex.Message, Me)
+            Return Return_Blad("BŁĄD logowania do Optimy! " & ex.Message)
         End Try
     End Function
     <WebMethod(Description:="Parametry: _Baza As String (par.wymagany), _User As String (par.wymagany), _Pass As String (par.wymagany). " & _Opis_Wynikow1)>
@@ -89,6 +90,7 @@ Partial Public Class JK_API_Optima
             Me.Context.Response.Write("{""success"":true,""results"":{""key"":""" & _KEY & """},""totalcount"":0}")
         Catch ex As Exception
             oo()
+            Me.Context.Response.Write(Return_Blad("BŁĄD logowania do Optimy! " & ex.Message))
         End Try
     End Sub
 #End Region
@@ -143,7 +145,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:=_Opis_Parametrow_Limit & " " & _Opis_Wynikow1)>
     Public Function JK_pobierz_liste_stawek_VAT_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String) As String
         If IsNumeric(_Od) And IsNumeric(_Ile) Then
-            Return Pobierz_Liste("JK_pobierz_liste_stawek_VAT_pagination", _KEY, Me, "Stawki_VAT", "Stawka_VAT", True, "cdn.Konfig", _Kolumny.Trim(), _Warunek.Trim() & IIf(_Warunek.Trim() <> "", " and ", "") & " (Kon_Numer = 301) ", _Sortowanie.Trim(), _Od, _Ile)
+            Return Pobierz_Liste("JK_pobierz_liste_stawek_VAT_pagination", _KEY, Me, "Stawki_VAT", "Stawka_VAT", True, "cdn.Konfig", _Kolumny.Trim(), IIf(_Warunek.Trim() <> "", "(" & _Warunek.Trim() & ") and ", "") & " (Kon_Numer = 301) ", _Sortowanie.Trim(), _Od, _Ile)
         Else
             If _Od.Trim() = "" Then _Od = "empty"
             If _Ile.Trim() = "" Then _Ile = "empty"

@@ -25,16 +25,18 @@ Module Module1
 
 
     Public writeFileLOG As TextWriter
+    Private ReadOnly Blokada_LOG As New Object
 
     Public _JK_API_Optima
 
     Public _Odp_OK As String = "{""success"":true,""results"":{""error"":""""},""totalcount"":0}"
 
-    Public _Last_Error As String = "{""success"":true,""results"":{""error"":""""},""totalcount"":0}"
+    ' The last result on the request's own thread.
+    <ThreadStatic> Public _Last_Error As String = "{""success"":true,""results"":{""error"":""""},""totalcount"":0}"
 
     Public Osatnio_Pobrano_Licencje As Date = "1900-01-01"
 
-    Private pom_tbl As Object = New ArrayList()
+    <ThreadStatic> Private pom_tbl As Object
 
     Public Function Odczytaj_Licencje(wymus_pobranie_licencji As Boolean) As String
         If Format(Osatnio_Pobrano_Licencje, "yyyy-MM-dd") < Format(Now(), "yyyy-MM-dd") Or wymus_pobranie_licencji Then
@@ -221,10 +223,13 @@ Module Module1
 
         End Try
 
-        writeFileLOG = New StreamWriter((My.Settings.WS_LOGI & "\" & Format(Now(), "yyyy_MM_dd") & ".log").ToString, True)
-        writeFileLOG.WriteLine(ip & " ; " & Format(Now(), "yyyy-MM-dd HH:mm:ss:fff") & " ; " & _par)
-        writeFileLOG.Flush()
-        writeFileLOG.Close()
+        ' One request at a time writes the log file.
+        SyncLock Blokada_LOG
+            writeFileLOG = New StreamWriter((My.Settings.WS_LOGI & "\" & Format(Now(), "yyyy_MM_dd") & ".log").ToString, True)
+            writeFileLOG.WriteLine(ip & " ; " & Format(Now(), "yyyy-MM-dd HH:mm:ss:fff") & " ; " & _par)
+            writeFileLOG.Flush()
+            writeFileLOG.Close()
+        End SyncLock
 
     End Sub
 
@@ -340,7 +345,7 @@ Module Module1
                                 Kolumny += ","
                             End If
 
-                            Kolumny = Kolumny & """" & Kolumna.ColumnName & """:""" & JK_DBNull(wiersz(Kolumna.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            Kolumny = Kolumny & """" & Kolumna.ColumnName & """:""" & JSON_Tekst(JK_DBNull(wiersz(Kolumna.ColumnName), "").ToString) & """"
 
                         Next
 
@@ -405,7 +410,7 @@ Module Module1
                             Kolumny += ","
                         End If
 
-                        Kolumny = Kolumny & """" & wiersz("Fir_Numer") & """:""" & JK_DBNull(wiersz("Fir_Wartosc"), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                        Kolumny = Kolumny & """" & wiersz("Fir_Numer") & """:""" & JSON_Tekst(JK_DBNull(wiersz("Fir_Wartosc"), "").ToString) & """"
 
                         Pozycje = Pozycje & "{" & Kolumny & "}"
 
@@ -543,7 +548,7 @@ Module Module1
                             Kolumny.Append("""")
                             Kolumny.Append(Kolumna.ColumnName)
                             Kolumny.Append(""":""")
-                            Kolumny.Append((wiersz(Kolumna.ColumnName) & "").ToString.Replace("'", "\'").Replace("""", "\"""))
+                            Kolumny.Append(JSON_Tekst((wiersz(Kolumna.ColumnName) & "").ToString))
                             Kolumny.Append("""")
 
                         Next
@@ -598,11 +603,12 @@ Module Module1
 
         TabelaX_Local = Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch = 0 and JK_Session_Time >= '" & Format(Now(), "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
 
-        If TabelaX_Local.Rows.Count > 0 Then
+        ' Nothing when the configuration database did not answer.
+        If Not IsNothing(TabelaX_Local) AndAlso TabelaX_Local.Rows.Count > 0 Then
 
             Tabela_WykonajPolecenie_Local("update JK_Session set JK_Session_Time = '" & Format(Now().AddMinutes(30), "yyyy-MM-dd HH:mm:ss") & "' where JK_Session_ID= " & TabelaX_Local.Rows(0)("JK_Session_ID"), True)
 
-            If _Serwer_Baza.Replace("CDN_", "") <> TabelaX_Local.Rows(0)("JK_Session_Baza") Then
+            If Replace(_Serwer_Baza, "CDN_", "") <> TabelaX_Local.Rows(0)("JK_Session_Baza") Then
                 _Serwer_Baza = "CDN_" & TabelaX_Local.Rows(0)("JK_Session_Baza")
                 Dim Odp As String
 
@@ -658,7 +664,12 @@ Module Module1
 
     Public Function Return_Blad(_Tekst As String) As String
         _writeFileLOG("{""success"":false,""results"":{""error"":""" & _Tekst & """},""totalcount"":0}", _JK_API_Optima)
-        Return "{""success"":false,""results"":{""error"":""" & _Tekst.ToString.Replace("'", "\'").Replace("""", "\""") & """},""totalcount"":0}"
+        Return "{""success"":false,""results"":{""error"":""" & JSON_Tekst(_Tekst.ToString) & """},""totalcount"":0}"
+    End Function
+
+    ' A text as the inside of a JSON string.
+    Public Function JSON_Tekst(_Tekst As String) As String
+        Return _Tekst.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
     End Function
 
     Public Function Return_OK_tablica(_JSON As String, _Ile_rekordow As Integer) As String
@@ -679,14 +690,17 @@ Module Module1
 
     Public Sub Zablokuj_LicencjeOPT(_form As Object)
 
+        ' The check and the take happen under the application lock, so two requests never take it together.
+        _form.Application.Lock()
         Dim x As String = _form.Application("LicencjaPobrana") & ""
 
         While x = "Pobrana"
+            _form.Application.UnLock()
             System.Threading.Thread.Sleep(250)
+            _form.Application.Lock()
             x = _form.Application("LicencjaPobrana") & ""
         End While
 
-        _form.Application.Lock()
         _form.Application("LicencjaPobrana") = "Pobrana"
         _form.Application.UnLock()
 

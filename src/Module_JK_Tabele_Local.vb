@@ -4,14 +4,16 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Data.SqlClient
 
 Public Module Module_JK_Tabele_Local
-    Private Connection_Baza As System.Data.SqlClient.SqlConnection
-    Private Connection_Konfiguracja As System.Data.SqlClient.SqlConnection
+    ' Each request thread keeps its own connections and company database, so concurrent requests of different
+    ' companies do not switch them under each other.
+    <ThreadStatic> Private Connection_Baza As System.Data.SqlClient.SqlConnection
+    <ThreadStatic> Private Connection_Konfiguracja As System.Data.SqlClient.SqlConnection
 
-    Private Tabela_WykonajPolecenie_Baza_Command As SqlCommand
-    Private Tabela_WykonajPolecenie_Konfiguracja_Command As SqlCommand
+    <ThreadStatic> Private Tabela_WykonajPolecenie_Baza_Command As SqlCommand
+    <ThreadStatic> Private Tabela_WykonajPolecenie_Konfiguracja_Command As SqlCommand
 
     Private _Serwer As String = My.Settings.WS_Serwer
-    Public _Serwer_Baza As String = My.Settings.WS_Serwer_Baza
+    <ThreadStatic> Public _Serwer_Baza As String = My.Settings.WS_Serwer_Baza
     Private _Serwer_Konfiguracja As String = My.Settings.WS_Serwer_Konfiguracja
     Private _Serwer_Integrated_Security As Boolean = My.Settings.WS_Serwer_Integrated_Security
     Private _Serwer_User As String = My.Settings.WS_Serwer_User
@@ -23,7 +25,7 @@ Public Module Module_JK_Tabele_Local
                                   ByVal _Czy_Konfiguracja As Boolean,
                                   Optional ByVal _Od As Integer = 0, Optional ByVal _Ile As Integer = 0) As System.Data.DataTable
         Dim nParam As String = ""
-        If _Od <> 0 And _Ile <> 0 And _sortuj.Trim <> "" Then
+        If _Ile <> 0 And _sortuj.Trim <> "" Then
             nParam = "  OFFSET  " & CStr(_Od) & " ROWS  FETCH NEXT " & CStr(_Ile) & " ROWS ONLY "
         End If
 
@@ -98,8 +100,8 @@ Public Module Module_JK_Tabele_Local
         If _Last_Error <> _Odp_OK Then
             Return Nothing
         End If
+        Dim Reader As Object = Nothing
         Try
-            Dim Reader As Object
             If _Czy_Konfiguracja Then
                 Tabela_WykonajPolecenie_Konfiguracja_Command.CommandText = TekstPolecenia
                 Reader = Tabela_WykonajPolecenie_Konfiguracja_Command.ExecuteReader
@@ -116,6 +118,8 @@ Public Module Module_JK_Tabele_Local
         Catch ex As Exception
             _Last_Error = Return_Blad(ex.Message)
             Return Nothing
+        Finally
+            If Not IsNothing(Reader) Then Reader.Close()
         End Try
     End Function
     Public Function Tabela_WykonajPolecenie_Message_Local(ByVal TekstPolecenia As String, ByVal _Czy_Konfiguracja As Boolean, ByVal _Message_OK As String, ByVal _Message_Blad As String) As String
@@ -143,7 +147,7 @@ Public Module Module_JK_Tabele_Local
 
         _Last_Error = UstalConnection_Local(_Czy_Konfiguracja)
         If _Last_Error <> _Odp_OK Then
-            Return ""
+            Return _Last_Error
         End If
         Try
             If _Czy_Konfiguracja Then
@@ -224,8 +228,8 @@ Public Module Module_JK_Tabele_Local
                     Tabela_WykonajPolecenie_Konfiguracja_Command.Connection = Connection_Konfiguracja
                     Tabela_WykonajPolecenie_Konfiguracja_Command.CommandTimeout = 15
                     Tabela_WykonajPolecenie_Konfiguracja_Command.CommandType = System.Data.CommandType.Text
-                ElseIf Connection_Konfiguracja.Database <> _Serwer_Konfiguracja Then
-                    ' Utworzenie połączenia do bazy KONFIGURACJA jeśli nazwa bazy się zmieniła
+                ElseIf Connection_Konfiguracja.Database <> _Serwer_Konfiguracja Or Connection_Konfiguracja.State <> System.Data.ConnectionState.Open Then
+                    ' Utworzenie połączenia do bazy KONFIGURACJA jeśli nazwa bazy się zmieniła lub połączenie jest zamknięte
                     Dim ConStr_Konfiguracja As String = "Data Source=" & _Serwer & ";Initial Catalog=" & _Serwer_Konfiguracja & ";" &
                             IIf(_Serwer_Integrated_Security, "Integrated Security=true", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
                     Try
@@ -253,8 +257,8 @@ Public Module Module_JK_Tabele_Local
                     Tabela_WykonajPolecenie_Baza_Command.Connection = Connection_Baza
                     Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
                     Tabela_WykonajPolecenie_Baza_Command.CommandType = System.Data.CommandType.Text
-                ElseIf Connection_Baza.Database <> _Serwer_Baza Then
-                    ' Utworzenie połączenia do bazy firmowej jeśli nazwa bazy się zmieniła
+                ElseIf Connection_Baza.Database <> _Serwer_Baza Or Connection_Baza.State <> System.Data.ConnectionState.Open Then
+                    ' Utworzenie połączenia do bazy firmowej jeśli nazwa bazy się zmieniła lub połączenie jest zamknięte
                     Dim ConStr_Baza As String = "Data Source=" & _Serwer & ";Initial Catalog=" & _Serwer_Baza & ";" &
                             IIf(_Serwer_Integrated_Security, "Integrated Security=true", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
                     Try

@@ -139,16 +139,18 @@ Partial Public Class JK_API_Optima
 #Region "ZAPISY KB"
     <WebMethod(Description:="Parametry: _KntID As String (par.wymagany),_Fpl_Nazwa As String (par.wymagany),_BNa_Numer As String (par.wymagany),_Opis As String (par.wymagany),_RachunekNr As String (par.wymagany), _KEY As String (par.wymagany). ")> _
     Public Function JK_dodaj_rachunek_KNT(ByVal _KntID As String, ByVal _Fpl_Nazwa As String, ByVal _BNa_Numer As String, ByVal _Opis As String, ByVal _RachunekNr As String, ByVal _KEY As String) As String
-        ' This method has no _Czy_Integer check. A _KntID that CInt cannot convert raises an
-        ' exception instead of returning a Return_Blad reply.
-        Return dodaj_rachunek_KNT(CInt(_KntID), _Fpl_Nazwa, _BNa_Numer, _Opis, _RachunekNr, "JK_dodaj_rachunek_KNT", Me, _KEY)
+        _Last_Error = _Czy_Integer("JK_dodaj_rachunek_KNT", _KntID, Me)
+        If _Last_Error = _Odp_OK Then _Last_Error = dodaj_rachunek_KNT(CInt(_KntID), _Fpl_Nazwa, _BNa_Numer, _Opis, _RachunekNr, "JK_dodaj_rachunek_KNT", Me, _KEY)
+        Return _Last_Error
     End Function
 
     <WebMethod(Description:="Parametry: _KntID As String (par.wymagany),_Fpl_Nazwa As String (par.wymagany),_BNa_Numer As String (par.wymagany),_Opis As String (par.wymagany),_RachunekNr As String (par.wymagany), _KEY As String (par.wymagany). ")> _
     Public Sub JK_JSON_dodaj_rachunek_KNT(ByVal _KntID As String, ByVal _Fpl_Nazwa As String, ByVal _BNa_Numer As String, ByVal _Opis As String,
                                             ByVal _RachunekNr As String, ByVal _KEY As String)
         ' The reply text is written straight into the HTTP response, so callers read the raw body.
-        Context.Response.Write(dodaj_rachunek_KNT(CInt(_KntID), _Fpl_Nazwa, _BNa_Numer, _Opis, _RachunekNr, "JK_dodaj_rachunek_KNT", Me, _KEY))
+        _Last_Error = _Czy_Integer("JK_dodaj_rachunek_KNT", _KntID, Me)
+        If _Last_Error = _Odp_OK Then _Last_Error = dodaj_rachunek_KNT(CInt(_KntID), _Fpl_Nazwa, _BNa_Numer, _Opis, _RachunekNr, "JK_dodaj_rachunek_KNT", Me, _KEY)
+        Context.Response.Write(_Last_Error)
     End Sub
 
     <WebMethod(Description:="Parametry: _JSON As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
@@ -208,33 +210,35 @@ Partial Public Class JK_API_Optima
             _Last_Error = _Czy_Integer("JK_ksieguj_HA_do_KH", _TrN_TrNID, Me)
             If _Last_Error = _Odp_OK Then
                 _Last_Error = _Czy_Integer("JK_ksieguj_HA_do_KH", _SKN_SKNID, Me)
-                Dim _DataKsD As DateTime
-                Try
-                    ' CType from String to DateTime follows the server's current culture, so the
-                    ' accepted date formats depend on that setting.
-                    _DataKsD = CType(_DataKs, DateTime)
-                    _Last_Error = _Odp_OK
-                Catch ex As Exception
-                    _Last_Error = Return_Blad("_DataKs nie jest typu DATETIME")
-                End Try
                 If _Last_Error = _Odp_OK Then
+                    Dim _DataKsD As DateTime
                     Try
-                        ' A session counts as live only when it is not archived and its
-                        ' JK_Session_Time is not earlier than now. The key has its quotes doubled
-                        ' so it stays inside the SQL literal.
-                        Dim dane As DataTable = Module_JK_Tabele_Local.Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
-                        If dane.Rows.Count > 0 Then
-                            ' CDate parses the same string that already converted at the CType
-                            ' step, so it does not fail here.
-                            _Last_Error = ksieguj_HA_do_KH(CInt(_TypDok), CDate(_DataKs), CInt(_TrN_TrNID), CInt(_SKN_SKNID), "JK_ksieguj_HA_do_KH", Me, _KEY)
-                        Else
-                            _Last_Error = Return_Blad("Sesja wygasła.")
-                        End If
+                        ' CType from String to DateTime follows the server's current culture, so the
+                        ' accepted date formats depend on that setting.
+                        _DataKsD = CType(_DataKs, DateTime)
+                        _Last_Error = _Odp_OK
                     Catch ex As Exception
-                        ' Any exception from the session lookup or from the booking itself is
-                        ' reported under this login message, with ex.Message appended.
-                        _Last_Error = Return_Blad("BŁĄD logowania do Optimy! " & ex.Message)
+                        _Last_Error = Return_Blad("_DataKs nie jest typu DATETIME")
                     End Try
+                    If _Last_Error = _Odp_OK Then
+                        Try
+                            ' A session counts as live only when it is not archived and its
+                            ' JK_Session_Time is not earlier than now. The key has its quotes doubled
+                            ' so it stays inside the SQL literal.
+                            Dim dane As DataTable = Module_JK_Tabele_Local.Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
+                            If dane.Rows.Count > 0 Then
+                                ' CDate parses the same string that already converted at the CType
+                                ' step, so it does not fail here.
+                                _Last_Error = ksieguj_HA_do_KH(CInt(_TypDok), CDate(_DataKs), CInt(_TrN_TrNID), CInt(_SKN_SKNID), "JK_ksieguj_HA_do_KH", Me, _KEY)
+                            Else
+                                _Last_Error = Return_Blad("Sesja wygasła.")
+                            End If
+                        Catch ex As Exception
+                            ' Any exception from the session lookup or from the booking itself is
+                            ' reported under this login message, with ex.Message appended.
+                            _Last_Error = Return_Blad("BŁĄD logowania do Optimy! " & ex.Message)
+                        End Try
+                    End If
                 End If
             End If
         End If

@@ -59,7 +59,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
     Public Function JK_pobierz_liste_symboli_list_plac_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String) As String
         If (IsNumeric(_Od) And IsNumeric(_Ile)) Then
-            Return Pobierz_Liste("JK_pobierz_liste_symboli_list_plac_pagination", _KEY, Me, "Symbole_List_Płac", "Symbol_Listy_Płac", False, "cdn.DokDefinicje", _Kolumny.Trim(), _Warunek.Trim() & IIf(_Warunek.Trim() <> "", " and ", "") & " (DDf_Klasa = 600) ", _Sortowanie.Trim(), _Od, _Ile)
+            Return Pobierz_Liste("JK_pobierz_liste_symboli_list_plac_pagination", _KEY, Me, "Symbole_List_Płac", "Symbol_Listy_Płac", False, "cdn.DokDefinicje", _Kolumny.Trim(), IIf(_Warunek.Trim() <> "", "(" & _Warunek.Trim() & ") and ", "") & " (DDf_Klasa = 600) ", _Sortowanie.Trim(), _Od, _Ile)
         Else
             If (_Od.Trim = "") Then _Od = "empty"
             If (_Ile.Trim = "") Then _Ile = "empty"
@@ -190,7 +190,7 @@ Partial Public Class JK_API_Optima
     <WebMethod(Description:="Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")> _
     Public Function JK_pobierz_liste_przyczyn_zwolnienia_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String) As String
         If (IsNumeric(_Od) And IsNumeric(_Ile)) Then
-            Return Pobierz_Liste("JK_pobierz_liste_przyczyn_zwolnienia_pagination", _KEY, Me, "Przyczyny_Zwolnienia", "Przyczyna_Zwolnienia", False, "cdn.DaneKadMod", _Kolumny.Trim(), _Warunek.Trim() & IIf(_Warunek.Trim() <> "", " and ", "") & " (DKM_Rodzaj = 3)", _Sortowanie.Trim(), _Od, _Ile)
+            Return Pobierz_Liste("JK_pobierz_liste_przyczyn_zwolnienia_pagination", _KEY, Me, "Przyczyny_Zwolnienia", "Przyczyna_Zwolnienia", False, "cdn.DaneKadMod", _Kolumny.Trim(), IIf(_Warunek.Trim() <> "", "(" & _Warunek.Trim() & ") and ", "") & " (DKM_Rodzaj = 3)", _Sortowanie.Trim(), _Od, _Ile)
         Else
             If (_Od.Trim = "") Then _Od = "empty"
             If (_Ile.Trim = "") Then _Ile = "empty"

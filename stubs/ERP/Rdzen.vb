@@ -248,7 +248,7 @@ Namespace ErpStandIn
             {"CDN.ZapisyKB", Function() New OP_KASBOLib.ZapisyKB},
             {"CDN.Banki", Function() New Kolekcja(GetType(Wpis), "CDN.BnkNazwy", "BNa_BNaID")},
             {"CDN.Waluty", Function() New Kolekcja(GetType(Wpis), "CDN.Waluty", "WNa_WNaID")},
-            {"KartyKredytowe", Function() New Kolekcja(GetType(Wpis), "CDN.KartyKredytowe", "KKr_KKrID")}
+            {"CDN.KartyKredytowe", Function() New Kolekcja(GetType(Wpis), "CDN.KartyKredytowe", "KKr_KKrID")}
         }
 
         ' The tables of a record's lines and their column that holds the record's ID.

@@ -29,7 +29,7 @@ Public Class TestyKadry
         Assert.StartsWith("Brak rekordów", CStr(odp("results")("error")))
     End Sub
 
-    ' Conversion messages carry \' (Return_Blad's escape), which JSON readers refuse: read as text.
+    ' An error answer, read as text: it starts as one and holds the fragment.
     Private Sub BladTekst(tresc As String, fragment As String)
         Assert.StartsWith("{""success"":false", tresc)
         Assert.Contains(fragment, tresc)
@@ -289,6 +289,8 @@ Public Class TestyKadry
         Dim nowa = Nr(U.Wywolaj("JK_edytuj_umowe_C_P", "_JSON", "{""UMW_DataOd"":""2026-04-01"",""UMW_DataDo"":""2026-05-31"",""UMW_Tytul"":""Umowa A2"",""UMW_Wartosc"":""2000,00""}",
                                 "_PRA_PraId", pra, "_UMW_UmwId", id, "_KEY", klucz), "UMW_UmwId")
         Assert.Contains("PRA_PraId=999999", U.Wywolaj("JK_edytuj_umowe_C_P", "_JSON", "{}", "_PRA_PraId", "999999", "_UMW_UmwId", id, "_KEY", klucz)("results")("error"))
+        ' An edit that fails while the new contract is built keeps the old one.
+        Assert.False(U.Wywolaj("JK_edytuj_umowe_C_P", "_JSON", "{""UMW_TwpId"":""x""}", "_PRA_PraId", pra, "_UMW_UmwId", nowa, "_KEY", klucz)("success"))
         Brak(Bez("JK_pobierz_liste_umow_pracownikow", "", "UMW_UmwId = " & id, klucz))
         Dim zmieniona = Bez("JK_pobierz_liste_umow_pracownikow", "UMW_Tytul, UMW_DataDo, UMW_Wartosc", "UMW_UmwId = " & nowa, klucz)
         Assert.Equal("Umowa A2", zmieniona("results")(0)("UMW_Tytul"))
@@ -364,8 +366,8 @@ Public Class TestyKadry
                        ({"JK_pobierz_liste_tytulow_ubezpieczenia_pagination", "TYU_TyUb4 = 170", "TYU_Opis", "Tytuł 70"}),
                        ({"JK_pobierz_liste_tytulow_wyrejestrowania_pagination", "PWR_Kod = 'S70'", "PWR_Opis", "Wyrejestrowanie 70"}),
                        ({"JK_pobierz_liste_tytulow_umow_pagination", "TUM_Symbol = 'S70'", "TUM_Nazwa", "Umowa 70"}),
-                       ({"JK_pobierz_liste_symboli_list_plac_pagination", "DDf_Symbol like 'S70%'", "DDf_Nazwa", "Lista 70"}),
-                       ({"JK_pobierz_liste_przyczyn_zwolnienia_pagination", "DKM_Kod = 'S70'", "DKM_Nazwa", "Zwolnienie 70"})}
+                       ({"JK_pobierz_liste_symboli_list_plac_pagination", "DDf_Symbol = 'S70F' or DDf_Symbol = 'S70L'", "DDf_Nazwa", "Lista 70"}),
+                       ({"JK_pobierz_liste_przyczyn_zwolnienia_pagination", "DKM_Kod = 'S70' or DKM_Kod = 'S71'", "DKM_Nazwa", "Zwolnienie 70"})}
             Dim odp = Lista(s(0), s(2), s(1), "", "0", "10", klucz)
             Assert.Equal(1, odp("totalcount"))
             Assert.Equal(s(3), odp("results")(0)(s(2)))

@@ -129,16 +129,18 @@ Public Class TestyKasaTrwale
         Dim knt = Dodaj("JK_dodaj_kontrahenta", "{""Knt_Kod"":""KB_KNT"",""Knt_Nazwa1"":""Firma KB"",""Knt_Miasto"":""Kraków""}", klucz, "KnT_KnTID")
         U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.BnkNazwy (BNa_Numer, BNa_Akronim) VALUES ('11602202', 'ZAPBANK')")
         Dim bank = CInt(U.SQL("CDN_Firma_Demo", "SELECT BNa_BNaId FROM CDN.BnkNazwy WHERE BNa_Numer = '11602202'").Rows(0)(0))
-        Dim id = Dodaj("JK_dodaj_zapis_KB", "{""BZp_BRpID"":""" & rp & """,""BZp_BRaID"":""" & r & """,""BZp_PodmiotTyp"":""1"",""BZp_PodmiotID"":""" & knt &
+        Dim karta = CInt(U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.KartyKredytowe DEFAULT VALUES; SELECT @@IDENTITY").Rows(0)(0))
+        Dim id = Dodaj("JK_dodaj_zapis_KB", "{""BZp_BRpID"":""" & rp & """,""BZp_BRaID"":""" & r & """,""BZp_PodmiotTyp"":""1"",""BZp_PodmiotID"":""" & knt & """,""BZp_KKrID"":""" & karta &
                        """,""BZp_BNaID"":""" & bank & """,""BZp_KatID"":""" & kat & """,""BZp_Waluta"":""'PLN'"",""BZp_Kwota"":""1234.56"",""BZp_Kierunek"":""1"",""BZp_DataDok"":""2026-03-05"",""BZp_Opis"":""Wpłata""}", klucz, "BZp_BZpID")
         Dim w = Wiersze("JK_pobierz_liste_zapisow_KB_pagination", "BZp_BZpID = " & id, klucz)(0)
-        Assert.Equal({CStr(rp), CStr(r), CStr(knt), "Kraków", CStr(bank), CStr(kat), "PLN", "1234,56", "05.03.2026 00:00:00"},
-                     {w("BZp_BRpID"), w("BZp_BRaID"), w("BZp_PodmiotID"), w("BZp_Miasto"), w("BZp_BNaID"), w("BZp_KatID"), w("BZp_Waluta"), w("BZp_Kwota"), w("BZp_DataDok")})
+        Assert.Equal({CStr(rp), CStr(r), CStr(knt), "Kraków", CStr(bank), CStr(kat), "PLN", "1234,56", "05.03.2026 00:00:00", CStr(karta)},
+                     {w("BZp_BRpID"), w("BZp_BRaID"), w("BZp_PodmiotID"), w("BZp_Miasto"), w("BZp_BNaID"), w("BZp_KatID"), w("BZp_Waluta"), w("BZp_Kwota"), w("BZp_DataDok"), w("BZp_KKrID")})
         Assert.False(U.Wywolaj("JK_dodaj_zapis_KB", "_JSON", "{""BZp_BRpID"":""1 or 1=1""}", "_KEY", klucz)("success"))
 
-        Assert.True(U.Wywolaj("JK_edytuj_zapis_KB", "_JSON", "{""BZp_Kwota"":""99.90"",""BZp_KwotaSys"":""99.90"",""BZp_Waluta"":""EUR"",""BZp_Opis"":""Zmieniony""}", "_BZp_BZpID", id, "_KEY", klucz)("success"))
+        Dim karta2 = CInt(U.SQL("CDN_Firma_Demo", "INSERT INTO CDN.KartyKredytowe DEFAULT VALUES; SELECT @@IDENTITY").Rows(0)(0))
+        Assert.True(U.Wywolaj("JK_edytuj_zapis_KB", "_JSON", "{""BZp_Kwota"":""99.90"",""BZp_KwotaSys"":""99.90"",""BZp_Waluta"":""EUR"",""BZp_Opis"":""Zmieniony"",""BZp_KKrID"":""" & karta2 & """}", "_BZp_BZpID", id, "_KEY", klucz)("success"))
         w = Wiersze("JK_pobierz_liste_zapisow_KB_pagination", "BZp_BZpID = " & id, klucz)(0)
-        Assert.Equal({"99,90", "99,90", "EUR", "Zmieniony", CStr(knt)}, {w("BZp_Kwota"), w("BZp_KwotaSys"), w("BZp_Waluta"), w("BZp_Opis"), w("BZp_PodmiotID")})
+        Assert.Equal({"99,90", "99,90", "EUR", "Zmieniony", CStr(knt), CStr(karta2)}, {w("BZp_Kwota"), w("BZp_KwotaSys"), w("BZp_Waluta"), w("BZp_Opis"), w("BZp_PodmiotID"), w("BZp_KKrID")})
         Assert.Equal("JK_edytuj_zapis_KB - Liczba: 7x nie jest typu Integer", U.Wywolaj("JK_edytuj_zapis_KB", "_JSON", "{}", "_BZp_BZpID", "7x", "_KEY", klucz)("results")("error"))
 
         ' Deleting an entry removes that entry only; its report and the report's other entries stay.

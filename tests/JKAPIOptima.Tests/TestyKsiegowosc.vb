@@ -5,7 +5,7 @@ Imports Xunit
 Public Class TestyKsiegowosc
     Private ReadOnly U As Usluga
     Private Const Baza As String = "CDN_Firma_Demo"
-    ' An error answer; its message may hold \' (not JSON), so it is read as text.
+    ' How an error answer starts.
     Private Const Blad As String = "{""success"":false,""results"":{""error"":"
 
     Public Sub New(u As Usluga)
@@ -117,7 +117,7 @@ Public Class TestyKsiegowosc
     Public Sub J41_zapis_ewidencji_dodatkowej_dodany_i_usuniety()
         Dim klucz = U.Klucz()
         Dim odp = U.Wywolaj("JK_dodaj_zapis_ED", "_JSON_Nag", "{""EDN_Typ"":""1"",""EDN_Rejestr"":""ed"",""EDN_NumerObcy"":""ed/41"",""EDN_DataWys"":""2026-03-12"",""EDN_KwotaRazem"":""99,99""}",
-                            "_JSON_KwotyDod", "{""Kdd_Kwota"":""99.99"",""Kdd_KontoWn"":""401"",""EDE_KontoMa"":""201""}", "_KEY", klucz)
+                            "_JSON_KwotyDod", "{""Kdd_Kwota"":""99.99"",""Kdd_KontoWn"":""401"",""Kdd_KontoMa"":""201""}", "_KEY", klucz)
         Udane(odp)
         Dim id As Integer = odp("results")("EDN_EDNID")
         Dim nag = U.SQL(Baza, "SELECT EDN_Rejestr, EDN_NumerObcy, EDN_KwotaRazem FROM CDN.EwidDodNag WHERE EDN_EDNID = " & id).Rows(0)
@@ -134,7 +134,7 @@ Public Class TestyKsiegowosc
 
     Private Function DodajKPiR(klucz As String, dokument As String, sprzedaz As String) As Object
         Return U.Wywolaj("JK_dodaj_zapis_KPiR", "_JSON", "{""KPR_RokMies"":""202603"",""KPR_DataOpe"":""2026-03-15"",""KPR_Dokument"":""" & dokument &
-                         """,""KPR_KntNazwa1"":""Odbiorca"",""KPR_Sprzedaz"":""" & sprzedaz & """}", "_KEY", klucz)
+                         """,""KPR_KntNazwa1"":""Odbiorca"",""KPR_KntKraj"":""Polska"",""KPR_KntAdres2"":""II piętro"",""KPR_Sprzedaz"":""" & sprzedaz & """}", "_KEY", klucz)
     End Function
 
     <Fact>
@@ -158,8 +158,8 @@ Public Class TestyKsiegowosc
         Dim odp = DodajKPiR(klucz, "KP/43", "1234,56")
         Udane(odp)
         Dim id As Integer = odp("results")("KPR_KPRID")
-        Dim wiersz = Lista("JK_pobierz_zapisy_KPiR_pagination", klucz, "KPR_Dokument, KPR_Sprzedaz", "KPR_KPRID = " & id)("results")(0)
-        Assert.Equal("1234,56", wiersz("KPR_Sprzedaz"))
+        Dim wiersz = Lista("JK_pobierz_zapisy_KPiR_pagination", klucz, "KPR_Dokument, KPR_Sprzedaz, KPR_KntKraj, KPR_KntAdres2", "KPR_KPRID = " & id)("results")(0)
+        Assert.Equal({"1234,56", "Polska", "II piętro"}, {wiersz("KPR_Sprzedaz"), wiersz("KPR_KntKraj"), wiersz("KPR_KntAdres2")})
         Assert.True(U.Wywolaj("JK_usun_zapis_KPiR", "_KPR_KPRID", CStr(id), "_KEY", klucz)("success"))
         Assert.Equal(0, Lista("JK_pobierz_zapisy_KPiR_pagination", klucz, "", "KPR_KPRID = " & id)("totalcount"))
         Assert.False(U.Wywolaj("JK_usun_zapis_KPiR", "_KPR_KPRID", "1x", "_KEY", klucz)("success"))
@@ -180,7 +180,8 @@ Public Class TestyKsiegowosc
         Wstaw("INSERT INTO CDN.SchKsiNag (SKN_Symbol, SKN_Nazwa, SKN_Typ) VALUES ('SCH44', 'Schemat zakupu', 1)")
         Dim okresy = Lista("JK_pobierz_liste_okresow_obrachunkowych_kh_pagination", klucz, "OOb_OObId, OOb_Symbol", "OOb_OObId = " & oob)
         Assert.Equal("2026", okresy("results")(0)("OOb_Symbol"))
-        Dim konta = U.Wywolaj("JK_pobierz_liste_kont_kh_pagination", "_Acc_OObId", CStr(oob), "_Kolumny", "Acc_Numer", "_Warunek", "Acc_OObId = " & oob,
+        Okres()
+        Dim konta = U.Wywolaj("JK_pobierz_liste_kont_kh_pagination", "_Acc_OObId", CStr(oob), "_Kolumny", "Acc_Numer", "_Warunek", "",
                               "_Sortowanie", "Acc_Numer DESC", "_Od", "1", "_Ile", "1", "_KEY", klucz)
         Assert.Equal(2, konta("totalcount"))
         Assert.Equal("201", konta("results")(0)("Acc_Numer"))
@@ -197,7 +198,7 @@ Public Class TestyKsiegowosc
         Return U.Wywolaj("JK_dodaj_dekret_KH", "_Acc_OObId", CStr(oob),
                          "_JSON_Nag", "{""DeN_Dokument"":""" & dokument & """,""DeN_DataDok"":""2026-03-20"",""DeN_DataOpe"":""2026-03-20"",""DeN_KwotaWn"":""300.50""}",
                          "_JSON_Elem", "{""000001__DeE_Lp"":""1"",""000001__DeE_Kwota"":""200.25"",""000001__DeE_KontoWn"":""402"",""000001__DeE_KontoMa"":""201-2""," &
-                         """000002__DeE_Lp"":""2"",""000002__DeE_Kwota"":""100.25"",""000002__DeE_KontoWn"":""402"",""000002__DeE_KontoMa"":""201""}", "_KEY", klucz)
+                         """000002__DeE_Lp"":""2"",""000002__KontoMA_Slownikowe"":"""",""000002__DeE_Kwota"":""100.25"",""000002__DeE_KontoWn"":""402"",""000002__DeE_KontoMa"":""201""}", "_KEY", klucz)
     End Function
 
     <Fact>
@@ -279,7 +280,7 @@ Public Class TestyKsiegowosc
         Assert.Equal(1, Lista("JK_pobierz_liste_deklaracji_JOIN_elementy_pagination", klucz, "DkN_DkNID, DkE_Numer", "DkN_DkNID = " & vat7)("totalcount"))
         Assert.Equal("Urząd", Lista("JK_pobierz_elementy_wydruku_deklaracji_pagination", klucz, "DkW_Wartosc", "DkW_DkNID = " & pit8)("results")(0)("DkW_Wartosc"))
         Assert.Equal(CStr(pit8), U.Wywolaj("JK_pobierz_Last_DkN_DkNID", "_Warunek", "DkN_RokMiesiac / 100 = 2048", "_KEY", klucz)("results")(0)("DkN_DkNID"))
-        Dim v7 = Lista("JK_pobierz_liste_deklaracji_VAT7_pagination", klucz, "", "DkN_RokMiesiac / 100 = 2048", "DkN_RokMiesiac", "0", "1")
+        Dim v7 = Lista("JK_pobierz_liste_deklaracji_VAT7_pagination", klucz, "", "DkN_RokMiesiac / 100 = 2048", "DkN_RokMiesiac", "0", "2")
         Assert.Equal(2, v7("totalcount"))
         Assert.Equal("obliczona", v7("results")(0)("Status"))
         Assert.Equal("1", v7("results")(0)("MiesiacFlt"))

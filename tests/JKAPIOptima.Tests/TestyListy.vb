@@ -37,8 +37,8 @@ Public Class TestyListy
         Dim stan = U.Wywolaj("JK_Sprawdz_Cron", "_Cron_ID", id.ToString(), "_Cron_KEY", klucz, "_KEY", klucz)
         Assert.Equal("Kopia gotowa", stan("results")(0)("JK_Cron_Rezultat"))
         Assert.Equal("True", stan("results")(0)("JK_Cron_Poprawnie"))
-        ' The error repeats the filter with its quotes as \' (not JSON), so it is read as text.
-        Assert.StartsWith("{""success"":false,""results"":{""error"":""Brak rekordów", U.Tekst("JK_Sprawdz_Cron", "_Cron_ID", id.ToString(), "_Cron_KEY", "cudzy", "_KEY", klucz))
+        ' The error repeats the filter with its quotes.
+        Assert.EndsWith("JK_Session_KEY ='cudzy')", Blad(U.Wywolaj("JK_Sprawdz_Cron", "_Cron_ID", id.ToString(), "_Cron_KEY", "cudzy", "_KEY", klucz)))
         Assert.Equal("JK_Sprawdz_Cron - Liczba: x nie jest typu Integer", Blad(U.Wywolaj("JK_Sprawdz_Cron", "_Cron_ID", "x", "_Cron_KEY", klucz, "_KEY", klucz)))
         Assert.Equal("Sesja wygasła.", Blad(U.Wywolaj("JK_Sprawdz_Cron", "_Cron_ID", id.ToString(), "_Cron_KEY", klucz, "_KEY", "zly")))
     End Sub
@@ -151,7 +151,7 @@ Public Class TestyListy
     Public Sub J16_stawki_VAT_z_katalogu_konfiguracji()
         U.SQL("KNF_Konfiguracja", "INSERT INTO CDN.Konfig (Kon_Numer, Kon_Wartosc, Kon_Opis) VALUES (301, '7.25', 'Stawka testowa A'), (301, '12.50', 'Stawka testowa B'), (302, '99.00', 'Stawka testowa C')")
         Dim klucz = U.Klucz()
-        Dim strona = Lista("JK_pobierz_liste_stawek_VAT_pagination", klucz, "Kon_Wartosc, Kon_Opis", "Kon_Opis like 'Stawka testowa%'", "Kon_Opis DESC", "1", "1")
+        Dim strona = Lista("JK_pobierz_liste_stawek_VAT_pagination", klucz, "Kon_Wartosc, Kon_Opis", "Kon_Opis = 'Stawka testowa C' or Kon_Opis like 'Stawka testowa%'", "Kon_Opis DESC", "1", "1")
         Assert.Equal(2, strona("totalcount"))
         Assert.Equal({"7.25"}, CType(strona("results"), Object()).Select(Function(w) CStr(w("Kon_Wartosc"))).ToArray())
         Assert.Equal("IsNumeric(_Od:=pierwsza)=false or IsNumeric(_Ile:=1)=false", Blad(Lista("JK_pobierz_liste_stawek_VAT_pagination", klucz, "", "", "", "pierwsza", "1")))
@@ -189,7 +189,7 @@ Public Class TestyListy
         Next
         U.SQL("KNF_Konfiguracja", "INSERT INTO CDN.WdrPodlaczeniaZestawow (WdPZ_WdZID, WdPZ_ProcID, WdPZ_KontID, WdPZ_Lp) VALUES (" & zs(0)(0) & ", 900, 1, 1), (" & zs(1)(0) & ", 900, 1, 2)")
         Dim klucz = U.Klucz()
-        Dim spis = U.Wywolaj("JK_Wydruk_Spis", "_Warunek", "Wdr_Nazwa like 'Wydruk testowy%'", "_Od", "0", "_Ile", "0", "_KEY", klucz)
+        Dim spis = U.Wywolaj("JK_Wydruk_Spis", "_Warunek", "Wdr_Nazwa like 'Wydruk testowy%' or Wdr_Nazwa = 'Wydruk testowy inny'", "_Od", "0", "_Ile", "0", "_KEY", klucz)
         Assert.Equal(3, spis("totalcount"))
         Assert.Equal({"Wydruk testowy A|0", "Wydruk testowy B|0", "Wydruk testowy własny|1"},
                      CType(spis("results"), Object()).Select(Function(w) w("Nazwa_Wydruku") & "|" & w("_Wydruk_TYP")).ToArray())

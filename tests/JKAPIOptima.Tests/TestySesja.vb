@@ -60,6 +60,57 @@ Public Class TestySesja
         Assert.Equal({"Firma_Demo_2026_12_01.bac"}, Wartosci(kopie))
     End Sub
 
+    ' Two companies' keys at once: each request decodes its own JSON and reads and writes its own company.
+    <Fact>
+    Public Sub Rownolegle_zadania_dwoch_firm_nie_mieszaja_sie()
+        U.SQL("KNF_Konfiguracja", "INSERT INTO CDN.Bazy (Baz_Nazwa, Baz_NazwaBazy, Baz_Nieaktywna) VALUES ('Firma_Druga', 'CDN_Firma_Druga', 0)")
+        Dim klucze = {"Firma_Demo", "Firma_Druga"}.Select(Function(f) CStr(U.Zaloguj(f, "ADMIN", "admin")("results")("key"))).ToArray()
+        Dim dodane = Enumerable.Range(0, 24).AsParallel().WithDegreeOfParallelism(8).Select(
+            Function(i) U.Wywolaj("JK_dodaj_kategorie", "_JSON", "{""Kat_KodSzczegol"":""RW" & i & """,""Kat_Opis"":""Opis RW" & i & """}", "_KEY", klucze(i Mod 2))).ToArray()
+        Assert.All(dodane, Sub(o) Assert.True(o("success")))
+        Dim listy = Enumerable.Range(0, 24).AsParallel().WithDegreeOfParallelism(8).Select(
+            Function(i) Tuple.Create(i, U.Wywolaj("JK_pobierz_liste_kategorii_pagination", "_Kolumny", "Kat_KodSzczegol, Kat_Opis", "_Warunek", "Kat_KodSzczegol like 'RW%'",
+                                                  "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", klucze(i Mod 2)))).ToArray()
+        For Each l In listy
+            Dim kategorie = CType(l.Item2("results"), Object())
+            Assert.Equal(12, kategorie.Length)
+            Assert.All(kategorie, Sub(k) Assert.Equal("Opis " & k("Kat_KodSzczegol"), k("Kat_Opis")))
+            Assert.All(kategorie, Sub(k) Assert.Equal(l.Item1 Mod 2, CInt(CStr(k("Kat_KodSzczegol")).Substring(2)) Mod 2))
+        Next
+    End Sub
+
+    ' The SQL server restarts between two requests: the service opens its broken connections again.
+    <Fact>
+    Public Sub Po_restarcie_serwera_SQL_uslugi_odpowiadaja()
+        ' A login writes its session row, which the next job reads.
+        Dim pieczatka = Function() U.Wywolaj("JK_pobierz_pieczatke_firmy", "_KEY", U.Klucz())
+        Assert.True(pieczatka()("success"))
+        Dim plikPid = IO.Path.Combine(Usluga.Dom, "sql.pid"), plikLog = IO.Path.Combine(Usluga.Dom, "sql.log")
+        Dim stary = Diagnostics.Process.GetProcessById(CInt(IO.File.ReadAllText(plikPid)))
+        Dim polecenie = IO.File.ReadAllText("/proc/" & stary.Id & "/cmdline").TrimEnd(ChrW(0)).Replace(ChrW(0), " ")
+        stary.Kill() : stary.WaitForExit()
+        IO.File.Delete(plikLog)
+        Dim nowy = Diagnostics.Process.Start("bash", "-c ""exec " & polecenie & " > " & plikLog & " 2>&1""")
+        IO.File.WriteAllText(plikPid, nowy.Id.ToString())
+        While Not (IO.File.Exists(plikLog) AndAlso IO.File.ReadAllText(plikLog).Contains("ready"))
+            Threading.Thread.Sleep(100)
+        End While
+        Try
+            ' Each connection the service held fails once; then every request answers.
+            Dim udane = 0
+            For i = 1 To 60
+                udane = If(pieczatka()("success"), udane + 1, 0)
+                If udane = 10 Then Exit For
+                Threading.Thread.Sleep(200)
+            Next
+            Assert.Equal(10, udane)
+        Finally
+            ' The tests after this one get a service, and test connections, that are not broken.
+            Usluga.Start("")
+            SqlClient.SqlConnection.ClearAllPools()
+        End Try
+    End Sub
+
     Private Shared Function Wartosci(odp As Object) As String()
         Return CType(odp("results")(0)("Lista_Baz")(0), Dictionary(Of String, Object)).Values.Select(Function(w) CStr(w)).ToArray()
     End Function
@@ -87,6 +138,9 @@ Public Class TestySesja
         Assert.Equal(3, strona("totalcount"))
         Assert.Equal("KAT_B", strona("results")(0)("Kat_KodSzczegol"))
         Assert.Equal(1, strona("results").Length)
+        Dim pierwsza = U.Wywolaj("JK_pobierz_liste_kategorii_pagination", "_Kolumny", "Kat_KodSzczegol", "_Warunek", "Kat_KodSzczegol like 'KAT%'",
+                                 "_Sortowanie", "Kat_KodSzczegol DESC", "_Od", "0", "_Ile", "1", "_KEY", klucz)
+        Assert.Equal({"KAT_C"}, CType(pierwsza("results"), Object()).Select(Function(w) CStr(w("Kat_KodSzczegol"))).ToArray())
         Dim json = U.Wywolaj("JK_JSON_pobierz_liste_kategorii_pagination", "_Kolumny", "", "_Warunek", "Kat_Opis = 'opis kat_c'",
                              "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", klucz)
         Assert.Equal("KAT_C", json("results")(0)("Kat_KodSzczegol"))

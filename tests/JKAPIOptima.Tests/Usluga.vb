@@ -19,7 +19,7 @@ Public Class Usluga
         Start("")
     End Sub
 
-    Private Shared Sub Start(argument As String)
+    Public Shared Sub Start(argument As String)
         Dim katalog As String = AppDomain.CurrentDomain.BaseDirectory
         While Not IO.File.Exists(IO.Path.Combine(katalog, "start.sh"))
             katalog = IO.Path.GetDirectoryName(katalog.TrimEnd("/"c))
