@@ -11,7 +11,7 @@ HTTP_PORT=${JK_HTTP_PORT:-8080}; FCGI_PORT=${JK_FCGI_PORT:-9000}; SQL_PORT=${JK_
 stop() {
     local pids=""
     for p in "$H"/*.pid; do [ -f "$p" ] && pids="$pids $(cat "$p")"; rm -f "$p"; done
-    for pid in $pids; do kill "$pid" 2>/dev/null; done
+    for pid in $pids; do kill "$pid" 2>/dev/null || true; done
     # A restart waits (up to 5 s each) until the old processes have let go of their ports.
     for pid in $pids; do for i in $(seq 1 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done; done
     return 0
