@@ -2,8 +2,8 @@ Imports System.Runtime.InteropServices
 Imports System.Web
 Imports System.Web.Services
 Imports System.Web.Services.Protocols
-Imports System.ComponentModels
-Imports System.Xml.Serializer
+Imports System.ComponentModel
+Imports System.Xml.Serialization
 Imports System.Xml.Schema
 Imports Microsoft.VisualBasic
 Imports Microsoft.Office.Interop
@@ -48,11 +48,11 @@ Partial Module GenerujDokumenty
                     Dim Pracownicy As CDNPrac.Pracownicy = Sesja.CreateObject("CDN.Pracownicy")
                     Dim Pracownik As CDNPrac.Pracownik = Pracownicy("PRA_PraId=" & _PRA_PraId)
 
-                    Dim _umowa As Object = Pracownik.Umowy
+                    Dim listaUmow As Object = Pracownik.Umowy
 
                     ' Removes the contract by a filter string on the employee's contract
                     ' collection; the change is kept only once Sesja.Save runs.
-                    _umowa.delete("UMW_UmwId = " & _UMW_UmwId)
+                    listaUmow.delete("UMW_UmwId = " & _UMW_UmwId)
 
                     ' Save must run before logging out, so that the deletion is written while the
                     ' session is still open.
