@@ -42,8 +42,8 @@ Partial Module GenerujDokumenty
 
                     ' The employee is looked up by that ID so the absence can be reopened through
                     ' its working-time collection.
-                    Dim Item = Sesja.CreateObject("CDN.Pracownicy").Item("PRA_PraId = " & PNB_PraId_Edytowane)
-                    Dim czas_pracy = Item.CzasPracy
+                    Dim Pracownik = Sesja.CreateObject("CDN.Pracownicy").Item("PRA_PraId = " & PNB_PraId_Edytowane)
+                    Dim czas_pracy = Pracownik.CzasPracy
                     Dim Nieobecnosci = czas_pracy.Nieobecnosci
 
 

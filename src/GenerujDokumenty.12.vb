@@ -124,11 +124,11 @@ Partial Module GenerujDokumenty
                                 End If
                             Case "LPL_Tryb".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
-                                    ListaPlac.Tryb = CStr(element(2).ToString.Trim)
+                                    ListaPlac.Tryb = element(2).ToString.Trim
                                 End If
                             Case "LPL_ParentId".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
-                                    ListaPlac.ParentId = CStr(element(2).ToString.Trim)
+                                    ListaPlac.ParentId = element(2).ToString.Trim
                                 End If
                             Case "LPL_DataOd".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
@@ -154,7 +154,7 @@ Partial Module GenerujDokumenty
                                 End If
                             Case "LPL_MiesiecyWstecz".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
-                                    ListaPlac.MiesiecyWstecz = CInt(CStr(element(2).ToString.Trim))
+                                    ListaPlac.MiesiecyWstecz = CInt(element(2).ToString.Trim)
                                 End If
                             Case "LPL_Symbol".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
@@ -166,11 +166,11 @@ Partial Module GenerujDokumenty
                                 End If
                             Case "LPL_Oddelegowani".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
-                                    ListaPlac.Oddelegowani = CStr(element(2).ToString.Trim)
+                                    ListaPlac.Oddelegowani = element(2).ToString.Trim
                                 End If
                             Case "LPL_Tymczasowi".Trim.ToUpper
                                 If element(2).ToString.Trim <> "" Then
-                                    ListaPlac.Tymczasowi = CStr(element(2).ToString.Trim)
+                                    ListaPlac.Tymczasowi = element(2).ToString.Trim
                                 End If
 
                         End Select

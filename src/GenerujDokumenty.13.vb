@@ -20,100 +20,98 @@ Partial Module GenerujDokumenty
         If Czy_Sessja_Aktywna(_KEY) = True Then
             Dim dane_naglowek As ArrayList = Module1.dekoduj_dane(_JSON)
             ' A failed login returns its own error text unchanged.
-            Dim CDN_Err As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
-            If CDN_Err = _Odp_OK Then
+            Dim Wynik_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            If Wynik_Logowania = _Odp_OK Then
                 Try
                     Dim ListyPlac As CDNWypb.ListyPlac = Sesja.CreateObject("CDNWyplaty.ListyPlac")
                     Dim ListaPlac As CDNWypb.ListaPlac = ListyPlac.Item("LPL_LplId=" & _LPL_LplId.ToString)
 
-                    Dim wartosc As Object
-                    For Each kom As Object In dane_naglowek
-                        wartosc = kom
+                    For Each pole As Object In dane_naglowek
 
                         ' Element 1 holds the field name and element 2 its value. Names are
                         ' matched after trimming and upper-casing, so "lpl_nazwa " matches
                         ' LPL_Nazwa.
-                        Select Case wartosc(1).ToString.Trim.ToUpper
+                        Select Case pole(1).ToString.Trim.ToUpper
 
                             Case "LPL_DzlId".Trim.ToUpper
                                 ' An empty or blank value leaves the field as it is, so no field
                                 ' can be cleared through this call.
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
                                     ' The department ID is parsed with the invariant culture. A
                                     ' non-numeric value throws, which ends in the Catch block with
                                     ' nothing saved.
-                                    Dim dzlId As Integer = Integer.Parse(wartosc(2).ToString.Trim, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture)
+                                    Dim dzlId As Integer = Integer.Parse(pole(2).ToString.Trim, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture)
                                     ListaPlac.Dzial = Sesja.CreateObject("CDNPrac.Dzialy").Item("DZL_DzlId=" & dzlId.ToString(Globalization.CultureInfo.InvariantCulture))
                                 End If
 
                             Case "LPL_Tryb".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Tryb = wartosc(2).ToString.Trim
+                                    ListaPlac.Tryb = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_ParentId".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.ParentId = wartosc(2).ToString.Trim
+                                    ListaPlac.ParentId = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_DataOd".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Okres.Od = wartosc(2).ToString.Trim
+                                    ListaPlac.Okres.Od = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_DataDo".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Okres.Do = wartosc(2).ToString.Trim
+                                    ListaPlac.Okres.Do = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_DataDok".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.DataDok = wartosc(2).ToString.Trim
+                                    ListaPlac.DataDok = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_Nazwa".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Nazwa = wartosc(2).ToString.Trim
+                                    ListaPlac.Nazwa = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_DataDanych".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.DataDanych = wartosc(2).ToString.Trim
+                                    ListaPlac.DataDanych = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_MiesiecyWstecz".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.MiesiecyWstecz = wartosc(2).ToString.Trim
+                                    ListaPlac.MiesiecyWstecz = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_Symbol".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Symbol = wartosc(2).ToString.Trim
+                                    ListaPlac.Symbol = pole(2).ToString.Trim
                                     ' Single quotes are doubled so the symbol stays one literal in
                                     ' the filter, e.g. A'B becomes 'A''B'.
-                                    ListaPlac.DefinicjaDokumentu = Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='" & wartosc(2).ToString.Trim.Replace("'", "''") & "'")
+                                    ListaPlac.DefinicjaDokumentu = Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='" & pole(2).ToString.Trim.Replace("'", "''") & "'")
                                 End If
 
                             Case "LPL_Oddelegowani".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Oddelegowani = wartosc(2).ToString.Trim
+                                    ListaPlac.Oddelegowani = pole(2).ToString.Trim
                                 End If
 
                             Case "LPL_Tymczasowi".Trim.ToUpper
-                                If wartosc(2).ToString.Trim = "" Then
+                                If pole(2).ToString.Trim = "" Then
                                 Else
-                                    ListaPlac.Tymczasowi = wartosc(2).ToString.Trim
+                                    ListaPlac.Tymczasowi = pole(2).ToString.Trim
                                 End If
 
                             ' Unknown field names are ignored without an error.
@@ -138,7 +136,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                wynik = CDN_Err
+                wynik = Wynik_Logowania
             End If
         Else
             wynik = Module1.Return_Blad("Sesja wygasła.")

@@ -155,12 +155,12 @@ Partial Module GenerujDokumenty
                 Try
                     Dim Pracownicy As CDNPrac.Pracownicy = Sesja.CreateObject("CDN.Pracownicy")
                     Dim Pracownik As CDNPrac.Pracownik
-                    Dim _ClientCollection As CDNBase.ClientCollection
+                    Dim _Limity As CDNBase.ClientCollection
                     Pracownik = Pracownicy.Item("PRA_PraId=" & _PLN_PraId)
-                    _ClientCollection = Pracownik.Limity
+                    _Limity = Pracownik.Limity
                     ' Only the limit matching PLN_PlnId is removed, and only from the collection
                     ' of the employee loaded above.
-                    CType(_ClientCollection, CDNBase.IClientCollection).Delete("PLN_PlnId=" & _PLN_PlnId)
+                    CType(_Limity, CDNBase.IClientCollection).Delete("PLN_PlnId=" & _PLN_PlnId)
                     ' Nothing is stored until the session is saved.
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)

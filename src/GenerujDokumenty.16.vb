@@ -28,8 +28,7 @@ Partial Module GenerujDokumenty
     ''' "1.234.5" and also throws.
     ''' </summary>
     Private Function Dodatki_Literal_Liczba(_Wartosc As String) As String
-        Dim _Liczba As Decimal = Decimal.Parse(If(_Wartosc, "").Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture)
-        Return _Liczba.ToString(CultureInfo.InvariantCulture)
+        Return Decimal.Parse(If(_Wartosc, "").Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
     End Function
 
 #Region "Dodatki_per_Pracownik"
@@ -42,9 +41,9 @@ Partial Module GenerujDokumenty
 
             Dim _Pola As ArrayList = dekoduj_dane(_JSON)
 
-            Dim plik_sesji = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim _odp = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If plik_sesji = _Odp_OK Then
+            If _odp = _Odp_OK Then
 
                 Try
 
@@ -146,7 +145,7 @@ Partial Module GenerujDokumenty
             Else
 
                 ' A failed login result is returned unchanged.
-                dodaj_dodatki_per_pracownik = plik_sesji
+                dodaj_dodatki_per_pracownik = _odp
 
             End If
 
@@ -166,9 +165,9 @@ Partial Module GenerujDokumenty
 
             Dim _Pola As ArrayList = dekoduj_dane(_JSON)
 
-            Dim plik_sesji = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim _odp = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If plik_sesji = _Odp_OK Then
+            If _odp = _Odp_OK Then
 
                 Try
 
@@ -233,7 +232,7 @@ Partial Module GenerujDokumenty
 
             Else
 
-                edytuj_dodatki_per_pracownik = plik_sesji
+                edytuj_dodatki_per_pracownik = _odp
 
             End If
 
@@ -249,9 +248,9 @@ Partial Module GenerujDokumenty
 
         If Czy_Sessja_Aktywna(_KEY) = True Then
 
-            Dim plik_sesji = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim _odp = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If plik_sesji = _Odp_OK Then
+            If _odp = _Odp_OK Then
 
                 Try
 
@@ -272,7 +271,7 @@ Partial Module GenerujDokumenty
 
             Else
 
-                usun_dodatek_per_pracownik = plik_sesji
+                usun_dodatek_per_pracownik = _odp
 
             End If
 

@@ -69,7 +69,7 @@ Partial Module GenerujDokumenty
         If Czy_Sessja_Aktywna(_KEY) Then
             ' Each element holds the key at index 1 and the value at index 2. Both are read as
             ' strings and trimmed before use.
-            Dim _ser As ArrayList = dekoduj_dane(_JSON)
+            Dim _ListaParametrow As ArrayList = dekoduj_dane(_JSON)
 
             Dim _odp As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
@@ -81,7 +81,7 @@ Partial Module GenerujDokumenty
 
                     Dim _SrodekTrwaly As CDNSrtb.SrodekTrwaly = _SrodkiTrwale.AddNew()
 
-                    For Each _element In _ser
+                    For Each _element In _ListaParametrow
                         ' Keys are trimmed and upper-cased on both sides, so " srt_typ " matches
                         ' SrT_Typ. Keys not listed are ignored. Fields are applied in the order
                         ' the JSON gives them.

@@ -18,7 +18,7 @@ Partial Module GenerujDokumenty
 
             ' Decoding runs outside the Try and before login. If it throws, the exception reaches
             ' the caller and no logout is needed.
-            Dim _ArrayList As System.Collections.ArrayList = dekoduj_dane(_JSON)
+            Dim _ListaParametrow As System.Collections.ArrayList = dekoduj_dane(_JSON)
 
             Dim _Logowanie = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
             If _Logowanie = _Odp_OK Then
@@ -31,126 +31,126 @@ Partial Module GenerujDokumenty
 
                     ' Entries are applied in list order, so if a field name repeats, the later
                     ' value wins. Any exception inside the loop stops the update and skips Save.
-                    For Each _Element As Object In _ArrayList
+                    For Each _Element As Object In _ListaParametrow
 
                         ' The field name is at index 1 and the value at index 2. Names are trimmed
                         ' and compared case-insensitively, and names that match no branch are
                         ' ignored.
-                        Dim _item As String = _Element(1).ToString.Trim.ToUpper
-                        If _item = "SrT_Typ".Trim.ToUpper Then
+                        Dim _NazwaPola As String = _Element(1).ToString.Trim.ToUpper
+                        If _NazwaPola = "SrT_Typ".Trim.ToUpper Then
                             ' Plain text fields take the trimmed value as given, so an empty value
                             ' clears the field.
                             srTrw.Typ = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_Grupa".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Grupa".Trim.ToUpper Then
                             srTrw.Grupa = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_Lp".Trim.ToUpper Then
-                        ElseIf _item = "SrT_VaNID".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Lp".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_VaNID".Trim.ToUpper Then
                             ' For guarded fields like this one, an empty value leaves the stored
                             ' value unchanged instead of clearing it.
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.VaNId = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Dokument".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Dokument".Trim.ToUpper Then
                             srTrw.Dokument = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_DataZak".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_DataZak".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.DataZak = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_DataPrz".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_DataPrz".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.DataPrz = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_DataAmo".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_DataAmo".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.DataAmo = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_DataUmo".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_DataUmo".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.DataUmo = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Nazwa".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Nazwa".Trim.ToUpper Then
                             srTrw.Nazwa1 = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_KatID".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KatID".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.KatID = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Kategoria".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Kategoria".Trim.ToUpper Then
                             srTrw.KategoriaOpis = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_KRST".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KRST".Trim.ToUpper Then
                             srTrw.KRST = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_NrInwent".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_NrInwent".Trim.ToUpper Then
                             srTrw.NrInwent = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_WartoscBilan".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_WartoscBilan".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.WartoscBilan = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_WartoscKoszt".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_WartoscKoszt".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.WartoscKoszt = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Bilansowa".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Bilansowa".Trim.ToUpper Then
                             ' For IIf fields, an empty value writes a default (0 here) rather than
                             ' keeping the current value.
                             srTrw.Bilansowa = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_UlgaInwestyc".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_UlgaInwestyc".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.UlgaInwestyc = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Metoda".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Metoda".Trim.ToUpper Then
                             ' Metoda and MetodaBil default to 1 on an empty value, not 0.
                             srTrw.Metoda = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 1)
-                        ElseIf _item = "SrT_MetodaBil".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_MetodaBil".Trim.ToUpper Then
                             srTrw.MetodaBil = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 1)
-                        ElseIf _item = "SrT_Stawka".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Stawka".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.Stawka = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_StawkaBil".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_StawkaBil".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.StawkaBil = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Wspolczynnik".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Wspolczynnik".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.Wspolczynnik = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_WspolczynnikBil".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_WspolczynnikBil".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.WspolczynnikBil = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Sezonowy".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Sezonowy".Trim.ToUpper Then
                             srTrw.Sezonowy = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_SezonowyBil".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_SezonowyBil".Trim.ToUpper Then
                             srTrw.SezonowyBil = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_PrcID".Trim.ToUpper Then
-                        ElseIf _item = "SrT_PrcNazwisko".Trim.ToUpper Then
-                        ElseIf _item = "SrT_KontoGl".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_PrcID".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_PrcNazwisko".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KontoGl".Trim.ToUpper Then
                             srTrw.KontoGl = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_KontoUm".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KontoUm".Trim.ToUpper Then
                             srTrw.KontoUm = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_KontoAmKoszt".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KontoAmKoszt".Trim.ToUpper Then
                             srTrw.KontoAmKoszt = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_KontoAmRozn".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_KontoAmRozn".Trim.ToUpper Then
                             srTrw.KontoAmRozn = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_DataLikw".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_DataLikw".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.DataLikw = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Stan".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Stan".Trim.ToUpper Then
                             srTrw.Stan = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_Likwidacja".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Likwidacja".Trim.ToUpper Then
                             srTrw.Likwidacja = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_LikwDokument".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_LikwDokument".Trim.ToUpper Then
                             srTrw.LikwDokument = _Element(2).ToString.Trim
-                        ElseIf _item = "SrT_LikwDekID".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_LikwDekID".Trim.ToUpper Then
                             If _Element(2).ToString.Trim <> "" Then
                                 srTrw.LikwDekID = _Element(2).ToString.Trim
                             End If
-                        ElseIf _item = "SrT_Rodzaj".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Rodzaj".Trim.ToUpper Then
                             srTrw.Rodzaj = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_WZestawie".Trim.ToUpper Then
-                        ElseIf _item = "SrT_WBudowie".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_WZestawie".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_WBudowie".Trim.ToUpper Then
                             srTrw.WBudowie = IIf(_Element(2).ToString.Trim <> "", _Element(2).ToString.Trim, 0)
-                        ElseIf _item = "SrT_Opis".Trim.ToUpper Then
+                        ElseIf _NazwaPola = "SrT_Opis".Trim.ToUpper Then
                             srTrw.Opis = _Element(2).ToString.Trim
                         End If
 

@@ -88,11 +88,11 @@ Partial Module GenerujDokumenty
                     ' The session row must match the key, be unarchived (Arch=0) and have an
                     ' expiry not earlier than the current local time, formatted as yyyy-MM-dd
                     ' HH:mm:ss. Doubling quotes keeps a key containing an apostrophe a literal.
-                    Dim tabSTEAM As DataTable = Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
-                    If tabSTEAM.Rows.Count > 0 Then
-                        Dim BazyOk As Object = Sesja.CreateObject("CDN.BAZY")
+                    Dim sesja_zadanie As DataTable = Tabela_Select_Local("*", "JK_Session", "JK_Session_KEY='" & Replace(_KEY, "'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
+                    If sesja_zadanie.Rows.Count > 0 Then
+                        Dim Bazy As Object = Sesja.CreateObject("CDN.BAZY")
                         Dim baz As CDNHeal.Baza
-                        baz = BazyOk.item("Baz_Nazwa='" & tabSTEAM.Rows(0)("JK_Session_Baza") & "'")
+                        baz = Bazy.item("Baz_Nazwa='" & sesja_zadanie.Rows(0)("JK_Session_Baza") & "'")
                         ' The start database is the one recorded in the caller's session row.
                         op.Startowa = baz
                     Else

@@ -26,9 +26,9 @@ Partial Module GenerujDokumenty
         ' If sign-in fails, its reply is passed back unchanged and no sign-out is attempted.
         If wynik_logowania = _Odp_OK Then
             Try
-                Dim samochod As CDNSrtb.Samochody
-                samochod = Sesja.CreateObject("CDN.Samochody")
-                samochod.Delete("AuE_AuEID=" & _AuE_AuEID)
+                Dim Samochody As CDNSrtb.Samochody
+                Samochody = Sesja.CreateObject("CDN.Samochody")
+                Samochody.Delete("AuE_AuEID=" & _AuE_AuEID)
                 ' Save runs before Wylogowanie_Z_Optimy so the deletion is written while the
                 ' session is still signed in.
                 Sesja.Save()
@@ -105,7 +105,7 @@ Partial Module GenerujDokumenty
 
 
     End Function
-    Public Function edytuj_forme_platnosci(_BRa_BRaID As Integer, ByVal _JSON As String, _Funkcja_Wolajaca As String, _form As Object, ByVal _KEY As String) As String
+    Public Function edytuj_forme_platnosci(_FPl_FPlId As Integer, ByVal _JSON As String, _Funkcja_Wolajaca As String, _form As Object, ByVal _KEY As String) As String
         _writeFileLOG(_Funkcja_Wolajaca & " (_JSON = " & _JSON & ")", _form)
 
         If Czy_Sessja_Aktywna(_KEY) = False Then
@@ -124,7 +124,7 @@ Partial Module GenerujDokumenty
                 Dim _formaPlatnosci As OP_KASBOLib.FormaPlatnosci
                 ' The existing record is loaded by the given ID. If no record matches, the
                 ' exception from that lookup becomes an error reply.
-                _formaPlatnosci = fp.Item("FPl_FPlId=" & _BRa_BRaID)
+                _formaPlatnosci = fp.Item("FPl_FPlId=" & _FPl_FPlId)
 
                 For Each element As Object In dane
                     Select Case element(1).ToString.Trim.ToUpper
@@ -158,7 +158,7 @@ Partial Module GenerujDokumenty
 
     End Function
 
-    Public Function usun_forme_platnosci(ByVal _BRa_BRaID As Integer, _Funkcja_Wolajaca As String, _form As Object, ByVal _KEY As String) As String
+    Public Function usun_forme_platnosci(ByVal _FPl_FPlId As Integer, _Funkcja_Wolajaca As String, _form As Object, ByVal _KEY As String) As String
 
         If Czy_Sessja_Aktywna(_KEY) = False Then
             Return Return_Blad("Sesja wygasła.")
@@ -172,7 +172,7 @@ Partial Module GenerujDokumenty
                 Dim fp As OP_KASBOLib.FormyPlatnosci = Sesja.CreateObject("CDN.FormyPlatnosci")
                 ' The delete is filtered by the passed ID. The change only takes effect after the
                 ' Save that follows.
-                fp.Delete("FPl_FPlId=" & _BRa_BRaID)
+                fp.Delete("FPl_FPlId=" & _FPl_FPlId)
                 Sesja.Save()
                 Wylogowanie_Z_Optimy(_form)
                 wynikXML = Return_OK()

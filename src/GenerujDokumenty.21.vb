@@ -19,8 +19,8 @@ Partial Module GenerujDokumenty
                     Dim RaportyKB As OP_KASBOLib.RaportyKB
                     RaportyKB = Sesja.CreateObject("CDN.RaportyKB")
 
-                    Dim RaportKB_new As OP_KASBOLib.RaportKB
-                    RaportKB_new = RaportyKB.Item("BRp_BRpID=" & _BRp_BRpID)
+                    Dim RaportKB As OP_KASBOLib.RaportKB
+                    RaportKB = RaportyKB.Item("BRp_BRpID=" & _BRp_BRpID)
 
                     For Each el_pola As Object In ArrayLista_dane
                         ' Each entry carries the field name at index 1 and the value at index 2;
@@ -35,27 +35,27 @@ Partial Module GenerujDokumenty
                                     ' throws and ends up as an error reply from the Catch below,
                                     ' with nothing saved.
                                     Dim BRa_BRaID As Integer = Integer.Parse(el_pola(2).ToString.Trim, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture)
-                                    RaportKB_new.Rachunek = Sesja.CreateObject("CDN.Rachunki").Item("BRa_BRaID=" & BRa_BRaID)
+                                    RaportKB.Rachunek = Sesja.CreateObject("CDN.Rachunki").Item("BRa_BRaID=" & BRa_BRaID)
                                 End If
 
                             Case "BRp_NumerObcy".Trim.ToUpper
                                 If el_pola(2).ToString.Trim <> "" Then
-                                    RaportKB_new.NumerObcy = el_pola(2).ToString.Trim
+                                    RaportKB.NumerObcy = el_pola(2).ToString.Trim
                                 End If
 
                             Case "BRp_DataDok".Trim.ToUpper
                                 If el_pola(2).ToString.Trim <> "" Then
-                                    RaportKB_new.DataOtw = el_pola(2).ToString.Trim
+                                    RaportKB.DataOtw = el_pola(2).ToString.Trim
                                 End If
 
                             Case "BRp_DataZam".Trim.ToUpper
                                 If el_pola(2).ToString.Trim <> "" Then
-                                    RaportKB_new.DataZam = el_pola(2).ToString.Trim
+                                    RaportKB.DataZam = el_pola(2).ToString.Trim
                                 End If
 
                             Case "BRp_Zamkniety".Trim.ToUpper
                                 If el_pola(2).ToString.Trim <> "" Then
-                                    RaportKB_new.Zamkniety = el_pola(2).ToString.Trim
+                                    RaportKB.Zamkniety = el_pola(2).ToString.Trim
                                 End If
 
                         End Select
@@ -65,7 +65,7 @@ Partial Module GenerujDokumenty
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
 
-                    edytuj_raport_KB = Return_OK_Tekst("{""BRp_BRpID"":" & RaportKB_new.ID & "}")
+                    edytuj_raport_KB = Return_OK_Tekst("{""BRp_BRpID"":" & RaportKB.ID & "}")
 
                 Catch ex As Exception
                     ' Logging out here as well keeps a failed edit from leaving the Optima login

@@ -31,7 +31,7 @@ Partial Module GenerujDokumenty
                     Dim ZapisKB As OP_KASBOLib.ZapisKB = ZapisyKB("BZp_BZpID=" & _BZp_BZpID)
                     ' The numerator is read once before the loop, so the register and document
                     ' definition set below go to the same object.
-                    Dim Znumerator As OP_KASBOLib.Numerator = ZapisKB.Numerator
+                    Dim NumeratorKB As OP_KASBOLib.Numerator = ZapisKB.Numerator
 
                     For Each Pole As Object In _Pola_Aktualizowane
 
@@ -58,7 +58,7 @@ Partial Module GenerujDokumenty
                                     ZapisKB.Rachunek = Rachunek
                                     ' The numbering register follows the symbol of the newly
                                     ' assigned account.
-                                    Znumerator.Rejestr = Rachunek.Symbol
+                                    NumeratorKB.Rejestr = Rachunek.Symbol
 
                                 Case "BZp_Typ".Trim.ToUpper
                                     ZapisKB.Typ = CInt(Pole(2).ToString.Trim)
@@ -69,8 +69,8 @@ Partial Module GenerujDokumenty
                                 Case "BZp_KartaDW".Trim.ToUpper
                                     ZapisKB.KartaKrDW = CDate(Pole(2).ToString.Trim)
                                 Case "BZp_DDfID".Trim.ToUpper
-                                    Dim _DDfID As CDNHeal.DefinicjaDokumentu = Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_DDfID=" & CInt(Pole(2).ToString.Trim))
-                                    Znumerator.DefinicjaDokumentu = _DDfID
+                                    Dim DefDokumentu As CDNHeal.DefinicjaDokumentu = Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_DDfID=" & CInt(Pole(2).ToString.Trim))
+                                    NumeratorKB.DefinicjaDokumentu = DefDokumentu
                                 Case "BZp_NumerObcy".Trim.ToUpper
                                     ZapisKB.NumerObcy = Pole(2).ToString.Trim
                                 Case "BZp_PodmiotTyp".Trim.ToUpper
@@ -167,7 +167,7 @@ Partial Module GenerujDokumenty
                     Call Wylogowanie_Z_Optimy(_form)
 
                     ' Returns the entry id as JSON, e.g. {"BZp_BZpID":123}.
-                    _Odp = Return_OK_Tekst("{""" & "BZp_BZpID" & """:" & ZapisKB.ID & "}")
+                    _Odp = Return_OK_Tekst("{""BZp_BZpID"":" & ZapisKB.ID & "}")
                 Catch ex As Exception
                     Call Wylogowanie_Z_Optimy(_form)
                     ' Only the exception message is returned to the caller.

@@ -20,9 +20,9 @@ Partial Module GenerujDokumenty
 
         ' An expired key returns an error without logging in.
         If Czy_Sessja_Aktywna(_KEY) Then
-            Dim _log_srodek As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim wynik_logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If _log_srodek = _Odp_OK Then
+            If wynik_logowania = _Odp_OK Then
 
                 Try
                     Dim rejestr As CDNRVAT.RejestryVAT = Sesja.CreateObject("CDN.RejestryVat")
@@ -39,7 +39,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                ret_val = _log_srodek
+                ret_val = wynik_logowania
             End If
         Else
             ret_val = Return_Blad("Sesja wygasła.")
@@ -63,9 +63,9 @@ Partial Module GenerujDokumenty
         Dim ret_val As String = ""
 
         If Czy_Sessja_Aktywna(_KEY) Then
-            Dim _log_srodek As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim wynik_logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If _log_srodek = _Odp_OK Then
+            If wynik_logowania = _Odp_OK Then
 
                 Try
 
@@ -77,18 +77,18 @@ Partial Module GenerujDokumenty
 
                     Dim wartosc As String = ""
 
-                    For Each Json_Pole_Spol As Object In Json_NAG
+                    For Each Json_Pole As Object In Json_NAG
                         ' Header values are trimmed and upper-cased, so every text field, such as
                         ' names, register and address, is stored in upper case. Amount-line values
                         ' below keep their case.
-                        wartosc = Json_Pole_Spol(2).ToString.Trim.ToUpper
+                        wartosc = Json_Pole(2).ToString.Trim.ToUpper
 
                         ' Empty values are skipped, so a field sent as "" keeps its default from
                         ' AddNew and cannot be cleared this way.
                         If wartosc <> "" Then
                             ' Each JSON entry holds the field name at index 1 and the value at
                             ' index 2. Names match without regard to case or surrounding spaces.
-                            Select Case Json_Pole_Spol(1).ToString.Trim.ToUpper
+                            Select Case Json_Pole(1).ToString.Trim.ToUpper
 
                                 Case "EDN_Typ".Trim.ToUpper
                                     ed_item.Typ = CType(wartosc, Integer)
@@ -228,15 +228,13 @@ Partial Module GenerujDokumenty
 
                         Dim Json_Element = CType(dekoduj_dane(_JSON_Elem), Collections.ArrayList)
 
-                        Dim wa As Object
                         Dim wartosc_kw As String = ""
 
-                        For Each Json_Pole_Spol As Object In Json_Element
-                            wa = Json_Pole_Spol(2).ToString.Trim.ToUpper
-                            wartosc_kw = Json_Pole_Spol(2).ToString.Trim
+                        For Each Json_Pole As Object In Json_Element
+                            wartosc_kw = Json_Pole(2).ToString.Trim
 
                             If wartosc_kw <> "" Then
-                                Select Case Json_Pole_Spol(1).ToString.Trim.ToUpper
+                                Select Case Json_Pole(1).ToString.Trim.ToUpper
 
                                     Case "Kdd_KontoWn".Trim.ToUpper
                                         kwota_dod.Segment1 = wartosc_kw
@@ -280,7 +278,7 @@ Partial Module GenerujDokumenty
                     Wylogowanie_Z_Optimy(_form)
                     ' The ID is read after the save and returned as JSON, for example
                     ' {"EDN_EDNID":123}.
-                    ret_val = Return_OK_Tekst(("{" & """EDN_EDNID"":" & ed_item.ID & "}"))
+                    ret_val = Return_OK_Tekst("{""EDN_EDNID"":" & ed_item.ID & "}")
 
                 Catch ex As Exception
                     ' Logout runs on the error path too, so the shared session is released
@@ -290,7 +288,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                ret_val = _log_srodek
+                ret_val = wynik_logowania
             End If
         Else
             ret_val = Return_Blad("Sesja wygasła.")
@@ -309,9 +307,9 @@ Partial Module GenerujDokumenty
         Dim ret_val As String = ""
 
         If Czy_Sessja_Aktywna(_KEY) Then
-            Dim _log_srodek As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim wynik_logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-            If _log_srodek = _Odp_OK Then
+            If wynik_logowania = _Odp_OK Then
 
                 Try
                     Dim ED As CDNRVAT.EwidencjeDodatkowe = CType(Sesja.CreateObject("CDN.EwidencjeDodatkowe"), CDNRVAT.EwidencjeDodatkowe)
@@ -327,7 +325,7 @@ Partial Module GenerujDokumenty
                 End Try
 
             Else
-                ret_val = _log_srodek
+                ret_val = wynik_logowania
             End If
         Else
             ret_val = Return_Blad("Sesja wygasła.")

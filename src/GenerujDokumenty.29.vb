@@ -52,7 +52,6 @@ Partial Module GenerujDokumenty
                     Dim _Lista_Nag As Collections.ArrayList
                     Dim _Lista_Elem As Collections.ArrayList
 
-                    Dim _Typ_Pola As String
                     Dim _Nazwa_Pola As String
 
                     ' The new booking lives only in Sesja until Sesja.Save; an exception before
@@ -191,7 +190,6 @@ Partial Module GenerujDokumenty
                         ' For example, "000001__DeE_Kwota" becomes "DEE_KWOTA". The prefix is not
                         ' used to group fields.
                         _Nazwa_Pola = Mid(element(1).ToString.Trim.ToUpper, Len("000001__") + 1)
-                        _Typ_Pola = Mid(element(1).ToString.Trim.ToUpper, Len("000001__") + 1)
                         If _Nazwa_Pola = "DeE_Lp".Trim.ToUpper Then
                             _DekretElement = DirectCast(_DekretyElementy.AddNew, CDNKH.DekretElement)
                             If element(2).ToString.Trim <> "" Then
@@ -296,11 +294,11 @@ Partial Module GenerujDokumenty
                                     ' The account is created in a separate session and saved at
                                     ' once. Because that happens before Sesja.Save, it stays even
                                     ' if the booking fails later.
-                                    Dim _Conf As CDNBase.ISession = Login.CreateSession()
-                                    Dim _Sprt As CDNKH.Konta = _Conf.CreateObject("CDN.Konta")
-                                    Dim _Sp_element As CDNKH.Konto
-                                    _Sp_element = _Sprt.AddNew()
-                                    _Sp_element.OkresId = _Acc_OObId
+                                    Dim _Sesja_Konta As CDNBase.ISession = Login.CreateSession()
+                                    Dim _Konta As CDNKH.Konta = _Sesja_Konta.CreateObject("CDN.Konta")
+                                    Dim _Nowe_Konto As CDNKH.Konto
+                                    _Nowe_Konto = _Konta.AddNew()
+                                    _Nowe_Konto.OkresId = _Acc_OObId
 
                                     Dim _Slowniki = Sesja.CreateObject("CDN.Konta")
                                     ' The parent number is everything before the last "-":
@@ -308,24 +306,24 @@ Partial Module GenerujDokumenty
                                     ' throw, and a missing parent makes k_konto.ID fail. Either
                                     ' way the call ends with an error.
                                     Dim k_konto As CDNKH.Konto = _Slowniki.Item("ACC_OOBid = " & CInt(_Acc_OObId) & " and  ACC_Numer='" & Mid(element(2).ToString.Trim.ToUpper, 1, InStrRev(element(2).ToString.Trim.ToUpper, "-") - 1).Replace("'", "''") & "'")
-                                    _Sp_element.ParId = k_konto.ID
+                                    _Nowe_Konto.ParId = k_konto.ID
 
                                     ' With the flag at 1, the sub-account is tied to the booking's
                                     ' subject. It takes name and acronym from the header, so
                                     ' DeN_PodmiotTyp and DeN_PodmiotId must come earlier in the
                                     ' header.
                                     If Kto_WN = 1 Then
-                                        _Sp_element.SlownikTyp = _Dekret.PodmiotTyp
-                                        _Sp_element.SlownikId = _Dekret.PodmiotID
-                                        _Sp_element.Nazwa = _Dekret.Podmiot.Nazwa1
-                                        _Sp_element.Segment = _Dekret.Podmiot.Akronim
+                                        _Nowe_Konto.SlownikTyp = _Dekret.PodmiotTyp
+                                        _Nowe_Konto.SlownikId = _Dekret.PodmiotID
+                                        _Nowe_Konto.Nazwa = _Dekret.Podmiot.Nazwa1
+                                        _Nowe_Konto.Segment = _Dekret.Podmiot.Akronim
                                     Else
                                         ' Otherwise the new account's name is just its own
                                         ' upper-cased number.
-                                        _Sp_element.Nazwa = element(2).ToString.Trim.ToUpper
+                                        _Nowe_Konto.Nazwa = element(2).ToString.Trim.ToUpper
                                     End If
 
-                                    _Conf.Save()
+                                    _Sesja_Konta.Save()
 
                                     ' The account is read again through Sesja, so the line gets an
                                     ' object from the same session that saves the booking.
@@ -343,32 +341,32 @@ Partial Module GenerujDokumenty
                                     _DekretElement.PodmiotKontaOK(_KontoMa)
                                     _DekretElement.KontoMa = _KontoMa
                                 Catch ex As Exception
-                                    Dim _Conf As CDNBase.ISession = Login.CreateSession()
-                                    Dim _Sprt As CDNKH.Konta = _Conf.CreateObject("CDN.Konta")
-                                    Dim _Sp_element As CDNKH.Konto
-                                    _Sp_element = _Sprt.AddNew()
-                                    _Sp_element.OkresId = _Acc_OObId
+                                    Dim _Sesja_Konta As CDNBase.ISession = Login.CreateSession()
+                                    Dim _Konta As CDNKH.Konta = _Sesja_Konta.CreateObject("CDN.Konta")
+                                    Dim _Nowe_Konto As CDNKH.Konto
+                                    _Nowe_Konto = _Konta.AddNew()
+                                    _Nowe_Konto.OkresId = _Acc_OObId
 
                                     Dim _Slowniki = Sesja.CreateObject("CDN.Konta")
                                     ' Parent number is everything before the last "-"; the same
                                     ' failure cases as for the Wn side apply.
                                     Dim k_konto As CDNKH.Konto = _Slowniki.Item("ACC_OOBid = " & CInt(_Acc_OObId) & " and  ACC_Numer='" & Mid(element(2).ToString.Trim.ToUpper, 1, InStrRev(element(2).ToString.Trim.ToUpper, "-") - 1).Replace("'", "''") & "'")
-                                    _Sp_element.ParId = k_konto.ID
+                                    _Nowe_Konto.ParId = k_konto.ID
 
                                     ' The subject's name and acronym come from the header, so the
                                     ' header must name the subject.
                                     If Kto_MA = 1 Then
-                                        _Sp_element.SlownikTyp = _Dekret.PodmiotTyp
-                                        _Sp_element.SlownikId = _Dekret.PodmiotID
-                                        _Sp_element.Nazwa = _Dekret.Podmiot.Nazwa1
-                                        _Sp_element.Segment = _Dekret.Podmiot.Akronim
+                                        _Nowe_Konto.SlownikTyp = _Dekret.PodmiotTyp
+                                        _Nowe_Konto.SlownikId = _Dekret.PodmiotID
+                                        _Nowe_Konto.Nazwa = _Dekret.Podmiot.Nazwa1
+                                        _Nowe_Konto.Segment = _Dekret.Podmiot.Akronim
                                     Else
-                                        _Sp_element.Nazwa = element(2).ToString.Trim.ToUpper
+                                        _Nowe_Konto.Nazwa = element(2).ToString.Trim.ToUpper
                                     End If
 
                                     ' Saved on its own session ahead of the booking, so the
                                     ' account stays even if the booking fails.
-                                    _Conf.Save()
+                                    _Sesja_Konta.Save()
 
                                     Dim _KontoMa = Sesja.CreateObject("CDN.Konta").Item("ACC_OOBid = " & CInt(_Acc_OObId) & " and  ACC_Numer='" & element(2).ToString.Trim.ToUpper.Replace("'", "''") & "'")
                                     _DekretElement.KontoMa = _KontoMa

@@ -11,7 +11,7 @@ Partial Module GenerujDokumenty
             If Wynik_Logowania = _Odp_OK Then
                 Try
                     Dim Dekrety As CDNKH.Dekrety = CType(Sesja.CreateObject("CDN.DEKRETY"), CDNKH.Dekrety)
-                    Dekrety.Delete("DeN_DeNId=" & CStr(_DeN_DeNId))
+                    Dekrety.Delete("DeN_DeNId=" & _DeN_DeNId)
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
                     usun_dekret_KH = Return_OK()
@@ -33,7 +33,7 @@ Partial Module GenerujDokumenty
             If Wynik_Logowania = _Odp_OK Then
                 Try
                     Dim Zestawienia As Object = Sesja.CreateObject("CDN.ZestawieniaKH")
-                    Zestawienia.Item("ZKN_ZKNId=" & CStr(_ZKN_ZKNId)).Przelicz()
+                    Zestawienia.Item("ZKN_ZKNId=" & _ZKN_ZKNId).Przelicz()
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
                     przelicz_Zestawienie_KH = Return_OK()

@@ -119,7 +119,7 @@ Partial Module GenerujDokumenty
                         ElseIf _nazwa_pola_tabela = "Knt_NrDomu".Trim.ToUpper Then
                             Kontrahent.Adres.NrDomu = o(2).ToString().Trim
 
-                        ElseIf _nazwa_pola_tabela = "Knt_NrLokalu".Trim.Trim.ToUpper Then
+                        ElseIf _nazwa_pola_tabela = "Knt_NrLokalu".Trim.ToUpper Then
                             Kontrahent.Adres.NrLokalu = o(2).ToString().Trim
 
                         ElseIf _nazwa_pola_tabela = "Knt_PowiazanyUoV".Trim.ToUpper Then

@@ -68,7 +68,7 @@ Partial Module GenerujDokumenty
                                 pKontr.Adres.Ulica = it(2).ToString.Trim
                             Case "Knt_NrDomu".Trim.ToUpper
                                 pKontr.Adres.NrDomu = it(2).ToString.Trim
-                            Case "Knt_NrLokalu".Trim.Trim.ToUpper
+                            Case "Knt_NrLokalu".Trim.ToUpper
                                 pKontr.Adres.NrLokalu = it(2).ToString.Trim
                             Case "Knt_PowiazanyUoV".Trim.ToUpper
                                 pKontr.PowiazanyUoV = it(2).ToString.Trim

@@ -23,12 +23,12 @@ Partial Module GenerujDokumenty
         _writeFileLOG(_Funkcja_Wolajaca & " (_JSON = " & _JSON & ")", _form)
         ' An expired key is answered before the JSON is decoded or any login is tried.
         If Czy_Sessja_Aktywna(_KEY) = True Then
-            Dim _ppp_form As String
+            Dim _odp_Logowanie As String
             Dim _Dane_Umowa As ArrayList = dekoduj_dane(_JSON)
-            _ppp_form = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            _odp_Logowanie = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
             ' A failed login returns the login's own response unchanged, and no logout is
             ' attempted.
-            If _ppp_form = _Odp_OK Then
+            If _odp_Logowanie = _Odp_OK Then
                 Try
                     Dim _Obj_Pracownicy As CDNPrac.Pracownicy = Sesja.CreateObject("CDN.Pracownicy")
                     Dim objNumer As New OP_KASBOLib.Numerator
@@ -43,7 +43,7 @@ Partial Module GenerujDokumenty
                     For Each Rekord In _Dane_Umowa
                         _Pole = Rekord(1).ToString.Trim
                         _Wartosc = Rekord(2).ToString.Trim
-                        Select Case _Pole.Trim.ToUpper()
+                        Select Case _Pole.ToUpper()
                             ' Every other field writes to the contract created here, so UMW_PraId
                             ' must come before them in the input. A field that arrives earlier
                             ' throws, and the outer Catch logs out and returns the error. A second
@@ -68,9 +68,7 @@ Partial Module GenerujDokumenty
                                 If Not Rekord(2).ToString.Trim = "" Then
                                     Try
                                         objNumer = _Umowa.Numerator
-                                        Dim _ppp As String = ""
                                     Catch ex As Exception
-                                        Dim _ppp As String = ""
                                     End Try
                                 End If
                             Case "UMW_TwpId".Trim.ToUpper()
@@ -87,7 +85,6 @@ Partial Module GenerujDokumenty
                                         Dim objTytUmow As CDNSlow.TytUmowyColl = Sesja.CreateObject("CDN.TytUmowyColl")
                                         _Umowa.TumId = objTytUmow("TUM_TumId = " + CInt(Rekord(2).ToString.Trim).ToString(System.Globalization.CultureInfo.InvariantCulture))
                                     Catch ex As Exception
-                                        Dim _ppp As String = ""
                                     End Try
                                 End If
                             Case "UMW_TyuId".Trim.ToUpper()
@@ -97,7 +94,6 @@ Partial Module GenerujDokumenty
                                     Try
                                         _Umowa.Ubezp.TyUb4 = Sesja.CreateObject("CDN.TyUb4Coll").Item("TYU_TyuId = " + CInt(Rekord(2).ToString.Trim).ToString(System.Globalization.CultureInfo.InvariantCulture))
                                     Catch ex As Exception
-                                        Dim _ppp As String = ""
                                     End Try
                                 End If
                             Case "UMW_ListaPlacSymbol".Trim.ToUpper()
@@ -107,7 +103,6 @@ Partial Module GenerujDokumenty
                                     Try
                                         _Umowa.ListaPlacSymbol = Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_DDfID = " + CInt(Rekord(2).ToString.Trim).ToString(System.Globalization.CultureInfo.InvariantCulture))
                                     Catch ex As Exception
-                                        Dim _ppp As String = ""
                                     End Try
                                 End If
                             Case "UMW_DataOd".Trim.ToUpper()
@@ -301,9 +296,6 @@ Partial Module GenerujDokumenty
                                 End If
                             ' Fields not listed above are ignored rather than rejected.
                             Case Else
-                                Dim _wartosc_2 As String = Rekord(2).ToString.Trim
-                                Dim _wartosc_1 As String = Rekord(1).ToString.Trim
-                                Dim _ppp As String = ""
                         End Select
                     Next
                     ' Saving happens once, after all fields are applied, and only when UMW_PraId made a contract.
@@ -320,7 +312,7 @@ Partial Module GenerujDokumenty
                     Return Return_Blad(ex.Message)
                 End Try
             Else
-                Return _ppp_form
+                Return _odp_Logowanie
             End If
         Else
             ' Expired-session error.

@@ -26,7 +26,7 @@ Partial Module GenerujDokumenty
         If Czy_Sessja_Aktywna(_KEY) = True Then
             ' Each element is read below by position: index 1 is the column name and index 2 is
             ' its value.
-            Dim LBN As ArrayList = dekoduj_dane(_JSON)
+            Dim lista_JSON As ArrayList = dekoduj_dane(_JSON)
 
             ' Any reply other than _Odp_OK is passed back unchanged as the result.
             Dim odp_logowania_optima As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
@@ -35,13 +35,13 @@ Partial Module GenerujDokumenty
                     Dim Pracownicy As CDNPrac.Pracownicy = Sesja.CreateObject("CDN.Pracownicy")
                     ' The deletion runs in a separate session. Its Save comes after the new
                     ' contract is built, so a failure before that keeps the old contract.
-                    Dim PracownikSesjaodkasuj As CDNBase.AdoSession = Login.CreateSession
+                    Dim SesjaUsuwania As CDNBase.AdoSession = Login.CreateSession
 
                     Try
-                        Dim Pracownicy22 As CDNPrac.Pracownicy = PracownikSesjaodkasuj.CreateObject("CDN.Pracownicy")
+                        Dim Pracownicy_WUsun As CDNPrac.Pracownicy = SesjaUsuwania.CreateObject("CDN.Pracownicy")
 
                         '------------------------------- USUWANIE UMOWY -------------------------------
-                        Dim PracownikWUsun As CDNPrac.Pracownik = Pracownicy22.Item("PRA_PraId=" & _PRA_PraId)
+                        Dim PracownikWUsun As CDNPrac.Pracownik = Pracownicy_WUsun.Item("PRA_PraId=" & _PRA_PraId)
 
                         Dim listaUmow_WUsun As Object = PracownikWUsun.Umowy
 
@@ -70,306 +70,303 @@ Partial Module GenerujDokumenty
                     ' Column names are trimmed and upper-cased on both sides, so matching ignores
                     ' case and surrounding spaces. A blank value leaves the field as AddNew set
                     ' it. If a column appears twice, the later non-blank value wins.
-                    For Each eactument In LBN
-                        Dim column_name As String = eactument(1).ToString.Trim.ToUpper
+                    For Each Rekord In lista_JSON
+                        Dim column_name As String = Rekord(1).ToString.Trim.ToUpper
 
                         If column_name = "UMW_DzlId".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.DzlId = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.DzlId = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_TwpId".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' A value that is not an integer throws from Integer.Parse and
                                 ' aborts the whole call through the outer Catch. The same applies
                                 ' to UMW_TyuId and UMW_ListaPlacSymbol. The lookup objects are
                                 ' created from Sesja, the same session as the contract.
-                                Umowa.Skladnik.TypSkladnika = Sesja.CreateObject("CDNPlCfg.TypySkladnikow").item("TWP_TwpId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
+                                Umowa.Skladnik.TypSkladnika = Sesja.CreateObject("CDNPlCfg.TypySkladnikow").item("TWP_TwpId = " & Integer.Parse(Rekord(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
 
                             End If
 
                         ElseIf column_name = "UMW_TumId".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' Unlike the other lookups, a bad or unknown UMW_TumId is
                                 ' swallowed and the title is left unset. The contract is still
                                 ' saved.
                                 Try
                                     Dim TytulUmowy As CDNSlow.TytUmowyColl = Sesja.CreateObject("CDN.TytUmowyColl")
-                                    Dim TT As Object = TytulUmowy.Item("TUM_TumId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
-                                    Umowa.TumId = TT
+                                    Umowa.TumId = TytulUmowy.Item("TUM_TumId = " & Integer.Parse(Rekord(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                                 Catch ex As Exception
-                                    Dim blad As Object = ""
                                 End Try
                             End If
 
 
                         ElseIf column_name = "UMW_TyuId".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.TyUb4 = Sesja.CreateObject("CDN.TyUb4Coll").Item("TYU_TyuId = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.TyUb4 = Sesja.CreateObject("CDN.TyUb4Coll").Item("TYU_TyuId = " & Integer.Parse(Rekord(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                             End If
 
                         ElseIf column_name = "UMW_ListaPlacSymbol".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' The value is a DDf_DDfID number, not a symbol. The property
                                 ' receives the document definition object found by that id.
-                                Umowa.ListaPlacSymbol = Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_DDfID = " & Integer.Parse(eactument(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
+                                Umowa.ListaPlacSymbol = Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_DDfID = " & Integer.Parse(Rekord(2).ToString.Trim, System.Globalization.CultureInfo.InvariantCulture))
                             End If
 
                         ElseIf column_name = "UMW_DataOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' Dates and other scalars are passed as trimmed strings and left
                                 ' to the COM property to convert. A value it cannot convert throws
                                 ' and aborts the call.
-                                Umowa.Okres.Od = eactument(2).ToString.Trim
+                                Umowa.Okres.Od = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_DataDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Okres.Do = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Okres.Do = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Tytul".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Tytul = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Tytul = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Wartosc".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Wartosc = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Wartosc = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Rodzaj".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Rodzaj = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Rodzaj = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Splacono".Trim.ToUpper Then
                             ' UMW_Splacono and UMW_Splacona are separate keys and set different
                             ' properties, Splacono and Splacona.
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Splacono = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Splacono = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_WgBrutto".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.WgBrutto = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.WgBrutto = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestZUS".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.JestZUS = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.JestZUS = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Brutto".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Brutto = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Brutto = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Fis".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' The key UMW_Fis maps to the property FIS.
-                                Umowa.FIS = eactument(2).ToString.Trim
+                                Umowa.FIS = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Zus".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.ZUS = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.ZUS = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_PomnZUS".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.PomnZUS = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.PomnZUS = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_StawkaPodatku".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.StawkaPodatku = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.StawkaPodatku = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_KosztyKwota".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.KosztyKwota = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.KosztyKwota = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_KosztyProc".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' The key UMW_KosztyProc maps to KosztyProcent, not to a property
                                 ' of the same name.
-                                Umowa.KosztyProcent = eactument(2).ToString.Trim
+                                Umowa.KosztyProcent = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZusOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
+                            If Rekord(2).ToString.Trim <> "" Then
                                 ' The columns from here on set values on Umowa.Ubezp rather than
                                 ' on Umowa itself.
-                                Umowa.Ubezp.ZusOd = eactument(2).ToString.Trim
+                                Umowa.Ubezp.ZusOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestEmerytal".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestEmerytal = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestEmerytal = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestRentowe".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestRentowe = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestRentowe = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestChorobowe".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestChorobowe = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestChorobowe = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestWypad".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestWypad = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestWypad = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_EmerOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.EmerOd = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.EmerOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_EmerDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.EmerDo = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.EmerDo = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_RentOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.RentOd = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.RentOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_RentDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.RentDo = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.RentDo = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ChorOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ChorOd = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ChorOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ChorDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ChorDo = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ChorDo = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_WypadDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.WypadDo = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.WypadDo = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_EmerKod".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.EmerKod = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.EmerKod = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_RentKod".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.RentKod = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.RentKod = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ChorKod".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ChorKod = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ChorKod = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_WypadKod".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.WypadKod = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.WypadKod = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZdrowOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ZdrowOd = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ZdrowOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZdrowDobrOd".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ZdrowDobrOd = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ZdrowDobrOd = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZdrowDo".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ZdrowDo = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ZdrowDo = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZdrowKwotaPierwSkl".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ZdrowKwotaPierwSkl = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ZdrowKwotaPierwSkl = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_ZdrowKod".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.ZdrowKod = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.ZdrowKod = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestDobrEmerytal".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestDobrEmerytal = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestDobrEmerytal = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestDobrRentowe".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestDobrRentowe = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestDobrRentowe = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestDobrChorobowe".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestDobrChorobowe = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestDobrChorobowe = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_JestDobrZdrow".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.JestDobrZdrow = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.JestDobrZdrow = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_OgraniczSklZdrow".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.OgraniczSklZdrow = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.OgraniczSklZdrow = Rekord(2).ToString.Trim
                             End If
 
 
                         ElseIf column_name = "UMW_KwotaNastWyp".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.KwotaNastWyp = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.KwotaNastWyp = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Splacona".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Splacona = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Splacona = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Symbol".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Symbol = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Symbol = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_Opis".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Opis = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Opis = Rekord(2).ToString.Trim
                             End If
 
                         ElseIf column_name = "UMW_NaliczajFundusze".Trim.ToUpper Then
-                            If eactument(2).ToString.Trim <> "" Then
-                                Umowa.Ubezp.NaliczajFundusze = eactument(2).ToString.Trim
+                            If Rekord(2).ToString.Trim <> "" Then
+                                Umowa.Ubezp.NaliczajFundusze = Rekord(2).ToString.Trim
                             End If
 
 
                         Else
-                            ' Unrecognised column names are ignored without error. The values read
-                            ' here are not used.
-                            Dim message As String = eactument(2).ToString.Trim
-                            Dim test As String = eactument(1).ToString.Trim
+                            ' Unrecognised column names are ignored without error. The value read
+                            ' here is not used.
+                            Dim message As String = Rekord(2).ToString.Trim
 
                         End If
 
-                    Next eactument
+                    Next Rekord
 
 
                     ' The deletion is saved first, then the new contract.
-                    PracownikSesjaodkasuj.Save()
+                    SesjaUsuwania.Save()
                     Sesja.Save()
 
                     ' Logout happens before the reply is built, and again in the Catch. Every path
