@@ -82,15 +82,15 @@ Partial Module GenerujDokumenty
                     ' 1. ZMAPOWANIE NAGŁÓWKA
 
                     Dim wartosc_String As String = ""
-                    Dim tablica_Do_Zwrotu As ArrayList = Nothing
+                    Dim dane_JSON As ArrayList = Nothing
 
                     ' Each row from dekoduj_dane is read by index: item 1 is the field key and
                     ' item 2 its value. The same list variable is reused for every section.
-                    tablica_Do_Zwrotu = dekoduj_dane(_JSON_Nag)
+                    dane_JSON = dekoduj_dane(_JSON_Nag)
 
                     wartosc_String = ""
 
-                    For Each TR As Object In tablica_Do_Zwrotu
+                    For Each TR As Object In dane_JSON
 
                         ' Header values are upper-cased here and passed on in that form, so text
                         ' fields such as names, address parts, Rejestr and Dokument are stored in
@@ -586,10 +586,10 @@ Partial Module GenerujDokumenty
                     Dim elementVAT As CDNRVAT.VATElement = Nothing
                     Dim elementyVAT As Object = SubiektDokumentyVAT.Elementy
 
-                    tablica_Do_Zwrotu = dekoduj_dane(_JSON_Elem)
+                    dane_JSON = dekoduj_dane(_JSON_Elem)
                     wartosc_String = ""
 
-                    For Each TR As Object In tablica_Do_Zwrotu
+                    For Each TR As Object In dane_JSON
 
                         wartosc_String = TR(2).ToString.Trim.ToUpper
 
@@ -691,15 +691,15 @@ Partial Module GenerujDokumenty
 
                     If _JSON_KwotyDod.Trim <> "" Then
 
-                        Dim kwotyDodatkoweVAT As CDNRVAT.KwotaDodatkowa = Nothing
+                        Dim kwotaDodatkowa As CDNRVAT.KwotaDodatkowa = Nothing
                         ' Late binding on the collection gives access to AddNew; each AddNew adds
                         ' one amount to this document.
-                        Dim kwotyDodatkoweGrid As Object = SubiektDokumentyVAT.KwotyDodatkowe
+                        Dim kwotyDodatkowe As Object = SubiektDokumentyVAT.KwotyDodatkowe
 
-                        tablica_Do_Zwrotu = dekoduj_dane(_JSON_KwotyDod)
+                        dane_JSON = dekoduj_dane(_JSON_KwotyDod)
                         wartosc_String = ""
 
-                        For Each TR As Object In tablica_Do_Zwrotu
+                        For Each TR As Object In dane_JSON
 
                             ' Additional amounts and payments are trimmed but not upper-cased.
                             wartosc_String = TR(2).ToString.Trim
@@ -709,10 +709,10 @@ Partial Module GenerujDokumenty
                                 Select Case TR(1).ToString.Trim.ToUpper
 
                                     Case Is = "Kdd_KontoWn".Trim.ToUpper
-                                        kwotyDodatkoweVAT.Segment1 = wartosc_String
+                                        kwotaDodatkowa.Segment1 = wartosc_String
 
                                     Case Is = "Kdd_KontoMa".Trim.ToUpper
-                                        kwotyDodatkoweVAT.Segment2 = wartosc_String
+                                        kwotaDodatkowa.Segment2 = wartosc_String
 
                                     Case Is = "Kdd_Kwota".Trim.ToUpper
                                         ' A new additional amount is added only on a Kdd_Kwota
@@ -721,20 +721,20 @@ Partial Module GenerujDokumenty
                                         ' the first Kdd_Kwota find no object and raise an
                                         ' exception. Example: "150.00" becomes "150,00" before
                                         ' CDec.
-                                        kwotyDodatkoweVAT = kwotyDodatkoweGrid.AddNew()
-                                        kwotyDodatkoweVAT.Kwota = CDec(wartosc_String.Replace(".", ","))
+                                        kwotaDodatkowa = kwotyDodatkowe.AddNew()
+                                        kwotaDodatkowa.Kwota = CDec(wartosc_String.Replace(".", ","))
 
                                     Case Is = "Kdd_KatID".Trim.ToUpper
-                                        kwotyDodatkoweVAT.Kategoria = Sesja.CreateObject("CDN.Kategorie").item("Kat_KatID=" & CInt(wartosc_String).ToString())
+                                        kwotaDodatkowa.Kategoria = Sesja.CreateObject("CDN.Kategorie").item("Kat_KatID=" & CInt(wartosc_String).ToString())
 
                                     Case Is = "Kdd_Kat2ID".Trim.ToUpper
-                                        kwotyDodatkoweVAT.Kategoria2 = Sesja.CreateObject("CDN.Kategorie").item("Kat_KatID=" & CInt(wartosc_String).ToString())
+                                        kwotaDodatkowa.Kategoria2 = Sesja.CreateObject("CDN.Kategorie").item("Kat_KatID=" & CInt(wartosc_String).ToString())
 
                                     Case Is = "Kdd_KolumnaKPR".Trim.ToUpper
-                                        kwotyDodatkoweVAT.KolumnaKPR = wartosc_String
+                                        kwotaDodatkowa.KolumnaKPR = wartosc_String
 
                                     Case Is = "Kdd_KolumnaRYC".Trim.ToUpper
-                                        kwotyDodatkoweVAT.KolumnaRYC = wartosc_String
+                                        kwotaDodatkowa.KolumnaRYC = wartosc_String
 
                                 End Select
                             End If
@@ -767,10 +767,10 @@ Partial Module GenerujDokumenty
                         ' it.
                         zdarzeniaKasaBanku.delete(0)
 
-                        tablica_Do_Zwrotu = dekoduj_dane(_JSON_Platnosci)
+                        dane_JSON = dekoduj_dane(_JSON_Platnosci)
                         wartosc_String = ""
 
-                        For Each TR As Object In tablica_Do_Zwrotu
+                        For Each TR As Object In dane_JSON
 
                             wartosc_String = TR(2).ToString.Trim
 

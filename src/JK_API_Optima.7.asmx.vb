@@ -94,7 +94,7 @@ Partial Class JK_API_Optima
         _Last_Error = _Czy_Integer("JK_ksieguj_VAT_do_KPiR", _VaN_VaNID, Me)
         If _Last_Error = _Odp_OK Then
             '2#2
-            _Last_Error = Dodaj_Do_Cron(CStr(2) & "#" & _VaN_VaNID, "JK_ksieguj_VAT_do_KPiR", _KEY)
+            _Last_Error = Dodaj_Do_Cron(2 & "#" & _VaN_VaNID, "JK_ksieguj_VAT_do_KPiR", _KEY)
         End If
         Return _Last_Error
     End Function

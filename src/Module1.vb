@@ -32,7 +32,7 @@ Module Module1
     Public _Odp_OK As String = "{""success"":true,""results"":{""error"":""""},""totalcount"":0}"
 
     ' The last result on the request's own thread.
-    <ThreadStatic> Public _Last_Error As String = "{""success"":true,""results"":{""error"":""""},""totalcount"":0}"
+    <ThreadStatic> Public _Last_Error As String = _Odp_OK
 
     Public Osatnio_Pobrano_Licencje As Date = "1900-01-01"
 
@@ -225,7 +225,7 @@ Module Module1
 
         ' One request at a time writes the log file.
         SyncLock Blokada_LOG
-            writeFileLOG = New StreamWriter((My.Settings.WS_LOGI & "\" & Format(Now(), "yyyy_MM_dd") & ".log").ToString, True)
+            writeFileLOG = New StreamWriter(My.Settings.WS_LOGI & "\" & Format(Now(), "yyyy_MM_dd") & ".log", True)
             writeFileLOG.WriteLine(ip & " ; " & Format(Now(), "yyyy-MM-dd HH:mm:ss:fff") & " ; " & _par)
             writeFileLOG.Flush()
             writeFileLOG.Close()
@@ -237,10 +237,10 @@ Module Module1
     Private Function Kodowanie_UTF8_WIN1250(ByVal _String As String) As String
 
         Dim utf8 As Encoding = Encoding.GetEncoding("utf-8")
-        Dim counter As System.Text.Encoding = Encoding.GetEncoding("windows-1250")
+        Dim win1250 As System.Text.Encoding = Encoding.GetEncoding("windows-1250")
 
         Dim utf8Bytes() As Byte = utf8.GetBytes(_String)
-        Dim win1250Bytes() As Byte = Encoding.Convert(utf8, counter, utf8Bytes)
+        Dim win1250Bytes() As Byte = Encoding.Convert(utf8, win1250, utf8Bytes)
 
         Dim win1250Chars(utf8.GetCharCount(win1250Bytes, 0, _String.Length - 1)) As Char
         utf8.GetChars(win1250Bytes, 0, win1250Bytes.Length, win1250Chars, 0)
@@ -559,7 +559,7 @@ Module Module1
 
                     Next
 
-                    Return Return_OK_tablica(("{""" & _opis_elementu & """:[" & Pozycje.ToString & "]}").ToString, Tab2.Rows(0)(0))
+                    Return Return_OK_tablica("{""" & _opis_elementu & """:[" & Pozycje.ToString & "]}", Tab2.Rows(0)(0))
 
                 Else
                     Return Return_Blad("Brak rekordów (kolumny: " & IIf(_Kolumny.Trim = "", "*", _Kolumny.Trim) & " oraz warunek: " & IIf(_Warunek.Trim.Replace("\'", "'").Replace("\""", """") = "", "empty", _Warunek.Trim.Replace("\'", "'").Replace("\""", """")) & ")")
@@ -610,10 +610,7 @@ Module Module1
 
             If Replace(_Serwer_Baza, "CDN_", "") <> TabelaX_Local.Rows(0)("JK_Session_Baza") Then
                 _Serwer_Baza = "CDN_" & TabelaX_Local.Rows(0)("JK_Session_Baza")
-                Dim Odp As String
-
-                Odp = UstalConnection_Local(False)
-                If Odp = _Odp_OK Then
+                If UstalConnection_Local(False) = _Odp_OK Then
                     Return True
                 Else
                     Return False
@@ -637,7 +634,7 @@ Module Module1
         Dim myDateXT = myDate.AddMinutes(30)
 
         Dim p = _User & "{" & Format(myDateXT, "yyyy-MMdd-HHmm-ss") & "}" & "{" & _Baza & "}" & "{" & Format(myDate, "yyyy-MMdd-HHmm-ss") & "}" & _Pass
-        Dim KEY = CalculateSHA256Hash(p.ToString).ToLower
+        Dim KEY = CalculateSHA256Hash(p).ToLower
 
         Tabela_WykonajPolecenie_Local("update JK_Session set JK_Session_Arch = 1 where JK_Session_User = '" & Replace(_User, "'", "''") & "' and JK_Session_Baza = '" & Replace(_Baza, "'", "''") & "'", True)
 
@@ -664,7 +661,7 @@ Module Module1
 
     Public Function Return_Blad(_Tekst As String) As String
         _writeFileLOG("{""success"":false,""results"":{""error"":""" & _Tekst & """},""totalcount"":0}", _JK_API_Optima)
-        Return "{""success"":false,""results"":{""error"":""" & JSON_Tekst(_Tekst.ToString) & """},""totalcount"":0}"
+        Return "{""success"":false,""results"":{""error"":""" & JSON_Tekst(_Tekst) & """},""totalcount"":0}"
     End Function
 
     ' A text as the inside of a JSON string.
@@ -674,7 +671,7 @@ Module Module1
 
     Public Function Return_OK_tablica(_JSON As String, _Ile_rekordow As Integer) As String
         _writeFileLOG("{""success"":true,""results"":[_JSON],""totalcount"":" & _Ile_rekordow & "}", _JK_API_Optima)
-        Return ("{""success"":true,""results"":[" & _JSON & "],""totalcount"":" & _Ile_rekordow & "}").ToString
+        Return "{""success"":true,""results"":[" & _JSON & "],""totalcount"":" & _Ile_rekordow & "}"
 
     End Function
 
@@ -759,13 +756,13 @@ Module Module1
                 ' Add the JsonObject to the collection.
                 collection.Add(obj)
 
-                Dim col2 As Object = collection(0)
+                Dim korzen_JSON As Object = collection(0)
 
-                If col2.GetType.Name = "JsonArrayCollection" Then
+                If korzen_JSON.GetType.Name = "JsonArrayCollection" Then
 
                     Dim ii As Integer = 0
 
-                    For Each X In col2
+                    For Each X In korzen_JSON
                         ii += 1
 
                         _Last_Error = dekoduj_dane2(X, Format(ii, "000000") & "__", 0)
@@ -779,7 +776,7 @@ Module Module1
                 Else
 
 
-                    _Last_Error = dekoduj_dane2(col2, "", 0)
+                    _Last_Error = dekoduj_dane2(korzen_JSON, "", 0)
                     If Not _Last_Error = _Odp_OK Then
                         Return _Last_Error
                     End If
@@ -800,57 +797,57 @@ Module Module1
     End Function
 
 
-    Private Function dekoduj_dane2(obj4 As Object, _name As String, _poziom As Integer) As String
+    Private Function dekoduj_dane2(kolekcja_JSON As Object, _name As String, _poziom As Integer) As String
 
-        Dim oo2 As String
-        Dim oo4 As String
+        Dim poprzednia_nazwa_tablicy As String
+        Dim poprzednia_nazwa_obiektu As String
 
         Try
 
             Dim r = 0
-            For r = 0 To obj4.count - 1
-                If obj4(r).GetType.Name = "JsonStringValue" Then
-                    pom_tbl.Add({_poziom, _name & obj4(r).name, obj4(r).value})
+            For r = 0 To kolekcja_JSON.count - 1
+                If kolekcja_JSON(r).GetType.Name = "JsonStringValue" Then
+                    pom_tbl.Add({_poziom, _name & kolekcja_JSON(r).name, kolekcja_JSON(r).value})
 
-                ElseIf obj4(r).GetType.Name = "JsonBooleanValue" Then
-                    pom_tbl.Add({_poziom, _name & obj4(r).name, IIf(IsNothing(obj4(r).value), "", obj4(r).value)})
+                ElseIf kolekcja_JSON(r).GetType.Name = "JsonBooleanValue" Then
+                    pom_tbl.Add({_poziom, _name & kolekcja_JSON(r).name, IIf(IsNothing(kolekcja_JSON(r).value), "", kolekcja_JSON(r).value)})
 
-                ElseIf obj4(r).GetType.Name = "JsonNumericValue" Then
-                    pom_tbl.Add({_poziom, _name & obj4(r).name, obj4(r).value})
+                ElseIf kolekcja_JSON(r).GetType.Name = "JsonNumericValue" Then
+                    pom_tbl.Add({_poziom, _name & kolekcja_JSON(r).name, kolekcja_JSON(r).value})
 
 
-                ElseIf obj4(r).GetType.Name = "JsonArrayCollection" Then
+                ElseIf kolekcja_JSON(r).GetType.Name = "JsonArrayCollection" Then
 
-                    If obj4(r).count > 0 Then
+                    If kolekcja_JSON(r).count > 0 Then
 
-                        oo2 = _name
-                        _name = _name & obj4(r).name
+                        poprzednia_nazwa_tablicy = _name
+                        _name = _name & kolekcja_JSON(r).name
                         If Not _name.Trim = "" Then
                             _name = _name & "_"
                         End If
-                        _Last_Error = dekoduj_dane2(obj4(r), _name, _poziom + 1)
+                        _Last_Error = dekoduj_dane2(kolekcja_JSON(r), _name, _poziom + 1)
                         If Not _Last_Error = _Odp_OK Then
                             Return _Last_Error
                         End If
-                        _name = oo2
+                        _name = poprzednia_nazwa_tablicy
 
                     End If
 
-                ElseIf obj4(r).GetType.Name = "JsonObjectCollection" Then
+                ElseIf kolekcja_JSON(r).GetType.Name = "JsonObjectCollection" Then
 
-                    oo4 = _name
-                    _name = _name & obj4(r).name
+                    poprzednia_nazwa_obiektu = _name
+                    _name = _name & kolekcja_JSON(r).name
                     If Not _name.Trim = "" Then
                         _name = _name & "_"
                     End If
-                    _Last_Error = dekoduj_dane2(obj4(r), _name, _poziom + 1)
+                    _Last_Error = dekoduj_dane2(kolekcja_JSON(r), _name, _poziom + 1)
                     If Not _Last_Error = _Odp_OK Then
                         Return _Last_Error
                     End If
-                    _name = oo4
+                    _name = poprzednia_nazwa_obiektu
 
                 Else
-                    Return Return_Blad("Nie obsługiwany typ danych: " & obj4(r).GetType.Name)
+                    Return Return_Blad("Nie obsługiwany typ danych: " & kolekcja_JSON(r).GetType.Name)
                 End If
 
 

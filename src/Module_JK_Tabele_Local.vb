@@ -24,9 +24,9 @@ Public Module Module_JK_Tabele_Local
                                   ByVal _filtr As String, ByVal _sortuj As String,
                                   ByVal _Czy_Konfiguracja As Boolean,
                                   Optional ByVal _Od As Integer = 0, Optional ByVal _Ile As Integer = 0) As System.Data.DataTable
-        Dim nParam As String = ""
+        Dim stronicowanie As String = ""
         If _Ile <> 0 And _sortuj.Trim <> "" Then
-            nParam = "  OFFSET  " & CStr(_Od) & " ROWS  FETCH NEXT " & CStr(_Ile) & " ROWS ONLY "
+            stronicowanie = "  OFFSET  " & CStr(_Od) & " ROWS  FETCH NEXT " & CStr(_Ile) & " ROWS ONLY "
         End If
 
         Tabela_Select_Local = Nothing
@@ -38,7 +38,7 @@ Public Module Module_JK_Tabele_Local
         Dim zapytanie As String
         zapytanie = "SELECT " & _select.Trim & " FROM " & _from.Trim & _
                     IIf(_filtr.Trim <> "", " WHERE " & _filtr.Trim, "").ToString & _
-                    IIf(_sortuj.Trim <> "", " order by " & _sortuj.Trim, "").ToString & " " & nParam
+                    IIf(_sortuj.Trim <> "", " order by " & _sortuj.Trim, "").ToString & " " & stronicowanie
         Try
             Dim Adapter As System.Data.SqlClient.SqlDataAdapter
             If _Czy_Konfiguracja Then
