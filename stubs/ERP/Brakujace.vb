@@ -1,5 +1,6 @@
 ' A plain stand-in for the ERP's COM API, not the ERP: the members that only the project's
-' dodaj_pracownika, edytuj_pracownika and ksieguj_HA_do_KH (src/GenerujDokumenty.31.vb) use.
+' dodaj_pracownika, edytuj_pracownika and ksieguj_HA_do_KH
+' (src/GenerujDokumenty.Pracownicy_Rejestry_KB_Ksiegowanie_HA.vb) use.
 Imports ErpStandIn
 
 Namespace CDNPrac
